@@ -16,6 +16,14 @@ Public Class PwrBar
     Dim barBrush As SolidBrush
     Dim barColor As Color
 
+    ''' <summary>
+    ''' The bar draws inside the rectangle x, y, width, height; the bottom 20 px hold the labels.
+    ''' </summary>
+    Public Sub New(ByVal x As Integer, ByVal y As Integer, ByVal width As Integer, ByVal height As Integer)
+        usableRect = New Rectangle(x, y, width, height)
+        barBrush = New SolidBrush(Color.Black)
+    End Sub
+
 #Region "draw and show"
 
     Public Sub drawBar(ByVal g As Graphics, _

@@ -1,7 +1,7 @@
 Public Class SerialCDC
     Inherits SerialBaseClass
 
-    Dim flagUseEvent As Boolean = True
+    Dim flagUseEvent As Boolean = Type.GetType("Mono.Runtime") Is Nothing
 
     Private _baudRate As String = String.Empty
     Public Overrides Property BaudRate() As String

@@ -165,11 +165,11 @@ Public Class SerialHID
                         ' Closing clears myDeviceDetected, which lets the next
                         ' DBT_DEVNODES_CHANGED notice start FindTheHid again.
                         CloseCommunications()
-                        Log.logMsg(logLevel.error, "HID: SWM unit failed to send command.")
+                        Log.logMsg(MessageType.Error, "HID: SWM unit failed to send command.")
                     End If
                 Else
                     '   Don't attempt to write if the device doesn't have an Output report.
-                    Log.logMsg(logLevel.error, "HID: doesn't have an Output report.")
+                    Log.logMsg(MessageType.Error, "HID: doesn't have an Output report.")
                 End If
 
             End If
@@ -250,7 +250,7 @@ Public Class SerialHID
                     If Not (success) Then
 
                         '   The read failed.
-                        Log.logMsg(logLevel.error, "HID: failed to read.")
+                        Log.logMsg(MessageType.Error, "HID: failed to read.")
                     End If
 
                 End If
@@ -351,7 +351,7 @@ Public Class SerialHID
 
         ' A cleared flag re-enables the automatic search in OnDeviceChange.
         myDeviceDetected = False
-        Log.logMsg(logLevel.error, "HID: communications closed.")
+        Log.logMsg(MessageType.Error, "HID: communications closed.")
 
     End Sub
 
@@ -366,12 +366,12 @@ Public Class SerialHID
                 ' Arrival only logs; opening happens through FindTheHid in the
                 ' DBT_DEVNODES_CHANGED branch while myDeviceDetected is False.
                 If (MyDeviceManagement.DeviceNameMatch(m, myDevicePathName)) Then
-                    Log.logMsg(logLevel.info, "HID: SWM unit board detected.")
+                    Log.logMsg(MessageType.Info, "HID: SWM unit board detected.")
                 End If
 
             ElseIf (m.WParam.ToInt32() = &H8004) Then     ' DBT_DEVICEREMOVECOMPLETE
                 If (MyDeviceManagement.DeviceNameMatch(m, myDevicePathName)) Then
-                    Log.logMsg(logLevel.info, "HID: SWM unit board removed.")
+                    Log.logMsg(MessageType.Info, "HID: SWM unit board removed.")
                     ' Removal only clears the flag; handles stay open until CloseCommunications.
                     myDeviceDetected = False
                 End If
@@ -379,7 +379,7 @@ Public Class SerialHID
             ElseIf (m.WParam.ToInt32() = &H7) And (myDeviceDetected = False) Then     ' DBT_DEVNODES_CHANGED
                 '   A device has been added or removed and ours hasn't been detected,
                 '   so assume this is a device arrival.
-                Log.logMsg(logLevel.info, "HID: SWM unit board searching...")
+                Log.logMsg(MessageType.Info, "HID: SWM unit board searching...")
                 ' Runs only while undetected, so node changes with the unit present start no
                 ' search.
                 FindTheHid()
@@ -553,7 +553,7 @@ Public Class SerialHID
                         If (Not success) Then
                             '   There was a problem in retrieving the information.
 
-                            Log.logMsg(logLevel.error, "HID: Error in filling HIDD_ATTRIBUTES structure.")
+                            Log.logMsg(MessageType.Error, "HID: Error in filling HIDD_ATTRIBUTES structure.")
                             myDeviceDetected = False
                             hidHandle.Close()
                         Else
@@ -567,7 +567,7 @@ Public Class SerialHID
                                 myDeviceDetected = True
                                 myDevicePathName = devicePathName(MyDeviceIndex)
                                 ' Padded to four hex digits, e.g. VID[04D8] PID[FE01].
-                                Log.logMsg(logLevel.info, "HID: SWM unit board detected VID[" & Hex(CUShort(&H4D8)).PadLeft(4, "0") & "] PID[" & Hex(CUShort(&HFE01)).PadLeft(4, "0") & "][" + Hex(MyHid.DeviceAttributes.VersionNumber).PadLeft(4, "0") + "].")
+                                Log.logMsg(MessageType.Info, "HID: SWM unit board detected VID[" & Hex(CUShort(&H4D8)).PadLeft(4, "0") & "] PID[" & Hex(CUShort(&HFE01)).PadLeft(4, "0") & "][" + Hex(MyHid.DeviceAttributes.VersionNumber).PadLeft(4, "0") + "].")
                             Else
 
                                 '   This is not the device we're looking for.
@@ -627,8 +627,8 @@ Public Class SerialHID
                     If (hidHandle.IsInvalid) Then
 
                         exclusiveAccess = True
-                        Log.logMsg(logLevel.info, "HID: The device is a system [" + hidUsage + "].")
-                        Log.logMsg(logLevel.info, "HID: Applications can access Feature reports only.")
+                        Log.logMsg(MessageType.Info, "HID: The device is a system [" + hidUsage + "].")
+                        Log.logMsg(MessageType.Info, "HID: Applications can access Feature reports only.")
 
                     Else
 
@@ -666,7 +666,7 @@ Public Class SerialHID
                     End If
                 End If
             Else
-                Log.logMsg(logLevel.warn, "HID: SWM unit board NOT FOUND.")
+                Log.logMsg(MessageType.Warning, "HID: SWM unit board NOT FOUND.")
             End If
         Catch ex As Exception
             CommonFunctions.DisplayException(MODULE_NAME, MethodBase.GetCurrentMethod().Name, ex)
@@ -744,7 +744,7 @@ Public Class SerialHID
                 comBuffer = ReadInputReports(False)
                 ' success now holds the read result, which replaced the send result.
                 If success = False Then
-                    Log.logMsg(logLevel.error, "HID: collect data ERROR device not connected.")
+                    Log.logMsg(MessageType.Error, "HID: collect data ERROR device not connected.")
                     Exit Sub
                 End If
 
@@ -768,10 +768,10 @@ Public Class SerialHID
                         ' must marshal before touching controls.
                         ProcessingEventHex(Me, comBufferRx)
                     Else
-                        Log.logMsg(logLevel.error, "HID: collect data ERROR CR not found bytes received [" + bytesNr.ToString + "].")
+                        Log.logMsg(MessageType.Error, "HID: collect data ERROR CR not found bytes received [" + bytesNr.ToString + "].")
                     End If
                 Else
-                    Log.logMsg(logLevel.error, "HID: collect data ERROR ':' not found bytes received [" + bytesNr.ToString + "].")
+                    Log.logMsg(MessageType.Error, "HID: collect data ERROR ':' not found bytes received [" + bytesNr.ToString + "].")
                 End If
             End If
 
@@ -786,7 +786,7 @@ Public Class SerialHID
 
     Private Sub OnReadTimeout(ByVal source As Object, ByVal e As ElapsedEventArgs)
         tmrReadTimeout.Stop()
-        Log.logMsg(logLevel.error, "HID: timeout.")
+        Log.logMsg(MessageType.Error, "HID: timeout.")
     End Sub
 #End Region
 

@@ -15,7 +15,7 @@ Public Class SerialVCP
     ''' True receives through the DataReceived event and rx; False uses the BackgroundProcess
     ''' thread, gated by the two reset events.
     ''' </summary>
-    Private flagUseEvent As Boolean = True
+    Private flagUseEvent As Boolean = Type.GetType("Mono.Runtime") Is Nothing
 
 #Region "Shared Variables"
     'Transmission Properties

@@ -28,7 +28,7 @@ Public Class frmSelectBridge
 
     Private Sub btnExit_Click(sender As Object, e As System.EventArgs) Handles btnExit.Click
         ' Ignore closes the dialog without changing the stored unit.
-        Log.logMsg(MyLogMode.LogOff, "SWM unit selection: IGNORED.")
+        Log.logMsg(MessageType.Info, "SWM unit selection: IGNORED.")
         Me.Close()
     End Sub
 
