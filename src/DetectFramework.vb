@@ -9,9 +9,9 @@ Public Class DetectFramework
     Public Shared ReadOnly Property WindowsPath() As String
         Get
             Dim path As String = Environment.GetFolderPath(Environment.SpecialFolder.Windows)
-            ' Systems without a Windows folder report the folder of the system's own files.
+            ' Systems without a Windows folder give the folder of the running framework's files.
             If path = "" Then
-                path = Environment.SystemDirectory
+                path = RuntimeEnvironment.GetRuntimeDirectory()
             End If
             Return path
         End Get

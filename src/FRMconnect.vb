@@ -651,14 +651,15 @@ Public Class frmConnect
     End Sub
 
     Private Sub btnContinue_Click1(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnContinue.Click
-        ' The form is only hidden; status stays 0 and the alive timer stays stopped.
-        Me.Visible = False
+        ' The dialog is only hidden; status stays 0 and the alive timer stays stopped. Ending it
+        ' through DialogResult lets Mono enable the other windows again, as hiding it does not.
+        Me.DialogResult = Windows.Forms.DialogResult.Cancel
         Log.logMsg(0, "CON: continue OFF LINE")
     End Sub
     Private Sub tmrVisible_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrVisible.Tick
 
         tmrVisible.Enabled = False
-        Me.Visible = False
+        Me.DialogResult = Windows.Forms.DialogResult.OK
 
     End Sub
 

@@ -159,7 +159,7 @@ Module SwmUnit
     End Function
 
     ''' <summary>
-    ''' Reads commands until standard input ends. Serial: bytes up to CR. HID: 65-byte reports,
+    ''' Reads commands until standard input ends. Serial: bytes up to CR (LF is skipped). HID: 65-byte reports,
     ''' the command being the text after byte 0 up to CR or the first zero.
     ''' </summary>
     Sub ReadCommands(input As Stream)
@@ -183,7 +183,7 @@ Module SwmUnit
                 ElseIf buffer(i) = CR Then
                     Received(Encoding.ASCII.GetString(pending.ToArray()))
                     pending.Clear()
-                ElseIf pending.Count < 256 Then
+                ElseIf buffer(i) <> 10 AndAlso pending.Count < 256 Then
                     pending.Add(buffer(i))
                 End If
             Next
@@ -196,7 +196,12 @@ Module SwmUnit
             If switchedOff OrElse Silent() Then Return
             Dim start As Integer = line.LastIndexOf(":"c)
             If start < 0 Then Return
-            Answer(line.Substring(start))
+            Try
+                Answer(line.Substring(start))
+            Catch ex As IOException
+                ' The line is gone.
+                Environment.Exit(0)
+            End Try
         End SyncLock
     End Sub
 

@@ -1,0 +1,149 @@
+Imports System.Diagnostics
+Imports System.Runtime.ExceptionServices
+Imports System.Threading
+Imports System.Windows.Forms
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs test code on one thread with a message loop, as the program's forms need; Mono's Windows
+''' Forms keeps all windows on one thread.
+''' </summary>
+Friend Module Ui
+
+    Private host As Form
+
+    Public Sub Run(ByVal action As Action)
+        If host Is Nothing Then
+            Dim ready As New ManualResetEvent(False)
+            Dim t As New Thread(Sub()
+                                    host = New Form
+                                    Dim h As IntPtr = host.Handle
+                                    ready.Set()
+                                    Application.Run()
+                                End Sub)
+            t.IsBackground = True
+            t.SetApartmentState(ApartmentState.STA)
+            t.Start()
+            ready.WaitOne()
+        End If
+        Dim err As Exception = Nothing
+        host.Invoke(New MethodInvoker(Sub()
+                                          Try
+                                              action()
+                                          Catch ex As Exception
+                                              err = ex
+                                          End Try
+                                      End Sub))
+        If err IsNot Nothing Then
+            ExceptionDispatchInfo.Capture(err).Throw()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Pumps messages until the condition holds; False when the time runs out.
+    ''' </summary>
+    Public Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Double) As Boolean
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        Do Until condition()
+            If sw.Elapsed.TotalSeconds > seconds Then
+                Return False
+            End If
+            Application.DoEvents()
+            Thread.Sleep(10)
+        Loop
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Clicks a dialog's button once the dialog shows, from a timer on the same thread.
+    ''' </summary>
+    Public Sub ClickWhen(ByVal condition As Func(Of Boolean), ByVal button As Button)
+        Dim t As New System.Windows.Forms.Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               If condition() Then
+                                   t.Stop()
+                                   button.PerformClick()
+                               End If
+                           End Sub
+        t.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Drops the program's default form instances, so the next test starts them anew.
+    ''' </summary>
+    Public Sub ResetForms()
+        With Global.SWR_Meter_USB.My.MyProject.Forms
+            .frmMain = Nothing
+            .frmConnect = Nothing
+            .frmChA = Nothing
+            .frmChB = Nothing
+            .frmOnAir = Nothing
+            .frmCommand = Nothing
+            .frmLog = Nothing
+        End With
+    End Sub
+
+End Module
+
+''' <summary>
+''' The stand-in unit (stubs/SwmUnit) on a pseudo-terminal made by socat, for one test.
+''' </summary>
+Friend Class StandInUnit
+    Implements IDisposable
+
+    Public ReadOnly Folder As String
+    Public ReadOnly Line As String
+    Private ReadOnly logFile As String
+    Private socat As Process
+
+    Public Sub New(ByVal lineName As String, ByVal ParamArray args() As String)
+        Folder = Path.Combine(Path.GetTempPath(), "swm-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Folder)
+        Line = Path.Combine(Folder, lineName)
+        logFile = Path.Combine(Folder, "unit.log")
+        Start(args)
+    End Sub
+
+    Public Sub Start(ByVal ParamArray args() As String)
+        Dim exe As String = Path.Combine(RepoRoot(), "stubs", "SwmUnit", "bin", "Debug", "net48", "SwmUnit.exe")
+        Dim unitArgs As String = "--log " & logFile & " " & String.Join(" ", args)
+        socat = Process.Start(New ProcessStartInfo("socat", "PTY,link=" & Line & ",raw,echo=0 EXEC:'mono " & exe & " " & unitArgs & "'") With {.UseShellExecute = False})
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        Do Until File.Exists(Line) AndAlso (Not args.Contains("--hid") OrElse File.Exists(Line & ".hid")) OrElse sw.Elapsed.TotalSeconds > 20
+            Thread.Sleep(50)
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' The commands the unit has received, one a line without the CR.
+    ''' </summary>
+    Public Function Received() As String()
+        If Not File.Exists(logFile) Then
+            Return New String() {}
+        End If
+        Using r As New StreamReader(New FileStream(logFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            Return r.ReadToEnd().Split(New Char() {ChrW(10)}, StringSplitOptions.RemoveEmptyEntries)
+        End Using
+    End Function
+
+    Public Sub [Stop]()
+        If socat IsNot Nothing AndAlso Not socat.HasExited Then
+            socat.Kill()
+            socat.WaitForExit()
+        End If
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        [Stop]()
+    End Sub
+
+    Public Shared Function RepoRoot() As String
+        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until Directory.Exists(Path.Combine(d, "stubs", "SwmUnit"))
+            d = Path.GetDirectoryName(d.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        Return d
+    End Function
+
+End Class
