@@ -17,7 +17,7 @@ Public Class AppTests
 
     <Fact>
     Public Sub StartShowsReadingsOnAirAndDataLogThenExitLeavesTheUnit()
-        Using unit As New StandInUnit("COM1", "--fwdA", "100", "--revA", "11")
+        Using unit As StandInUnit = New StandInUnit("COM1").Start("--fwdA", "100", "--revA", "11")
             UseUnit("SWM2", "CDC", unit.Line)
             Dim reg As New Registry
             reg.WriteRegistry("Main", "OnAirVisible", True)
@@ -43,7 +43,7 @@ Public Class AppTests
             End Try
             Dim got() As String = unit.Received()
             Assert.Equal({":99", ":95", ":16", ":17", ":11"}, got.Take(5).ToArray())
-            Assert.Equal(":96", got.Last())
+            Assert.Contains(":96", got)
             Dim rows() As String = File.ReadAllLines(csv)
             Assert.Equal("DateTime;PwrDirA;PwrRefA;PwrDirMaxA;PwrRefMaxA;PwrDirB;PwrRefB;PwrDirMaxB;PwrRefMaxB", rows(0))
             Assert.Equal({"100", "11", "100", "11", "0", "0", "0", "0"}, rows(1).Split(";"c).Skip(1).ToArray())

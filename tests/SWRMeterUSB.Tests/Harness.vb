@@ -23,6 +23,7 @@ Friend Module Ui
                                     Application.Run()
                                 End Sub)
             t.IsBackground = True
+            t.Name = "UI host"
             t.SetApartmentState(ApartmentState.STA)
             t.Start()
             ready.WaitOne()
@@ -73,6 +74,10 @@ Friend Module Ui
     ''' Drops the program's default form instances, so the next test starts them anew.
     ''' </summary>
     Public Sub ResetForms()
+        ' The meter panels' timers outlive their windows, so they are stopped first.
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+            StopTimers(f)
+        Next
         With Global.SWR_Meter_USB.My.MyProject.Forms
             .frmMain = Nothing
             .frmConnect = Nothing
@@ -84,7 +89,44 @@ Friend Module Ui
         End With
     End Sub
 
+    Private Sub StopTimers(ByVal c As Control)
+        For Each fi As Reflection.FieldInfo In c.GetType().GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public)
+            Dim t As System.Windows.Forms.Timer = TryCast(fi.GetValue(c), System.Windows.Forms.Timer)
+            If t IsNot Nothing Then
+                t.Stop()
+            End If
+        Next
+        For Each child As Control In c.Controls
+            StopTimers(child)
+        Next
+    End Sub
+
 End Module
+
+''' <summary>
+''' Receives the connection's events on the thread of its handle, as the main window does.
+''' </summary>
+Friend Class EventSink
+    Inherits Control
+
+    Public ReadOnly Frames As New List(Of Byte())
+    Public Lost As String = Nothing
+
+    Public Sub New(ByVal con As frmConnect)
+        CreateHandle()
+        AddHandler con.dataPower, AddressOf onData
+        AddHandler con.connectionLost, AddressOf onLost
+    End Sub
+
+    Private Sub onData(ByVal sender As Object, ByVal bufferRX() As Byte)
+        Frames.Add(bufferRX)
+    End Sub
+
+    Private Sub onLost(ByVal sender As Object, ByVal status As Object)
+        Lost = status.ToString()
+    End Sub
+
+End Class
 
 ''' <summary>
 ''' The stand-in unit (stubs/SwmUnit) on a pseudo-terminal made by socat, for one test.
@@ -97,23 +139,23 @@ Friend Class StandInUnit
     Private ReadOnly logFile As String
     Private socat As Process
 
-    Public Sub New(ByVal lineName As String, ByVal ParamArray args() As String)
+    Public Sub New(ByVal lineName As String)
         Folder = Path.Combine(Path.GetTempPath(), "swm-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Folder)
         Line = Path.Combine(Folder, lineName)
         logFile = Path.Combine(Folder, "unit.log")
-        Start(args)
     End Sub
 
-    Public Sub Start(ByVal ParamArray args() As String)
+    Public Function Start(ByVal ParamArray args() As String) As StandInUnit
         Dim exe As String = Path.Combine(RepoRoot(), "stubs", "SwmUnit", "bin", "Debug", "net48", "SwmUnit.exe")
-        Dim unitArgs As String = "--log " & logFile & " " & String.Join(" ", args)
+        Dim unitArgs As String = String.Join(" ", {"--log", logFile}.Concat(args))
         socat = Process.Start(New ProcessStartInfo("socat", "PTY,link=" & Line & ",raw,echo=0 EXEC:'mono " & exe & " " & unitArgs & "'") With {.UseShellExecute = False})
         Dim sw As Stopwatch = Stopwatch.StartNew()
         Do Until File.Exists(Line) AndAlso (Not args.Contains("--hid") OrElse File.Exists(Line & ".hid")) OrElse sw.Elapsed.TotalSeconds > 20
             Thread.Sleep(50)
         Loop
-    End Sub
+        Return Me
+    End Function
 
     ''' <summary>
     ''' The commands the unit has received, one a line without the CR.

@@ -1,0 +1,130 @@
+Imports System.Windows.Forms
+
+''' <summary>
+''' The connect window and the drivers it picks, against the stand-in unit.
+''' </summary>
+Public Class ConnectionTests
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("SWM_HID_LINES", Nothing)
+        Environment.SetEnvironmentVariable("SWM_D2XX_LINES", Nothing)
+        Ui.Run(AddressOf Ui.ResetForms)
+    End Sub
+
+    ' Connects through a new connect window, streams until a frame arrives and closes the
+    ' connection; gives the last frame.
+    Private Shared Function ConnectAndStream(ByVal foundOn As String) As Byte()
+        Dim frame() As Byte = Nothing
+        Ui.Run(Sub()
+                   Dim con As New frmConnect
+                   Dim sink As New EventSink(con)
+                   con.ShowDialog()
+                   Assert.Equal(2, con.status)
+                   Assert.Equal("SWM unit found on port " & foundOn & ".", con.lblMessage.Text)
+                   con.startContinuosRxData()
+                   Assert.True(Ui.WaitFor(Function() sink.Frames.Count >= 2, 10))
+                   frame = sink.Frames.Last()
+                   con.stopConnection()
+                   con.Dispose()
+               End Sub)
+        Return frame
+    End Function
+
+    <Fact>
+    Public Sub VcpDriverConnectsStreamsAndLeavesTheUnit()
+        Using unit As StandInUnit = New StandInUnit("COM1").Start("--fwdB", "250", "--revB", "1")
+            AppTests.UseUnit("SWM2", "VCP", unit.Line)
+            Dim b As chData = dataRead.readMeter(ConnectAndStream(unit.Line), 1)
+            Assert.Equal(250.0F, b.wFwd)
+            Assert.Equal(10.0F, b.fattScalaWatt)
+            Dim got() As String = unit.Received()
+            Assert.Equal({":99", ":95", ":11"}, got.Take(3).ToArray())
+            Assert.Contains(":96", got)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub D2xxDriverListsTheUnitBySerialNumberAndConnects()
+        Using unit As StandInUnit = New StandInUnit("D2XX0").Start("--fwdA", "500", "--revA", "20")
+            Environment.SetEnvironmentVariable("SWM_D2XX_LINES", "SWM00001=" & unit.Line)
+            AppTests.UseUnit("SWM2", "D2XX", "COM1")
+            ' Automatic search: the port list comes from the driver, not from the machine's ports.
+            Call New Registry().WriteRegistry("UsbPort", "AutoSelect", True)
+            Dim a As chData = dataRead.readMeter(ConnectAndStream("SWM00001"), 0)
+            Assert.Equal(500.0F, a.wFwdMax)
+            Assert.Contains(":96", unit.Received())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HidUnitAnswersThroughReportsAndPolls()
+        Using unit As New StandInUnit("HID0")
+            unit.Start("--hid", unit.Line & ".hid", "--fwdA", "40", "--revA", "10")
+            Environment.SetEnvironmentVariable("SWM_HID_LINES", unit.Line)
+            AppTests.UseUnit("SWM3", "HID", "COM1")
+            Ui.Run(Sub()
+                       Dim con As New frmConnect
+                       Dim sink As New EventSink(con)
+                       con.ShowDialog()
+                       Assert.Equal("SWM unit found on port HID.", con.lblMessage.Text)
+                       Assert.Equal("SWM3 USB", descrFW)
+                       con.startContinuosRxData()
+                       Assert.True(Ui.WaitFor(Function() sink.Frames.Count >= 3, 10))
+                       Dim a As chData = dataRead.readMeter(sink.Frames.Last(), 0)
+                       Assert.Equal(40.0F, a.wFwd)
+                       Assert.Equal("3.0", Format(a.swrValue, "0.0"))
+                       ' The last poll ends before the connection closes.
+                       con.stopContinuosRxData()
+                       Ui.WaitFor(Function() False, 0.5)
+                       con.stopConnection()
+                       con.Dispose()
+                   End Sub)
+            Dim got() As String = unit.Received()
+            Assert.Equal({":99", ":95", ":11", ":12"}, got.Take(4).ToArray())
+            Assert.Contains(":96", got)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MissingUnitIsNotFoundContinueStaysOffLineAndRetryFindsIt()
+        Using unit As New StandInUnit("COM1")
+            AppTests.UseUnit("SWM2", "CDC", unit.Line)
+            Ui.Run(Sub()
+                       Dim con As New frmConnect
+                       Dim retry As Button = con.Controls.Find("btnRetry", True)(0)
+                       ' Not found offers Continue, Retry and Exit.
+                       Ui.ClickWhen(Function() con.btnContinue.Visible AndAlso retry.Visible, con.btnContinue)
+                       con.ShowDialog()
+                       Assert.Equal("SWM unit not found.", con.lblMessage.Text)
+                       Assert.Equal(0, con.status)
+                       unit.Start()
+                       Ui.ClickWhen(Function() con.Visible, retry)
+                       con.ShowDialog()
+                       Assert.Equal(2, con.status)
+                       con.stopConnection()
+                       con.Dispose()
+                   End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SilentUnitIsFoundLostByTheAliveCheck()
+        Using unit As StandInUnit = New StandInUnit("COM1").Start("--silent-after", "3")
+            AppTests.UseUnit("SWM2", "CDC", unit.Line)
+            Call New Registry().WriteRegistry("UsbPort", "RetryTime", 1000)
+            Ui.Run(Sub()
+                       Dim con As New frmConnect
+                       Dim sink As New EventSink(con)
+                       con.ShowDialog()
+                       Assert.Equal(2, con.status)
+                       Assert.True(Ui.WaitFor(Function() sink.Lost IsNot Nothing, 15))
+                       Assert.Equal("2", sink.Lost)
+                       Assert.Equal(0, con.status)
+                       con.Dispose()
+                   End Sub)
+            Assert.Contains(":98", unit.Received())
+        End Using
+    End Sub
+
+End Class
