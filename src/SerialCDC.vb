@@ -506,12 +506,13 @@ Public Class SerialCDC
                 comBuffer = New Byte(4) {}
                 Array.Clear(comBuffer, 0, comBuffer.Length)
 
-                ' This spins without sleeping until 5 bytes arrive. The timer running in the
-                ' meantime sends sync commands and can end the connection if nothing comes.
+                ' This spins without sleeping until 5 bytes arrive and no readLine waits for
+                ' them. The timer running in the meantime sends sync commands and can end the
+                ' connection if nothing comes.
                 tmrBP.Start()
                 Do While True
                     bytesNr = comPort.BytesToRead
-                    If bytesNr > 4 Then
+                    If bytesNr > 4 AndAlso _btAutoEvent2.WaitOne(0) Then
                         Exit Do
                     End If
                 Loop

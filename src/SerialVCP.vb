@@ -575,14 +575,14 @@ Public Class SerialVCP
                 Array.Clear(bufferRX, 0, bufferRX.Length)
 
                 ' The watchdog runs while waiting for a header, so a silent device triggers sync
-                ' and retry.
+                ' and retry. A reply that readLine waits for is left to it.
                 tmrBP.Start()
 
                 Do
                     stateMachine = comPort.BytesToRead
                     Application.DoEvents()
 
-                Loop Until stateMachine >= 5
+                Loop Until stateMachine >= 5 AndAlso _btAutoEvent2.WaitOne(0)
 
                 tmrBP.Stop()
 

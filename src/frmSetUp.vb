@@ -336,7 +336,9 @@ Public Class frmSetUp
     ' chiude senza salvare  
     Private Sub btnExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExit.Click
         ' Closes without saving. meterConfig and channelConfig are only changed by
-        ' updateParameters, so nothing edited here is kept.
+        ' updateParameters, so nothing edited here is kept. Closing first lets Mono enable the
+        ' other windows again, as disposing alone does not.
+        Me.Close()
         Me.Dispose()
     End Sub
 
