@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports System.Windows.Forms
 Imports Forms = SWR_Meter_USB.My.MyProject
 
@@ -6,7 +7,13 @@ Imports Forms = SWR_Meter_USB.My.MyProject
 ''' </summary>
 Public Class AppTests
 
-    Friend Shared Sub UseUnit(ByVal bridge As String, ByVal driver As String, ByVal port As String)
+    ' The program opens COM1 as the file COM1 in its working folder, so the unit's line there is
+    ' the forced port.
+    Friend Shared Sub UseUnit(ByVal bridge As String, ByVal driver As String, ByVal line As String)
+        Dim port As String = Path.GetFileName(line)
+        If Path.IsPathRooted(line) Then
+            Environment.CurrentDirectory = Path.GetDirectoryName(line)
+        End If
         Dim reg As New Registry
         reg.WriteRegistry("Main", "Bridge", bridge)
         reg.WriteRegistry("UsbPort", "UsbDrive", driver)
@@ -15,32 +22,39 @@ Public Class AppTests
         reg.WriteRegistry("UsbPort", "RetryTime", 2000)
     End Sub
 
+    ' Starts the main window on the unit (SWM2, CDC), runs the action and exits.
+    Private Shared Sub WithMainWindow(ByVal unit As StandInUnit, ByVal action As Action(Of frmMain))
+        UseUnit("SWM2", "CDC", unit.Line)
+        Try
+            Ui.Run(Sub()
+                       Dim main As frmMain = Forms.Forms.frmMain
+                       main.Show()
+                       Assert.Equal("On Line", main.tssOnLine.Text)
+                       action(main)
+                       main.Close()
+                   End Sub)
+        Finally
+            Ui.Run(AddressOf Ui.ResetForms)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub StartShowsReadingsOnAirAndDataLogThenExitLeavesTheUnit()
         Using unit As StandInUnit = New StandInUnit("COM1").Start("--fwdA", "100", "--revA", "11")
-            UseUnit("SWM2", "CDC", unit.Line)
             Dim reg As New Registry
             reg.WriteRegistry("Main", "OnAirVisible", True)
             reg.WriteRegistry("Main", "DataLogPath", unit.Folder)
             reg.WriteRegistry("Main", "DataTime", 200)
             Dim csv As String = Path.Combine(unit.Folder, "SwrMeter.csv")
-            Try
-                Ui.Run(Sub()
-                           Dim main As frmMain = Forms.Forms.frmMain
-                           main.Show()
-                           Assert.Equal("On Line", main.tssOnLine.Text)
-                           Assert.True(Ui.WaitFor(Function() Forms.Forms.frmChA.panelChA.meterData.wFwdMax = 100, 10))
-                           Assert.Equal(11.0F, Forms.Forms.frmChA.panelChA.meterData.wRevMax)
-                           Assert.Equal(0.0F, Forms.Forms.frmChB.panelChB.meterData.wFwdMax)
-                           Assert.Equal(Drawing.Color.Red, Forms.Forms.frmOnAir.BackColor)
-                           main.btnDataLog.PerformClick()
-                           Assert.True(Ui.WaitFor(Function() File.Exists(csv) AndAlso File.ReadAllLines(csv).Length >= 3, 10))
-                           main.btnDataLog.PerformClick()
-                           main.Close()
-                       End Sub)
-            Finally
-                Ui.Run(AddressOf Ui.ResetForms)
-            End Try
+            WithMainWindow(unit, Sub(main)
+                                     Assert.True(Ui.WaitFor(Function() Forms.Forms.frmChA.panelChA.meterData.wFwdMax = 100, 10))
+                                     Assert.Equal(11.0F, Forms.Forms.frmChA.panelChA.meterData.wRevMax)
+                                     Assert.Equal(0.0F, Forms.Forms.frmChB.panelChB.meterData.wFwdMax)
+                                     Assert.Equal(Drawing.Color.Red, Forms.Forms.frmOnAir.BackColor)
+                                     main.btnDataLog.PerformClick()
+                                     Assert.True(Ui.WaitFor(Function() File.Exists(csv) AndAlso File.ReadAllLines(csv).Length >= 3, 10))
+                                     main.btnDataLog.PerformClick()
+                                 End Sub)
             Dim got() As String = unit.Received()
             Assert.Equal({":99", ":95", ":16", ":17", ":11"}, got.Take(5).ToArray())
             Assert.Contains(":96", got)
@@ -48,6 +62,80 @@ Public Class AppTests
             Assert.Equal("DateTime;PwrDirA;PwrRefA;PwrDirMaxA;PwrRefMaxA;PwrDirB;PwrRefB;PwrDirMaxB;PwrRefMaxB", rows(0))
             Assert.Equal({"100", "11", "100", "11", "0", "0", "0", "0"}, rows(1).Split(";"c).Skip(1).ToArray())
             Assert.Equal("True", reg.ReadRegistry("ChA", "Visible", False).ToString())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SwrAlarmRunsTheProgramOnceAfterTheDelay()
+        Using unit As StandInUnit = New StandInUnit("COM1").Start("--fwdB", "50", "--revB", "30")
+            Dim script As String = Path.Combine(unit.Folder, "alarm.sh")
+            Dim mark As String = Path.Combine(unit.Folder, "alarm.out")
+            File.WriteAllText(script, "#!/bin/sh" & vbLf & "echo alarm >> " & mark & vbLf)
+            Process.Start("chmod", "+x " & script).WaitForExit()
+            Dim reg As New Registry
+            reg.WriteRegistry("Main", "SwrAlarmMode", 3)
+            reg.WriteRegistry("Main", "SwrAlarmDelay", 1)
+            reg.WriteRegistry("Main", "SwrUserPgm", script)
+            WithMainWindow(unit, Sub(main)
+                                     Assert.True(Ui.WaitFor(Function() Forms.Forms.frmChB.panelChB.meterData.swrAlarm = 1, 10))
+                                     Assert.True(Ui.WaitFor(Function() main.btnSwrAlarm.Text = "Enable SWR Alarm", 5))
+                                     Ui.WaitFor(Function() False, 2)
+                                 End Sub)
+            Assert.Equal({"alarm"}, File.ReadAllLines(mark))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CommandWindowAndAboutShowTheUnitAndSendCommands()
+        Using unit As StandInUnit = New StandInUnit("COM1").Start("--fw", "01.07")
+            WithMainWindow(unit, Sub(main)
+                                     main.btnCommand.PerformClick()
+                                     Dim cmd As frmCommand = Forms.Forms.frmCommand
+                                     Assert.Equal("100W", cmd.rbScaleA1.Text)
+                                     Assert.Equal("1KW", cmd.rbScaleB2.Text)
+                                     Assert.True(cmd.rbScaleAauto.Checked)
+                                     Assert.False(cmd.grbLCD.Visible)
+                                     cmd.btnSwrA.PerformClick()
+                                     cmd.rbScaleB2.PerformClick()
+                                     cmd.Close()
+                                     Ui.ClickWhen(Function() Forms.Forms.frmAbout.Visible, Forms.Forms.frmAbout.btnOK)
+                                     main.tsmAbout.PerformClick()
+                                     Assert.Contains("S/W v02.06", Forms.Forms.frmAbout.lblAbout.Text)
+                                     Assert.Contains("SWM2 RS232 F/W v01.07", Forms.Forms.frmAbout.lblAbout.Text)
+                                 End Sub)
+            Dim got As String = String.Join(" ", unit.Received())
+            ' A command whose answer is lost is sent again, as sendAck retries.
+            Assert.Matches(":01( :01)* :11 :35( :35)* :11", got)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SetupShowsTheUnitAndSaveSendsWhatChanged()
+        Using unit As StandInUnit = New StandInUnit("COM1").Start()
+            WithMainWindow(unit, Sub(main)
+                                     Dim setup As frmSetUp = Forms.Forms.frmSetUp
+                                     setup.Show()
+                                     Assert.Equal(32D, setup.nudDelay1.Value)
+                                     Assert.Equal(300D, setup.PanelSetUpChannel0.nudMaxSwr.Value)
+                                     Assert.Equal("1KW", setup.PanelSetUpChannel1.cbScaleMult2.Text)
+                                     Assert.Equal("S/W v02.06  -  SWM2 RS232 F/W v01.05", setup.lblSWversion.Text)
+                                     setup.btnPresetFast.PerformClick()
+                                     setup.PanelSetUpChannel0.nudMaxSwr.Value = 250
+                                     setup.PanelSetUpChannel1.cbScaleMult1.Text = "250W"
+                                     ' Save without the restart that follows it.
+                                     GetType(frmSetUp).GetMethod("updateParameters", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(setup, Nothing)
+                                     setup.Close()
+                                     dataRead.readBridgeConfig(Forms.Forms.frmConnect.sendAndReceive(":16" & vbCr))
+                                     Assert.Equal(16, dataRead.meterConfig.wDelay1)
+                                     Assert.Equal(250, dataRead.channelConfig(0).maxSWR)
+                                 End Sub)
+            Dim got() As String = unit.Received()
+            Assert.Contains(":2300016", got)
+            Assert.Contains(":2400256", got)
+            Assert.Contains(":2100250", got)
+            Assert.Contains(":371474", got)
+            Assert.DoesNotContain(":2000025", got)
+            Assert.Equal("SWM2", New Registry().ReadRegistry("Main", "Bridge", "NONE"))
         End Using
     End Sub
 

@@ -35,7 +35,7 @@ Public Class ConnectionTests
     Public Sub VcpDriverConnectsStreamsAndLeavesTheUnit()
         Using unit As StandInUnit = New StandInUnit("COM1").Start("--fwdB", "250", "--revB", "1")
             AppTests.UseUnit("SWM2", "VCP", unit.Line)
-            Dim b As chData = dataRead.readMeter(ConnectAndStream(unit.Line), 1)
+            Dim b As chData = dataRead.readMeter(ConnectAndStream("COM1"), 1)
             Assert.Equal(250.0F, b.wFwd)
             Assert.Equal(10.0F, b.fattScalaWatt)
             Dim got() As String = unit.Received()
