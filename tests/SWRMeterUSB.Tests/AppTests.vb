@@ -104,8 +104,9 @@ Public Class AppTests
                                      Assert.Contains("SWM2 RS232 F/W v01.07", Forms.Forms.frmAbout.lblAbout.Text)
                                  End Sub)
             Dim got As String = String.Join(" ", unit.Received())
-            ' A command whose answer is lost is sent again, as sendAck retries.
-            Assert.Matches(":01( :01)* :11 :35( :35)* :11", got)
+            ' A command whose answer is lost is sent again, as sendAck retries, and a sync (:11) may
+            ' come between.
+            Assert.Matches(":01( :01)*( :11)+ :35( :35)*( :11)+", got)
         End Using
     End Sub
 
