@@ -37,6 +37,11 @@ Public MustInherit Class frmChannel
     Protected MustOverride Sub panelMinimize(ByVal sender As Object, ByVal parameter As Integer)
 
     Protected Sub save()
+        ' A window never shown, as when the program restarts before reading the unit, keeps what
+        ' is stored.
+        If Not Me.IsHandleCreated Then
+            Exit Sub
+        End If
         If Me.WindowState <> FormWindowState.Minimized Then
             registry.WriteRegistry(section, "PosX", Me.Location.X)
             registry.WriteRegistry(section, "PosY", Me.Location.Y)
