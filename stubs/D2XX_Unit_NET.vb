@@ -47,6 +47,19 @@ Public Module D2XX_Unit_NET
         target = value
     End Sub
 
+    ' Runs work on the line behind Handle: FT_INVALID_HANDLE without one, FT_IO_ERROR when the
+    ' port refuses it.
+    Private Function OnLine(ByVal Handle As Integer, ByVal work As Action(Of SerialPort)) As Integer
+        Dim port As SerialPort = Line(Handle)
+        If port Is Nothing Then Return FT_INVALID_HANDLE
+        Try
+            work(port)
+        Catch ex As Exception
+            Return FT_IO_ERROR
+        End Try
+        Return FT_OK
+    End Function
+
     Public Function FT_GetLibraryVersion(ByRef lpdwVersion As Integer) As Integer
         lpdwVersion = 0
         Return FT_OK
@@ -102,60 +115,38 @@ Public Module D2XX_Unit_NET
     End Function
 
     Public Function FT_SetBaudRate(ByVal Handle As Integer, ByVal BaudRate As Integer) As Integer
-        Dim port As SerialPort = Line(Handle)
-        If port Is Nothing Then Return FT_INVALID_HANDLE
-        Try
-            port.BaudRate = BaudRate
-        Catch ex As Exception
-            Return FT_IO_ERROR
-        End Try
-        Return FT_OK
+        Return OnLine(Handle, Sub(port) port.BaudRate = BaudRate)
     End Function
 
     ''' <summary>WordLength 7 or 8; StopBits 0 = one, 2 = two; Parity 0-4 = none, odd, even, mark, space.</summary>
     Public Function FT_SetDataCharacteristics(ByVal Handle As Integer, ByVal WordLength As Byte, ByVal StopBits As Byte, ByVal Parity As Byte) As Integer
-        Dim port As SerialPort = Line(Handle)
-        If port Is Nothing Then Return FT_INVALID_HANDLE
-        Try
-            port.DataBits = WordLength
-            port.StopBits = If(StopBits = 2, IO.Ports.StopBits.Two, IO.Ports.StopBits.One)
-            port.Parity = CType(Parity, IO.Ports.Parity)
-        Catch ex As Exception
-            Return FT_IO_ERROR
-        End Try
-        Return FT_OK
+        Return OnLine(Handle, Sub(port)
+                                  port.DataBits = WordLength
+                                  port.StopBits = If(StopBits = 2, IO.Ports.StopBits.Two, IO.Ports.StopBits.One)
+                                  port.Parity = CType(Parity, IO.Ports.Parity)
+                              End Sub)
     End Function
 
     ''' <summary>FlowControl 0 = none, &amp;H100 = RTS/CTS, &amp;H400 = XON/XOFF.</summary>
     Public Function FT_SetFlowControl(ByVal Handle As Integer, ByVal FlowControl As Integer, ByVal Xon As Byte, ByVal Xoff As Byte) As Integer
-        Dim port As SerialPort = Line(Handle)
-        If port Is Nothing Then Return FT_INVALID_HANDLE
-        Try
-            Select Case FlowControl
-                Case &H100
-                    port.Handshake = Handshake.RequestToSend
-                Case &H400
-                    port.Handshake = Handshake.XOnXOff
-                Case Else
-                    port.Handshake = Handshake.None
-            End Select
-        Catch ex As Exception
-            Return FT_IO_ERROR
-        End Try
-        Return FT_OK
+        Return OnLine(Handle, Sub(port)
+                                  Select Case FlowControl
+                                      Case &H100
+                                          port.Handshake = Handshake.RequestToSend
+                                      Case &H400
+                                          port.Handshake = Handshake.XOnXOff
+                                      Case Else
+                                          port.Handshake = Handshake.None
+                                  End Select
+                              End Sub)
     End Function
 
     ''' <summary>Mask 1 purges RX, 2 purges TX, 3 both.</summary>
     Public Function FT_Purge(ByVal Handle As Integer, ByVal Mask As Integer) As Integer
-        Dim port As SerialPort = Line(Handle)
-        If port Is Nothing Then Return FT_INVALID_HANDLE
-        Try
-            If (Mask And FT_PURGE_RX) <> 0 Then port.DiscardInBuffer()
-            If (Mask And FT_PURGE_TX) <> 0 Then port.DiscardOutBuffer()
-        Catch ex As Exception
-            Return FT_IO_ERROR
-        End Try
-        Return FT_OK
+        Return OnLine(Handle, Sub(port)
+                                  If (Mask And FT_PURGE_RX) <> 0 Then port.DiscardInBuffer()
+                                  If (Mask And FT_PURGE_TX) <> 0 Then port.DiscardOutBuffer()
+                              End Sub)
     End Function
 
     ''' <summary>
