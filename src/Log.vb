@@ -21,8 +21,8 @@ Public Module Log
 
     Public flagDebug As Boolean = False
     Public debugLogFileName As String = DEBUG_LOG_FILENAME
-    ' Serialises writes to the debug log and to the data log.
-    Public lockFile As New Object()
+    ' Serialises writes to the debug log and to the data log; the lock the Debug Log window holds.
+    Public ReadOnly lockFile As Object = frmLog.lockFile
 
     Public Sub logMsg(ByVal msgType As Integer, ByVal text As String)
         If Not flagDebug Then
