@@ -580,7 +580,6 @@ Public Class SerialVCP
 
                 Do
                     stateMachine = comPort.BytesToRead
-                    Application.DoEvents()
 
                 Loop Until stateMachine >= 5 AndAlso _btAutoEvent2.WaitOne(0)
 

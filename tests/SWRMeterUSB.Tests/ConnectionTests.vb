@@ -9,6 +9,7 @@ Public Class ConnectionTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Environment.SetEnvironmentVariable("SWM_HID_LINES", Nothing)
         Environment.SetEnvironmentVariable("SWM_D2XX_LINES", Nothing)
+        Log.flagDebug = False
         Ui.Run(AddressOf Ui.ResetForms)
     End Sub
 
@@ -35,6 +36,11 @@ Public Class ConnectionTests
     Public Sub VcpDriverConnectsStreamsAndLeavesTheUnit()
         Using unit As StandInUnit = New StandInUnit("COM1").Start("--fwdB", "250", "--revB", "1")
             AppTests.UseUnit("SWM2", "VCP", unit.Line)
+            ' Debug on, as the program starts it: the Debug Log window scrolls with each line
+            ' while the background reader runs.
+            Log.flagDebug = True
+            Log.debugLogFileName = Path.Combine(unit.Folder, "debug.log")
+            Ui.Run(Sub() Global.SWR_Meter_USB.My.MyProject.Forms.frmLog.Show())
             Dim b As chData = dataRead.readMeter(ConnectAndStream("COM1"), 1)
             Assert.Equal(250.0F, b.wFwd)
             Assert.Equal(10.0F, b.fattScalaWatt)

@@ -29,13 +29,17 @@ Friend Module Ui
             ready.WaitOne()
         End If
         Dim err As Exception = Nothing
-        host.Invoke(New MethodInvoker(Sub()
-                                          Try
-                                              action()
-                                          Catch ex As Exception
-                                              err = ex
-                                          End Try
-                                      End Sub))
+        ' A hung UI thread fails the test instead of holding the whole run.
+        Dim done As IAsyncResult = host.BeginInvoke(New MethodInvoker(Sub()
+                                                                         Try
+                                                                             action()
+                                                                         Catch ex As Exception
+                                                                             err = ex
+                                                                         End Try
+                                                                     End Sub))
+        If Not done.AsyncWaitHandle.WaitOne(TimeSpan.FromMinutes(2)) Then
+            Throw New TimeoutException("The UI thread did not finish within 2 minutes.")
+        End If
         If err IsNot Nothing Then
             ExceptionDispatchInfo.Capture(err).Throw()
         End If
