@@ -9,7 +9,7 @@ Public Class frmConnect
     Dim portList As New ArrayList
     Dim portName As String = "COM1"
     Dim flagOnLineTimer As Boolean = True
-    Private comm As SerialBaseClass
+    Friend comm As SerialBaseClass
     Dim registry As New Registry
 
     ''' <summary>

@@ -63,6 +63,9 @@ Public Class frmMain
             'Beep
             Beep()
             Thread.Sleep(1000)
+            ' Closed with the program: a line that another thread logs later would otherwise wait
+            ' for a message loop that has ended (Mono keeps the window when the loop ends).
+            frmLog.Dispose()
         End If
     End Sub
 
@@ -648,9 +651,12 @@ Public Class frmMain
         If frmConnect.status = 2 Then
             Log.logMsg(0, "SWR: Switch OFF SWM unit.")
             ' Once the unit is switched off, status is set to 0 so FormClosing does not try
-            ' stopConnection on it.
+            ' stopConnection on it; receiving stops and the port closes here instead, without a
+            ' command.
             frmConnect.sendCMD(":90" & vbCr)
             frmConnect.status = 0
+            frmConnect.comm.pauseRX()
+            frmConnect.comm.ClosePort()
         End If
         Me.Close()
     End Sub

@@ -66,6 +66,36 @@ Public Class AppTests
     End Sub
 
     <Fact>
+    Public Sub ExitAndSwitchOffWithDebugOnAsksTheUnitNothingMoreAndClosesTheDebugLog()
+        Using unit As New StandInUnit("HID0")
+            unit.Start("--hid", unit.Line & ".hid", "--fwdA", "40", "--revA", "10")
+            Environment.SetEnvironmentVariable("SWM_HID_LINES", unit.Line)
+            UseUnit("SWM3", "HID", "COM1")
+            Dim reg As New Registry
+            reg.WriteRegistry("Main", "Debug", True)
+            reg.WriteRegistry("Main", "DebugLogPath", unit.Folder)
+            Try
+                Ui.Run(Sub()
+                           Forms.Forms.frmMain.Show()
+                           Assert.True(Ui.WaitFor(Function() Forms.Forms.frmChA.panelChA.meterData.wFwdMax = 40, 10))
+                           Forms.Forms.frmMain.tsmSleep.PerformClick()
+                           ' Left open, the window would make a late line from another thread wait
+                           ' for a message loop that has ended.
+                           Assert.Empty(Application.OpenForms.OfType(Of frmLog)())
+                           Ui.WaitFor(Function() False, 0.5)
+                       End Sub)
+            Finally
+                reg.WriteRegistry("Main", "Debug", False)
+                Log.flagDebug = False
+                Environment.SetEnvironmentVariable("SWM_HID_LINES", Nothing)
+                Ui.Run(AddressOf Ui.ResetForms)
+            End Try
+            ' Switched off, the unit is polled no more.
+            Assert.Equal(":90", unit.Received().Last())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SwrAlarmRunsTheProgramOnceAfterTheDelay()
         Using unit As StandInUnit = New StandInUnit("COM1").Start("--fwdB", "50", "--revB", "30")
             Dim script As String = Path.Combine(unit.Folder, "alarm.sh")
