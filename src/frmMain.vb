@@ -439,11 +439,19 @@ Public Class frmMain
         ' Example: wFwd and wFwdMax are 0 on both channels, so the sum is 0 and the row is skipped
         ' when DataPwrZero is set. Any non-zero peak keeps the row.
         If DataPwrZero And (powerChannel = 0) Then
+            tmrDataLog.Enabled = True ' attiva nuova lettura file CSV
             Exit Sub
         End If
 
         ' open/append file data log
-        streamWrite = New StreamWriter(dataLogFileName, True)
+        Try
+            streamWrite = New StreamWriter(dataLogFileName, True)
+        Catch ex As Exception
+            ' The file may be held by another program for a while: the next tick tries again.
+            Log.logMsg(4, "SWR: ERROR(2) writing DataLog file [" & ex.Message & "].")
+            tmrDataLog.Enabled = True ' attiva nuova lettura file CSV
+            Exit Sub
+        End Try
         ' Lock file with SyncLock
         SyncLock (Log.lockFile)
             Try
@@ -458,11 +466,10 @@ Public Class frmMain
                 ' date;FwdA;RevA;FwdMaxA;RevMaxA;FwdB;RevB;FwdMaxB;RevMaxB.
                 streamWrite.Write(Chr(13) + Chr(10))
                 streamWrite.Close()
-                ' This is the only place that re-arms the log timer. An exception inside the Try
-                ' leaves logging stopped while the button still shows "Log OFF".
                 tmrDataLog.Enabled = True ' attiva nuova lettura file CSV
             Catch ex As Exception
                 Log.logMsg(4, "SWR: ERROR(2) writing DataLog file [" & ex.Message & "].")
+                tmrDataLog.Enabled = True ' attiva nuova lettura file CSV
             End Try
         End SyncLock
         streamWrite.Close()
@@ -723,7 +730,7 @@ Public Class frmMain
     '
     Private Sub tmrDataLog_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrDataLog.Tick
         ' The timer is switched off for the duration of the write so ticks cannot overlap.
-        ' writeDataLog switches it back on only after a row has been written.
+        ' writeDataLog switches it back on when it is done, also after a skipped row or an error.
         tmrDataLog.Enabled = False
         writeDataLog()
     End Sub

@@ -66,6 +66,38 @@ Public Class AppTests
     End Sub
 
     <Fact>
+    Public Sub DataLogGoesOnAfterRowsWithoutPowerAndAfterTheFileWasHeld()
+        Using unit As New StandInUnit("COM1")
+            Dim power As String = Path.Combine(unit.Folder, "power.txt")
+            File.WriteAllText(power, "A 0 0")
+            unit.Start("--input", power)
+            Dim reg As New Registry
+            reg.WriteRegistry("Main", "DataLogPath", unit.Folder)
+            reg.WriteRegistry("Main", "DataTime", 200)
+            reg.WriteRegistry("Main", "DataPwrZero", True)
+            Dim csv As String = Path.Combine(unit.Folder, "SwrMeter.csv")
+            Dim rows As Func(Of Integer) = Function() File.ReadAllLines(csv).Length
+            Try
+                WithMainWindow(unit, Sub(main)
+                                         main.btnDataLog.PerformClick()
+                                         Ui.WaitFor(Function() False, 1)
+                                         File.WriteAllText(power, "A 100 11")
+                                         Assert.True(Ui.WaitFor(Function() rows() >= 2, 10))
+                                         ' Held by another program for a while: rows follow once it lets go.
+                                         Using other As New FileStream(csv, FileMode.Open, FileAccess.Read, FileShare.None)
+                                             Ui.WaitFor(Function() False, 1)
+                                         End Using
+                                         Dim n As Integer = rows()
+                                         Assert.True(Ui.WaitFor(Function() rows() > n, 10))
+                                         main.btnDataLog.PerformClick()
+                                     End Sub)
+            Finally
+                reg.WriteRegistry("Main", "DataPwrZero", False)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ExitAndSwitchOffWithDebugOnAsksTheUnitNothingMoreAndClosesTheDebugLog()
         Using unit As New StandInUnit("HID0")
             unit.Start("--hid", unit.Line & ".hid", "--fwdA", "40", "--revA", "10")
