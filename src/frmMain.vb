@@ -302,7 +302,9 @@ Public Class frmMain
         ' Show ChA form depending on saved coordinates
         frmChA.Show()
         frmChA.Visible = False
-        ' btnChA_Click toggles, so this shows the form only while the button is not already Flat.
+        ' btnChA_Click toggles on the button's style, so the button is reset with the form and the
+        ' toggle below shows it, also on a later connect.
+        btnChA.FlatStyle = FlatStyle.System
         If registry.ReadRegistry("ChA", "Visible", True) Then
             Me.btnChA_Click(Me, Nothing)
         End If
@@ -311,6 +313,7 @@ Public Class frmMain
         ' Show ChB form depending on saved coordinates
         frmChB.Show()
         frmChB.Visible = False
+        btnChB.FlatStyle = FlatStyle.System
         If registry.ReadRegistry("ChB", "Visible", True) Then
             Me.btnChB_Click(Me, Nothing)
         End If

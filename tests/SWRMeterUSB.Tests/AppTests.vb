@@ -128,6 +128,30 @@ Public Class AppTests
     End Sub
 
     <Fact>
+    Public Sub ConnectButtonShowsTheChannelWindowsAgain()
+        Using unit As StandInUnit = New StandInUnit("COM1").Start()
+            UseUnit("SWM2", "CDC", unit.Line)
+            Dim reg As New Registry
+            reg.WriteRegistry("UsbPort", "AutoConnect", False)
+            Try
+                Ui.Run(Sub()
+                           Dim main As frmMain = Forms.Forms.frmMain
+                           main.Show()
+                           Assert.True(Forms.Forms.frmChA.Visible)
+                           main.btnConnect.PerformClick()
+                           Assert.Equal("On Line", main.tssOnLine.Text)
+                           Assert.True(Forms.Forms.frmChA.Visible)
+                           Assert.True(Forms.Forms.frmChB.Visible)
+                           main.Close()
+                       End Sub)
+            Finally
+                reg.WriteRegistry("UsbPort", "AutoConnect", True)
+                Ui.Run(AddressOf Ui.ResetForms)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SwrAlarmRunsTheProgramOnceAfterTheDelay()
         Using unit As StandInUnit = New StandInUnit("COM1").Start("--fwdB", "50", "--revB", "30")
             Dim script As String = Path.Combine(unit.Folder, "alarm.sh")
