@@ -144,6 +144,10 @@ Public Class frmMain
             Else
                 btnSwrAlarm.Visible = False
             End If
+            ' disable sleep mode for SWM1/SWM2
+            If (bridge <> "SWM3") Then
+                tsmSleep.Visible = False
+            End If
         Else
             stopSwrAlarm()
             setOnLineButton(False)
