@@ -83,8 +83,10 @@ Public Class frmOnAir
         Dim newSize As Single = Me.Width * 0.17
 
         Dim newFont As New System.Drawing.Font("Tahoma", newSize, FontStyle.Bold)
+        Dim oldFont As System.Drawing.Font = lblOnAir.Font
 
         lblOnAir.Font = newFont
+        oldFont.Dispose()
 
     End Sub
 
@@ -123,6 +125,8 @@ Public Class frmOnAir
     End Sub
 
     Private Sub tmrDelay_Tick(sender As Object, e As System.EventArgs) Handles tmrDelay.Tick
+        ' Stopped here, so the next OnAir(True) starts a full countdown.
+        tmrDelay.Stop()
         tmrBlink.Stop()
         BackColor = Color.LightGray
         lblOnAir.ForeColor = Color.DarkGray

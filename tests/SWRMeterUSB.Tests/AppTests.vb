@@ -152,6 +152,27 @@ Public Class AppTests
     End Sub
 
     <Fact>
+    Public Sub OnAirSignStaysTheDelayAfterANewCall()
+        Dim reg As New Registry
+        reg.WriteRegistry("Main", "OnAirDelay", 2)
+        Try
+            Ui.Run(Sub()
+                       Dim sign As frmOnAir = Forms.Forms.frmOnAir
+                       sign.Show()
+                       sign.OnAir(True)
+                       Assert.True(Ui.WaitFor(Function() sign.BackColor = Drawing.Color.LightGray, 5))
+                       Ui.WaitFor(Function() False, 1)
+                       sign.OnAir(True)
+                       Assert.False(Ui.WaitFor(Function() sign.BackColor = Drawing.Color.LightGray, 1.5))
+                       sign.Close()
+                   End Sub)
+        Finally
+            reg.WriteRegistry("Main", "OnAirDelay", 1)
+            Ui.Run(AddressOf Ui.ResetForms)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SwrAlarmRunsTheProgramOnceAfterTheDelay()
         Using unit As StandInUnit = New StandInUnit("COM1").Start("--fwdB", "50", "--revB", "30")
             Dim script As String = Path.Combine(unit.Folder, "alarm.sh")
