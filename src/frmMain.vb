@@ -768,8 +768,13 @@ Public Class frmMain
                 btnSwrAlarm.Text = "Enable SWR Alarm"
                 Log.logMsg(0, "SWR: alarm disabled.")
             Case 2  'message and reset
+                ' The timer stops and, as in mode 1, the mode is cleared while the modal MsgBox is
+                ' open, so no reading restarts it; the mode is set again before the restart.
+                stopSwrAlarm()
+                swrAlarmMode = 0
                 MsgBox("SWR ALARM has been engaged [" & swrAlarmCounter.ToString() & "]." & Chr(13) & "Alarm will be restarted.",
                        MsgBoxStyle.Exclamation, "SWR Alarm Engaed")
+                swrAlarmMode = 2
                 Log.logMsg(0, "SWR: alarm enabled.")
                 enableSwrAlarm()
             Case 3  'disable and execute pgm
