@@ -30,8 +30,8 @@ Module CommonFunctions
     ''' </summary>
     Public Declare Function GetTickCount Lib "kernel32.dll" () As Integer
     Public Declare Sub Sleep Lib "kernel32" (ByVal dwMiliseconds As Integer)
-    Public Declare Function QueryPerformanceCounter Lib "kernel32" (ByRef X As Decimal) As Boolean
-    Public Declare Function QueryPerformanceFrequency Lib "kernel32" (ByRef X As Decimal) As Boolean
+    Public Declare Function QueryPerformanceCounter Lib "kernel32" (ByRef X As Long) As Boolean
+    Public Declare Function QueryPerformanceFrequency Lib "kernel32" (ByRef X As Long) As Boolean
 
     Private Declare Function GetLocaleInfo Lib "kernel32" Alias "GetLocaleInfoA" (ByVal Locale As Integer, ByVal LCType As Integer, ByVal lpLCData As String, ByVal cchData As Integer) As Integer
     Private Const LOCALE_USER_DEFAULT As Integer = &H400
@@ -293,10 +293,11 @@ Module CommonFunctions
         Dim sTH As String
         Dim nTH As Integer
         ' The ANSI call writes into this preallocated 10-character buffer. nTH is the count it
-        ' returns, and a failed call returns 0, which gives an empty string.
+        ' returns, with the terminating null, and a failed call returns 0, which gives an empty
+        ' string.
         sTH = New String("a", 10)
         nTH = GetLocaleInfo(LOCALE_USER_DEFAULT, LOCALE_STHOUSAND, sTH, 10)
-        ThousandSeparator = Microsoft.VisualBasic.Left$(sTH, nTH)
+        ThousandSeparator = Microsoft.VisualBasic.Left$(sTH, Math.Max(nTH - 1, 0))
     End Function
 
     Public Function decimalSeparator() As String
