@@ -26,12 +26,13 @@ Public Class Registry
         reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
         If reg Is Nothing Then
             ' key does not exist, so create it (will succeed even if it exists already)
-            My.Computer.Registry.CurrentUser.CreateSubKey(key2)
+            My.Computer.Registry.CurrentUser.CreateSubKey(key2).Close()
             ' reopen it
             reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
             ' set the default value; GetValue() returns this argument if key does not exist
             reg.SetValue(Key, DefaultValue)
             ' Immediately close this key so that it can be safely reopened for read operations: 
+            reg.Close()
             My.Computer.Registry.CurrentUser.Close()
             Log.logMsg(3, "REG: created new key [" & Section & "] [" & Key & " / " & DefaultValue.ToString & "].")
             Return DefaultValue
@@ -46,7 +47,8 @@ Public Class Registry
             End If
             ' The returned type follows what is stored. A value written as a String comes back as
             ' a String even when an Integer default is passed.
-            Return reg.GetValue(Key, DefaultValue)    ' if Key is not found, return the default value
+            ReadRegistry = reg.GetValue(Key, DefaultValue)    ' if Key is not found, return the default value
+            reg.Close()
         End If
 
     End Function
@@ -64,12 +66,13 @@ Public Class Registry
         reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
         If reg Is Nothing Then
             ' key does not exist, so create it (will succeed even if it exists already)
-            My.Computer.Registry.CurrentUser.CreateSubKey(key2)
+            My.Computer.Registry.CurrentUser.CreateSubKey(key2).Close()
             ' reopen it
             reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
             ' set the default value; GetValue() returns this argument if key does not exist
             reg.SetValue(Key, Value)
             ' Immediately close this key so that it can be safely reopened for read operations: 
+            reg.Close()
             My.Computer.Registry.CurrentUser.Close()
             Log.logMsg(3, "REG: created new key [" & Section & "] [" & Key & "] value [" & Value.ToString & "].")
             Exit Sub
@@ -77,6 +80,7 @@ Public Class Registry
             ' write the new value
             reg.SetValue(Key, Value)
         End If
+        reg.Close()
         My.Computer.Registry.CurrentUser.Close()
 
     End Sub
@@ -109,6 +113,7 @@ Public Class Registry
             My.Computer.Registry.CurrentUser.DeleteSubKeyTree(keyValue)
             Log.logMsg(3, "REG: deleted all key: [" & keyValue & "].")
         End If
+        reg.Close()
         My.Computer.Registry.CurrentUser.Close()
     End Sub
 
@@ -122,13 +127,14 @@ Public Class Registry
         reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
         If reg Is Nothing Then
             ' key does not exist, so create it (will succeed even if it exists already)
-            My.Computer.Registry.CurrentUser.CreateSubKey(key2)
+            My.Computer.Registry.CurrentUser.CreateSubKey(key2).Close()
             My.Computer.Registry.CurrentUser.Close()
             reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
             ' set the default value; GetValue() returns this argument if key does not exist
             Log.logMsg(3, "REG: created new key: [" & Section & "] [" & Key & "] value [" & Value & "].")
         End If
         reg.SetValue(Key, Value)
+        reg.Close()
         My.Computer.Registry.CurrentUser.Close()
 
 
@@ -144,13 +150,14 @@ Public Class Registry
         reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
         If reg Is Nothing Then
             ' key does not exist, so create it (will succeed even if it exists already)
-            My.Computer.Registry.CurrentUser.CreateSubKey(key2)
+            My.Computer.Registry.CurrentUser.CreateSubKey(key2).Close()
             My.Computer.Registry.CurrentUser.Close()
             reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
             ' set the default value; GetValue() returns this argument if key does not exist
             Log.logMsg(3, "REG: created new key [" & Section & "] [" & Key & "] value [" & Value.ToString & "].")
         End If
         reg.SetValue(Key, Value)
+        reg.Close()
         My.Computer.Registry.CurrentUser.Close()
 
     End Sub
