@@ -121,6 +121,12 @@ Partial Class PanelSelectBridge
         'PanelSelectBridge
         '
         Me.Controls.Add(Me.GroupBox1)
+        CType(Me.pbSWM2, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.pbSWM3, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.pbNone, System.ComponentModel.ISupportInitialize).EndInit()
+        Me.GroupBox1.ResumeLayout(False)
+        Me.GroupBox1.PerformLayout()
+        Me.ResumeLayout(False)
 
     End Sub
 

@@ -49,10 +49,10 @@ Public Class frmLog
         ' start
         lblLogFile.Text = "Logging to: [" & Log.debugLogFileName & "]."
         Dim osVer As String = My.Computer.Info.OSFullName
-        ' IntPtr.Size gives the bitness of this process, not of the OS.
-        If IntPtr.Size = 8 Then
+        ' The bitness of the OS, not of this process.
+        If Environment.Is64BitOperatingSystem Then
             osVer &= " x64"
-        ElseIf IntPtr.Size = 4 Then
+        Else
             osVer &= "x32"
         End If
 
