@@ -71,21 +71,22 @@ Public Class Panel1Meter : Inherits panelBaseClass
         Dim drPwr As New Drawing.Pen(Color.Black, 2)
         Dim buff As Drawing.BufferedGraphics
         Dim g As Drawing.BufferedGraphicsContext
+        Dim target As Graphics = Me.CreateGraphics()
         g = BufferedGraphicsManager.Current
-        buff = g.Allocate(Me.CreateGraphics(), Me.DisplayRectangle)
+        buff = g.Allocate(target, Me.DisplayRectangle)
         buff.Graphics.DrawImage(meterPic, 0, 0)
         Dim wattValueString As String
         ' Any non-zero alarm lights the lamp and turns both readouts red.
         If channelData.swrAlarm <> 0 Then
-            Dim img As System.Drawing.Bitmap
-            img = New Bitmap(My.Resources.red_on)
-            _brush = Brushes.Red
-            buff.Graphics.DrawImage(img, 265, 135, 20, 20)
+            Using res As System.Drawing.Bitmap = My.Resources.red_on, img As New Bitmap(res)
+                _brush = Brushes.Red
+                buff.Graphics.DrawImage(img, 265, 135, 20, 20)
+            End Using
         Else
-            Dim img As System.Drawing.Bitmap
-            img = New Bitmap(My.Resources.red_off)
-            _brush = brush3
-            buff.Graphics.DrawImage(img, 265, 135, 20, 20)
+            Using res As System.Drawing.Bitmap = My.Resources.red_off, img As New Bitmap(res)
+                _brush = brush3
+                buff.Graphics.DrawImage(img, 265, 135, 20, 20)
+            End Using
         End If
         ' visualizza numerico
         If channelData.fattScalaWatt < 1 Then
@@ -116,6 +117,9 @@ Public Class Panel1Meter : Inherits panelBaseClass
         buff.Render()
         buff.Dispose()
         g.Dispose()
+        target.Dispose()
+        drPwrMax.Dispose()
+        drPwr.Dispose()
     End Sub
     Private Sub updateMeter()
         ' Gestione formula di discesa ago rosso

@@ -99,12 +99,13 @@ Public Class Panel2Meter
 
     Dim penBlack As New Pen(Color.Black, 2)
     Dim penRed As New Pen(Color.Red, 2)
+    Dim target As Graphics = Me.CreateGraphics
 
 
     infos = BufferedGraphicsManager.Current
     ' This paints straight onto the control rather than through Paint, so the frame lasts only
     ' until the next timer redraw.
-    graphics = infos.Allocate(Me.CreateGraphics, Me.DisplayRectangle)
+    graphics = infos.Allocate(target, Me.DisplayRectangle)
 
     graphics.Graphics.DrawImage(meterPic, 0, 0)
 
@@ -130,14 +131,19 @@ Public Class Panel2Meter
     'Stampa valore SWR
     Dim imgRed As Bitmap
     ' The lamp image and the SWR text colour both follow swrAlarm.
+    Dim res As Bitmap
     If channelData.swrAlarm <> 0 Then
-      imgRed = New Bitmap(My.Resources.red_on)
+      res = My.Resources.red_on
+      imgRed = New Bitmap(res)
       _brush = Brushes.Red
     Else
-      imgRed = New Bitmap(My.Resources.red_off)
+      res = My.Resources.red_off
+      imgRed = New Bitmap(res)
       _brush = brush3
     End If
     graphics.Graphics.DrawImage(imgRed, 215, 15, 20, 20)
+    imgRed.Dispose()
+    res.Dispose()
     ' The SWR scale ends at 5:1, so higher values show HIG instead of a number.
     If channelData.swrValue >= 5 Then
       str = "HIG"
@@ -158,6 +164,9 @@ Public Class Panel2Meter
     graphics.Render()
     graphics.Dispose()
     infos.Dispose()
+    target.Dispose()
+    penBlack.Dispose()
+    penRed.Dispose()
 
   End Sub
 

@@ -86,8 +86,9 @@ Public Class PanelCrossNeedles
     Dim infos As BufferedGraphicsContext
 
     Dim penBlack As New Pen(Color.Black, 2)
+    Dim target As Graphics = Me.CreateGraphics
     infos = BufferedGraphicsManager.Current
-    graphics = infos.Allocate(Me.CreateGraphics, Me.DisplayRectangle)
+    graphics = infos.Allocate(target, Me.DisplayRectangle)
 
     graphics.Graphics.DrawImage(meterPic, 0, 0)
 
@@ -129,6 +130,8 @@ Public Class PanelCrossNeedles
     graphics.Render()
     graphics.Dispose()
     infos.Dispose()
+    target.Dispose()
+    penBlack.Dispose()
 
   End Sub
 

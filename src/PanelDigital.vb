@@ -97,7 +97,8 @@ Public Class PanelDigital
         bufGraphContext = BufferedGraphicsManager.Current
         ' Everything is drawn into this buffer and shows up only at Render, so the panel does not
         ' flicker.
-        bufGraph = bufGraphContext.Allocate(Me.CreateGraphics, Me.DisplayRectangle)
+        Dim target As Graphics = Me.CreateGraphics
+        bufGraph = bufGraphContext.Allocate(target, Me.DisplayRectangle)
 
         ' Draw background (refresh background)
         bufGraph.Graphics.DrawImage(Me.meterPic, 0, 0)
@@ -109,15 +110,17 @@ Public Class PanelDigital
 
         'Alarm Point
         If Me.channelData.swrAlarm <> 0 Then
-            Dim bmPwrLeft As Bitmap = New Bitmap(My.Resources.red_on)
-            Me.PwrBar1.ProgressBarColor = Color.Red
-            _brush = Brushes.Red
-            bufGraph.Graphics.DrawImage(bmPwrLeft, 172, 55, 20, 20)
+            Using res As Bitmap = My.Resources.red_on, bmPwrLeft As Bitmap = New Bitmap(res)
+                Me.PwrBar1.ProgressBarColor = Color.Red
+                _brush = Brushes.Red
+                bufGraph.Graphics.DrawImage(bmPwrLeft, 172, 55, 20, 20)
+            End Using
         Else
-            Dim bmPwrLeft As Bitmap = New Bitmap(My.Resources.red_off)
-            Me.PwrBar1.ProgressBarColor = Color.Black
-            _brush = Brushes.Black
-            bufGraph.Graphics.DrawImage(bmPwrLeft, 172, 55, 20, 20)
+            Using res As Bitmap = My.Resources.red_off, bmPwrLeft As Bitmap = New Bitmap(res)
+                Me.PwrBar1.ProgressBarColor = Color.Black
+                _brush = Brushes.Black
+                bufGraph.Graphics.DrawImage(bmPwrLeft, 172, 55, 20, 20)
+            End Using
         End If
 
         Me.PwrBar1.Scale = Me.channelData.scala
@@ -161,6 +164,9 @@ Public Class PanelDigital
 
         'Destroy the context object
         bufGraphContext.Dispose()
+
+        target.Dispose()
+        p3.Dispose()
 
     End Sub
 

@@ -55,6 +55,7 @@ Public Class PwrBar
         For i = _Minimun To _Maximun Step _StepScaleText
             g.DrawString(i.ToString, textFont, Brushes.Black, pt.X + factor * i, pt.Y)
         Next
+        textFont.Dispose()
 
         ' Each segment covers 60% of one step, leaving a gap. For example, step 5 with factor 3
         ' gives a 9 px segment every 15 px.
