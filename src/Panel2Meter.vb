@@ -293,7 +293,8 @@ Public Class Panel2Meter
 
     ' Same stepwise decay as the red needle.
     wFwdBlack = Math.Round(wFwdBlack - dataRead.channelConfig(chNumber).peakDown * channelData.fattScalaWatt, 1)
-    If wFwdBlack < channelData.wFwd Then
+    ' With peakDown zero there is no step, so the needle meets the live power at once.
+    If wFwdBlack < channelData.wFwd OrElse dataRead.channelConfig(chNumber).peakDown = 0 Then
       wFwdBlack = channelData.wFwd
     Else
       tmrDownBlack.Start()

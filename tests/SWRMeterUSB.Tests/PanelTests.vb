@@ -1,0 +1,47 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+''' <summary>
+''' The meter panels: the live needle's fall.
+''' </summary>
+Public Class PanelTests
+
+    <Fact>
+    Public Sub LiveNeedleFollowsFallingPowerWithPeakDownZero()
+        OnForm(Sub(f)
+                   dataRead.channelConfig(0).setDefault()
+                   dataRead.channelConfig(0).peakDown = 0
+                   For Each p As panelBaseClass In {New Panel1Meter(2, 0), New Panel2Meter(0, 0)}
+                       Dim panel As panelBaseClass = p
+                       Dim black As FieldInfo = panel.GetType().GetField("wFwdBlack", BindingFlags.NonPublic Or BindingFlags.Instance)
+                       f.Controls.Add(panel)
+                       Dim d As chData
+                       d.setDefault()
+                       d.wFwd = 80
+                       panel.meterData = d
+                       Assert.True(Ui.WaitFor(Function() CSng(black.GetValue(panel)) = 80, 5))
+                       d.wFwd = 20
+                       panel.meterData = d
+                       Assert.True(Ui.WaitFor(Function() CSng(black.GetValue(panel)) = 20, 5), panel.GetType().Name)
+                   Next
+               End Sub)
+    End Sub
+
+    ' Runs the action on the UI thread with a shown form for its panels; then stops their timers
+    ' and puts the channel settings back.
+    Private Shared Sub OnForm(ByVal action As Action(Of Form))
+        Ui.Run(Sub()
+                   Dim saved() As channelSetup = CType(dataRead.channelConfig.Clone(), channelSetup())
+                   Dim f As New Form
+                   f.Show()
+                   Try
+                       action(f)
+                   Finally
+                       Ui.ResetForms()
+                       f.Dispose()
+                       dataRead.channelConfig = saved
+                   End Try
+               End Sub)
+    End Sub
+
+End Class
