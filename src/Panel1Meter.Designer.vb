@@ -75,6 +75,8 @@ Partial Class Panel1Meter
         Me.Width = meterPic.Width
         Me.Height = meterPic.Height
         Me.BackgroundImage = meterPic
+        ' The clean dial, which refreshMeterPic draws before each channel title.
+        img = New System.Drawing.Bitmap(meterPic)
         Me.BorderStyle = BorderStyle.None
         ' oggetto needle: (MeterType,Min,Max,Min angolo, Max angolo,Angolo,CX,CY,Lunghezza)
         needlePwr = New Needle(3, 0, 100, 6.25, 23.75, 165, 149, 178, 28)

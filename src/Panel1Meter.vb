@@ -58,7 +58,7 @@ Public Class Panel1Meter : Inherits panelBaseClass
         Dim meterGraph As Graphics
         ' disegna il meter vuoto
         meterGraph = Graphics.FromImage(meterPic)
-        meterGraph.DrawImage(meterPic, 0, 0)
+        meterGraph.DrawImage(img, 0, 0)
         ' disegna titolo canale
         meterGraph.DrawString(dataRead.channelConfig(channelNumber).channelDescription, font1, brush0, 10, 175)
         Dim windowTop As New Rectangle(145, 175, 105, 20)

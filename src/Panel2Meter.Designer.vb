@@ -70,6 +70,8 @@ Partial Class Panel2Meter
     Me.Width = meterPic.Width
     Me.Height = meterPic.Height
     Me.BackgroundImage = meterPic
+    ' The clean dial, which refreshMeterPic draws before each channel title.
+    img = New Bitmap(meterPic)
 
 
     needlePwr = New Needle(3, 0, 100, 6, 23.65, 120, 115, 130, 17)

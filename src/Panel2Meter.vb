@@ -82,7 +82,7 @@ Public Class Panel2Meter
     Dim g As Graphics
 
     g = Graphics.FromImage(meterPic)
-    g.DrawImage(meterPic, 0, 0)
+    g.DrawImage(img, 0, 0)
     g.DrawString(dataRead.channelConfig(channelNumber).channelDescription, font1, brush0, 25, 130)
 
     ' Disegna sfondo

@@ -33,6 +33,8 @@ Partial Class PanelCrossNeedles
     Me.Width = meterPic.Width
     Me.Height = meterPic.Height
     Me.BackgroundImage = meterPic
+    ' The clean dial, which refreshMeterPic draws before each channel title.
+    img = New Bitmap(meterPic)
 
     Me.DoubleBuffered = True
     Me.BorderStyle = BorderStyle.None

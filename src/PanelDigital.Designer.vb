@@ -41,6 +41,8 @@ Partial Class PanelDigital
         Me.Width = Me.meterPic.Width
         Me.Height = Me.meterPic.Height
         Me.BackgroundImage = Me.meterPic
+        ' The clean dial, which refreshMeterPic draws before each channel title.
+        Me.img = New Bitmap(Me.meterPic)
         Me.DoubleBuffered = True
 
         Me.BorderStyle = BorderStyle.None

@@ -77,7 +77,7 @@ Public Class PanelDigital
         g = Graphics.FromImage(Me.meterPic)
 
         ' then draw the meter itself
-        g.DrawImage(Me.meterPic, 0, 0)
+        g.DrawImage(Me.img, 0, 0)
 
         ' Writes the description into meterPic itself, so it stays on every later redraw.
         g.DrawString(dataRead.channelConfig(channelNumber).channelDescription, Me.font1, Me.brush0, 10, 80)

@@ -1,10 +1,32 @@
+Imports System.Drawing
 Imports System.Reflection
 Imports System.Windows.Forms
 
 ''' <summary>
-''' The meter panels: the live needle's fall.
+''' The meter panels: the channel title on the dial and the live needle's fall.
 ''' </summary>
 Public Class PanelTests
+
+    <Fact>
+    Public Sub NewChannelTitleReplacesTheOldOneOnTheDial()
+        OnForm(Sub(f)
+                   dataRead.channelConfig(0).channelDescription = "Channel A"
+                   dataRead.channelConfig(1).channelDescription = "Mast"
+                   Dim makers() As Func(Of Integer, panelBaseClass) = {
+                       Function(ch) New Panel1Meter(2, ch), Function(ch) New Panel2Meter(0, ch),
+                       Function(ch) New PanelCrossNeedles(1, ch), Function(ch) New PanelDigital(ch)}
+                   For Each make As Func(Of Integer, panelBaseClass) In makers
+                       Dim moved As panelBaseClass = make(0)
+                       Dim fresh As panelBaseClass = make(1)
+                       f.Controls.Add(moved)
+                       f.Controls.Add(fresh)
+                       moved.channelNumber = 0
+                       moved.channelNumber = 1
+                       fresh.channelNumber = 1
+                       Assert.True(Same(moved.BackgroundImage, fresh.BackgroundImage), moved.GetType().Name)
+                   Next
+               End Sub)
+    End Sub
 
     <Fact>
     Public Sub LiveNeedleFollowsFallingPowerWithPeakDownZero()
@@ -43,5 +65,16 @@ Public Class PanelTests
                    End Try
                End Sub)
     End Sub
+
+    Private Shared Function Same(ByVal a As Bitmap, ByVal b As Bitmap) As Boolean
+        For x As Integer = 0 To a.Width - 1
+            For y As Integer = 0 To a.Height - 1
+                If a.GetPixel(x, y).ToArgb() <> b.GetPixel(x, y).ToArgb() Then
+                    Return False
+                End If
+            Next
+        Next
+        Return True
+    End Function
 
 End Class
