@@ -39,6 +39,7 @@ Public Class BarGraph
     End Sub
 
     Protected Overrides Sub OnResize(ByVal e As System.EventArgs)
+        MyBase.OnResize(e)
         Invalidate()
     End Sub
 
@@ -53,8 +54,8 @@ Public Class BarGraph
         r.Width -= 28  ' 28 is for sides margins
 
         ' Pixels per unit, by floating division: a 142 px control leaves 114 px, so a 0 to 100
-        ' range gives 1.14 px per unit.
-        Dim StepCard As Single = r.Width / (_Maximun - _Minimun)
+        ' range gives 1.14 px per unit. A range with Maximum equal to Minimum counts as one unit.
+        Dim StepCard As Single = r.Width / Math.Max(_Maximun - _Minimun, 1)
 
         ' A control 28 px wide leaves no bar width; one pixel per unit is used rather than
         ' stacking everything at the left edge.
@@ -64,16 +65,18 @@ Public Class BarGraph
 
         pos = New Point(r.X, r.Y + r.Height - 19)  ' 20 is higth for text area
 
-        ' Labels fall every _StepScaleText units; with Scale_100 they read 0, 25, 50, 75 and 100.
+        ' Labels fall every _StepScaleText units from Minimum at the left edge; with Scale_100 they
+        ' read 0, 25, 50, 75 and 100.
         For i = _Minimun To _Maximun Step _StepScaleText
 
-            g.DrawString(i.ToString(), fnt, Brushes.Black, pos.X + StepCard * i, pos.Y)
+            g.DrawString(i.ToString(), fnt, Brushes.Black, pos.X + StepCard * (i - _Minimun), pos.Y)
 
         Next
 
-        ' Labels the right end with the span, which the loop misses when the span is not a
+        ' Labels the right end with the maximum, which the loop misses when the span is not a
         ' multiple of _StepScaleText.
-        g.DrawString((_Maximun - _Minimun).ToString(), fnt, Brushes.Black, pos.X + StepCard * (_Maximun - _Minimun), pos.Y)
+        g.DrawString(_Maximun.ToString(), fnt, Brushes.Black, pos.X + StepCard * (_Maximun - _Minimun), pos.Y)
+        fnt.Dispose()
 
         ' Each block covers 60% of one step, leaving a gap: Scale_100 at 1.14 px per unit gives
         ' CInt(5 * 1.14 * 0.6) = 3 px.
@@ -81,14 +84,16 @@ Public Class BarGraph
 
         ' One block per _StepScale units, so the bar grows in steps; a value of 0 still draws the
         ' block at 0. _StepScale must stay above zero or this loop never ends.
+        Dim barBrush As New SolidBrush(_barColor)
         For i = _Minimun To _Value Step _StepScale
 
             ' The bottom 20 px are kept for the labels.
-            g.FillRectangle(Brushes.Black, r.X + StepCard * i, r.Y, r.Width, r.Height - 20)
+            g.FillRectangle(barBrush, r.X + StepCard * (i - _Minimun), r.Y, r.Width, r.Height - 20)
         Next
+        barBrush.Dispose()
 
         ' Peak marker: a red outline the size of one block at _ValueMax.
-        g.DrawRectangle(Pens.Red, r.X + StepCard * _ValueMax, r.Y, r.Width, r.Height - 20)
+        g.DrawRectangle(Pens.Red, r.X + StepCard * (_ValueMax - _Minimun), r.Y, r.Width, r.Height - 20)
 
     End Sub
 
@@ -197,8 +202,8 @@ Public Class BarGraph
                 _Value = Value
 
 
-                Invalidate()
             End If
+            Invalidate()
         End Set
     End Property
 

@@ -33,9 +33,10 @@ Public Class PwrBar
         _Value = pwr
         _ValueMax = pwrMax
 
-        ' Pixels per scale unit. For example, 300 px wide with a 0–100 scale gives 3.0. This
-        ' becomes 0 only when usableRect.Width is 0, and then falls back to 1.
-        Dim factor As Single = CType(usableRect.Width() / (Me._Maximun - Me._Minimun), Single)
+        ' Pixels per scale unit. For example, 300 px wide with a 0–100 scale gives 3.0; a scale
+        ' with Maximum equal to Minimum counts as one unit. This becomes 0 only when
+        ' usableRect.Width is 0, and then falls back to 1.
+        Dim factor As Single = CType(usableRect.Width() / Math.Max(Me._Maximun - Me._Minimun, 1), Single)
         If factor = 0.0 Then
             factor = 1.0
         End If
@@ -49,11 +50,10 @@ Public Class PwrBar
         ' The labels sit in the bottom strip. The bar and marker heights below stop 20 px above
         ' the bottom so they do not overlap the text.
         Dim pt As New Point(usableRect.X, usableRect.Y + usableRect.Height - 19)
-        ' X is factor * i rather than an offset from _Minimun, so labels start at the left edge
-        ' only when _Minimun is 0, as every Scale preset sets it. _StepScaleText must be positive,
-        ' because a Step of 0 never ends the loop.
+        ' X is the offset from _Minimun, so labels start at the left edge. _StepScaleText must be
+        ' positive, because a Step of 0 never ends the loop.
         For i = _Minimun To _Maximun Step _StepScaleText
-            g.DrawString(i.ToString, textFont, Brushes.Black, pt.X + factor * i, pt.Y)
+            g.DrawString(i.ToString, textFont, Brushes.Black, pt.X + factor * (i - _Minimun), pt.Y)
         Next
         textFont.Dispose()
 
@@ -63,14 +63,14 @@ Public Class PwrBar
         ' Draws one segment per whole step up to pwr. For example, 23 with step 5 draws segments
         ' at 0, 5, 10, 15 and 20. _StepScale must be positive.
         For i = _Minimun To _Value Step _StepScale
-            g.FillRectangle(Me.barBrush, usableRect.X + factor * i, _
+            g.FillRectangle(Me.barBrush, usableRect.X + factor * (i - _Minimun), _
                         usableRect.Y, spacing, _
                         usableRect.Height - 20)
         Next
 
         ' The peak is an outline of the same width as a segment, placed at pwrMax, which is not
         ' clamped to the scale.
-        g.DrawRectangle(System.Drawing.Pens.Red, usableRect.X + factor * _ValueMax, _
+        g.DrawRectangle(System.Drawing.Pens.Red, usableRect.X + factor * (_ValueMax - _Minimun), _
                     usableRect.Y, spacing, _
                     usableRect.Height - 20)
     End Sub

@@ -37,4 +37,38 @@ Public Class DrawingTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub BarWithMaximumAtItsMinimumDrawsTheSegmentAtIt()
+        Using bmp As New Bitmap(200, 60)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+                Dim bar As New PwrBar(13, 13, 154, 34)
+                bar.Scale = PwrBar.scaleType.Scale_100
+                bar.Maximum = 0
+                bar.drawBar(g, 0, 0)
+            End Using
+            Assert.Equal(Color.Black.ToArgb(), bmp.GetPixel(14, 20).ToArgb())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BarGraphFillsInItsColourFromItsMinimum()
+        Using graph As New BarGraph(), bmp As New Bitmap(142, 40)
+            graph.Scale = BarGraph.scaleType.Scale_100
+            graph.ProgressBarColor = Color.Blue
+            graph.Maximum = 200
+            graph.Minimum = 100
+            graph.Value = 150
+            graph.ValueMax = 150
+            graph.DrawToBitmap(bmp, New Rectangle(0, 0, 142, 40))
+            ' 1.14 px a watt from 100 W at the left edge: 3 px blocks, none past 150 W (x 60).
+            Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(1, 5).ToArgb())
+            Assert.NotEqual(Color.Blue.ToArgb(), bmp.GetPixel(115, 5).ToArgb())
+            ' Maximum equal to Minimum: one block at the left edge.
+            graph.Maximum = 100
+            graph.DrawToBitmap(bmp, New Rectangle(0, 0, 142, 40))
+            Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(1, 5).ToArgb())
+        End Using
+    End Sub
+
 End Class
