@@ -48,10 +48,12 @@ Public Class ComboMeter
         g.DrawImage(bmp, (ImageList1.ImageSize.Width - w) / 2, 0, w + 1, btm.Height + 1)
         ImageList1.Images.Add(text, btm)
         g.Dispose()
+        bmp.Dispose()
     End Sub
 
     Private Sub ComboMeter_DrawItem(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DrawItemEventArgs) Handles Me.DrawItem
 
+        e.DrawBackground()
         ' Index -1 means there is no item to draw.
         If e.Index <> -1 Then
 
