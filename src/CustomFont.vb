@@ -29,8 +29,7 @@ Module CustomFont
             'Pass the font to the font collection
             _pfc.AddMemoryFont(p, My.Resources.sellenia_c2.Length)
 
-            'Release the unmanaged memory block back to the OS
-            Marshal.FreeCoTaskMem(p)
+            'The block is not released: the collection reads the font from it for as long as it lives
 
         Catch ex As Exception
         End Try
