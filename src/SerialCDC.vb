@@ -432,9 +432,10 @@ Public Class SerialCDC
                 End If
             End If
             ' The timer restarts after every header, so it fires only when 3 s pass without a new
-            ' frame. It then sends the sync command.
+            ' frame. It then sends the sync command; a header clears the lapses counted so far.
             tmrBP.Stop()
             tmrBP.Start()
+            retry = 0
         End If
         flagRunning = False
     End Sub
@@ -518,6 +519,7 @@ Public Class SerialCDC
                 Loop
 
                 tmrBP.Stop()
+                retry = 0
 
                 If bytesNr >= 5 Then
 

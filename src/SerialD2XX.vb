@@ -381,6 +381,7 @@ Public Class SerialD2XX
                     End If
                 Loop Until loop1 >= 5
                 tmrTimer.Stop()
+                retry = 0
 
                 D2XX_Unit_NET.FT_Status = Read_Data_Bytes(Read_Buffer, 5, Bytes_Read)
                 If (D2XX_Unit_NET.FT_Status = 0) And (Bytes_Read = 5) Then

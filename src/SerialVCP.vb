@@ -500,9 +500,10 @@ Public Class SerialVCP
                 resync()
             End If
 
-            ' Any complete header, valid or not, restarts the watchdog.
+            ' Any complete header, valid or not, restarts the watchdog and clears its lapses.
             tmrBP.Stop()
             tmrBP.Start()
+            retry = 0
         End If
         flagRunning = False
     End Sub
@@ -584,6 +585,7 @@ Public Class SerialVCP
                 Loop Until stateMachine >= 5 AndAlso _btAutoEvent2.WaitOne(0)
 
                 tmrBP.Stop()
+                retry = 0
 
                 If stateMachine >= 5 Then
                     comPort.Read(bufferRX, 0, 5)

@@ -14,6 +14,7 @@
 '''   --log FILE        append every received command, one line each, without the CR
 '''   --hid FILE        HID mode; FILE is the attributes file written at start (implies --model 2)
 '''   --silent-after N  stop answering after N seconds (to test "connection lost")
+'''   --gaps N          while streaming, send frames for 0.5 s, then none for N seconds, and again
 '''
 ''' THE PROTOCOL LAYOUT (program to unit and back)
 ''' Every command from the program is ASCII, starting ':' and ending CR (13).
@@ -76,6 +77,7 @@ Module SwmUnit
     Private logFile As String = Nothing
     Private hidFile As String = Nothing
     Private silentAfter As Double = -1
+    Private gaps As Double = 0
 
     Private ReadOnly gate As New Object()
     Private output As Stream
@@ -102,6 +104,7 @@ Module SwmUnit
     ''' <summary>Samples {ms, fwd A, rev A, fwd B, rev B} kept for the peak hold.</summary>
     Private ReadOnly history As New List(Of Double())
     Private streaming As Boolean = False
+    Private streamStart As Double = 0
     Private switchedOff As Boolean = False
 
     Function Main(args() As String) As Integer
@@ -144,6 +147,7 @@ Module SwmUnit
                 Case "--log" : logFile = value
                 Case "--hid" : hidFile = value
                 Case "--silent-after" : silentAfter = Watts(value)
+                Case "--gaps" : gaps = Watts(value)
                 Case "--fwdA" : fwd(0) = Watts(value)
                 Case "--revA" : rev(0) = Watts(value)
                 Case "--fwdB" : fwd(1) = Watts(value)
@@ -251,7 +255,7 @@ Module SwmUnit
             Case 17
                 If arg = "" Then Send(":17" & scaleCode(0) & scaleCode(1) & scaleCode(2) & scaleCode(3))
             Case 11
-                If arg = "" AndAlso hidFile Is Nothing Then streaming = True
+                If arg = "" AndAlso hidFile Is Nothing AndAlso Not streaming Then streaming = True : streamStart = clock.Elapsed.TotalSeconds
             Case 10
                 If arg = "" AndAlso hidFile Is Nothing Then
                     streaming = False
@@ -396,7 +400,8 @@ Module SwmUnit
                     Dim now As Double = clock.ElapsedMilliseconds
                     history.Add(New Double() {now, fwd(0), rev(0), fwd(1), rev(1)})
                     history.RemoveAll(Function(s) now - s(0) > Math.Max(delay2, 100))
-                    If streaming AndAlso Not switchedOff AndAlso Not Silent() Then Send(Frame())
+                    If streaming AndAlso Not switchedOff AndAlso Not Silent() AndAlso
+                        (clock.Elapsed.TotalSeconds - streamStart) Mod (gaps + 0.5) < 0.5 Then Send(Frame())
                 Catch ex As IOException
                     Environment.Exit(0)
                 End Try

@@ -133,4 +133,34 @@ Public Class ConnectionTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SerialDriversOutlastSilencesOfTheUnitWithFramesBetween()
+        ' Each silence of 6.5 s counts two watchdog lapses; the frames between them must clear the
+        ' count, or the fourth lapse ends a working connection. The three drivers stream at once.
+        Using cdc As StandInUnit = New StandInUnit("COM1").Start("--gaps", "6.5"),
+              vcp As StandInUnit = New StandInUnit("COM1").Start("--gaps", "6.5"),
+              d2xx As StandInUnit = New StandInUnit("D2XX0").Start("--gaps", "6.5")
+            Environment.SetEnvironmentVariable("SWM_D2XX_LINES", "SWM00001=" & d2xx.Line)
+            Dim cons As New List(Of frmConnect)
+            Dim sinks As New List(Of EventSink)
+            For Each u As String() In {({"CDC", cdc.Line}), ({"VCP", vcp.Line}), ({"D2XX", "SWM00001"})}
+                AppTests.UseUnit("SWM2", u(0), u(1))
+                Ui.Run(Sub()
+                           cons.Add(New frmConnect)
+                           sinks.Add(New EventSink(cons.Last()))
+                           cons.Last().ShowDialog()
+                           Assert.Equal(2, cons.Last().status)
+                       End Sub)
+            Next
+            Ui.Run(Sub()
+                       cons.ForEach(Sub(c) c.startContinuosRxData())
+                       Assert.False(Ui.WaitFor(Function() sinks.Any(Function(s) s.Lost IsNot Nothing), 16))
+                       Assert.All(sinks, Sub(s) Assert.NotEmpty(s.Frames))
+                       cons.ForEach(Sub(c) c.stopConnection())
+                       cons.ForEach(Sub(c) c.Dispose())
+                   End Sub)
+            Assert.All({cdc, vcp, d2xx}, Sub(u) Assert.Contains(":96", u.Received()))
+        End Using
+    End Sub
+
 End Class
