@@ -258,6 +258,8 @@ Public Class SerialCDC
                 Application.DoEvents()
             Loop While flagRunning
             RemoveHandler comPort.DataReceived, AddressOf DataReceived
+            ' Stopped again, as the rx call waited for restarts it.
+            tmrBP.Stop()
             Log.logMsg(0, "CDC: port [" & _portName & "] RX handler removed.")
 
         Else
@@ -568,7 +570,8 @@ Public Class SerialCDC
                     End If
                 End If
 
-            Catch ex As Exception
+            Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
+                ' The abort from ClosePort ends the thread without restarting the watchdog.
                 Log.logMsg(4, "CDC: bpS RX exception [" & ex.Message & "].")
                 tmrBP.Start()
                 bytesNr = 1

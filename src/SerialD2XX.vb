@@ -334,14 +334,16 @@ Public Class SerialD2XX
         End If
 
         _btAutoEvent.Set()
+        tmrTimer.Start()
         logMsg(0, "D2X: resume background RX [" + _bt.Name + "].")
     End Sub
 
     Public Overrides Sub pauseRX()
         logMsg(0, "D2X: pause background RX [" + _bt.Name + "].")
         ' The gate is closed before timeouts drop back to 500 ms, so the reader stops at its next
-        ' wait.
+        ' wait; the watchdog stops with it and starts again on resume.
         _btAutoEvent.Reset()
+        tmrTimer.Stop()
 
         my_Status = D2XX_Unit_NET.FT_SetTimeouts(D2XX_Unit_NET.FT_Handle, 500, 500)
         If (my_Status = 0) Then
@@ -378,8 +380,11 @@ Public Class SerialD2XX
                     D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_GetQueueStatus(D2XX_Unit_NET.FT_Handle, loop1)
                     If (D2XX_Unit_NET.FT_Status <> 0) Then
                         loop1 = 0
+                        ' A closed or failed handle is waited on at the pause gate, not polled.
+                        _btAutoEvent.WaitOne()
                     End If
-                Loop Until loop1 >= 5
+                    ' A reply that readLine or readBytes waits for is left to them.
+                Loop Until loop1 >= 5 AndAlso _btAutoEvent2.WaitOne(0)
                 tmrTimer.Stop()
                 retry = 0
 
@@ -424,7 +429,7 @@ Public Class SerialD2XX
                                 tmrTimer.Start()
                                 Do
                                     D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_GetQueueStatus(D2XX_Unit_NET.FT_Handle, Bytes_Read)
-                                Loop Until Bytes_Read >= loop1
+                                Loop Until Bytes_Read >= loop1 Or D2XX_Unit_NET.FT_Status <> 0
                                 tmrTimer.Stop()
 
                                 D2XX_Unit_NET.FT_Status = Read_Data_Bytes(Read_Buffer2, loop1, Bytes_Read)
@@ -438,6 +443,7 @@ Public Class SerialD2XX
                                     Else
                                         logMsg(4, "D2X: ERROR missed CR.")
                                         resync()
+                                        loop1 = 1
                                     End If
                                 Else
                                     logMsg(4, "D2X: ERROR status:" + D2XX_Unit_NET.FT_Status.ToString + " bytes expected:" + loop1.ToString + " received:" + Bytes_Read.ToString + ".")

@@ -320,6 +320,8 @@ Public Class SerialVCP
             Loop While flagRunning = True
 
             RemoveHandler comPort.DataReceived, AddressOf DataReceived
+            ' Stopped again, as the rx call waited for restarts it.
+            tmrBP.Stop()
             Log.logMsg(0, "VCP: port [" & _portName & "] RX handler removed.")
 
         Else
@@ -639,7 +641,8 @@ Public Class SerialVCP
                         stateMachine = 1
                     End If
                 End If
-            Catch ex As Exception
+            Catch ex As Exception When Not TypeOf ex Is ThreadAbortException
+                ' The abort from ClosePort ends the thread without restarting the watchdog.
                 Log.logMsg(4, "VCP: bpS error [" & ex.Message & "].")
                 tmrBP.Start()
                 stateMachine = 1

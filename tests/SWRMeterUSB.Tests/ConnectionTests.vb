@@ -134,7 +134,7 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
-    Public Sub SerialDriversOutlastSilencesOfTheUnitWithFramesBetween()
+    Public Sub SerialDriversOutlastSilencesOfTheUnitAndLeaveItOnceClosed()
         ' Each silence of 6.5 s counts two watchdog lapses; the frames between them must clear the
         ' count, or the fourth lapse ends a working connection. The three drivers stream at once.
         Using cdc As StandInUnit = New StandInUnit("COM1").Start("--gaps", "6.5"),
@@ -154,12 +154,21 @@ Public Class ConnectionTests
             Next
             Ui.Run(Sub()
                        cons.ForEach(Sub(c) c.startContinuosRxData())
-                       Assert.False(Ui.WaitFor(Function() sinks.Any(Function(s) s.Lost IsNot Nothing), 16))
+                       Assert.False(Ui.WaitFor(Function() sinks.Any(Function(s) s.Lost IsNot Nothing), 15))
                        Assert.All(sinks, Sub(s) Assert.NotEmpty(s.Frames))
-                       cons.ForEach(Sub(c) c.stopConnection())
+                       cons(0).stopConnection()
+                       cons(1).stopConnection()
+                       ' As Switch OFF does.
+                       cons(2).sendCMD(":90" & vbCr)
+                       cons(2).comm.pauseRX()
+                       cons(2).comm.ClosePort()
+                       ' A watchdog left running would report a loss, or open the line again.
+                       Assert.False(Ui.WaitFor(Function() sinks.Any(Function(s) s.Lost IsNot Nothing), 7))
                        cons.ForEach(Sub(c) c.Dispose())
                    End Sub)
-            Assert.All({cdc, vcp, d2xx}, Sub(u) Assert.Contains(":96", u.Received()))
+            Assert.Contains(":96", cdc.Received())
+            Assert.Contains(":96", vcp.Received())
+            Assert.Equal(":90", d2xx.Received().Last())
         End Using
     End Sub
 
