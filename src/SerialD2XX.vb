@@ -140,14 +140,15 @@ Public Class SerialD2XX
     Public Overrides Function WriteData(ByVal msg As String) As Boolean
         Dim ftWrite_bytes As Integer
 
-        ' Status 1 is FT_INVALID_HANDLE. The port is reopened and True is returned, but msg is not
-        ' written again here.
+        ' Status 1 is FT_INVALID_HANDLE. The port is reopened and False is returned, since msg is
+        ' not written again here; the caller may send it again.
         my_Status = D2XX_Unit_NET.FT_Write_String(D2XX_Unit_NET.FT_Handle, msg, Len(msg), ftWrite_bytes)
 
         Select Case my_Status
             Case 0
             Case 1
                 OpenPort()
+                Return False
             Case Else
                 logMsg(0, "Write: " + _portName + " Failed: " + my_Status.ToString + ".")
                 Return False

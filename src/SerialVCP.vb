@@ -259,8 +259,8 @@ Public Class SerialVCP
 
                 End Select
             Catch ex As Exception
-                ' Exceptions caught here are only logged; the function still returns True.
                 Log.logMsg(3, "VCP WriteData: " & ex.Message)
+                Return (False)
             End Try
         End If
         Return (True)

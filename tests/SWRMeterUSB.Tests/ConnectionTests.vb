@@ -172,4 +172,22 @@ Public Class ConnectionTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub WriteThatSendsNothingReportsFailure()
+        Using line As StandInUnit = New StandInUnit("COM1").Start(), d2xxLine As StandInUnit = New StandInUnit("D2XX0").Start()
+            ' A hex message that is odd once its spaces are gone.
+            Dim vcp As New SerialVCP With {.PortName = line.Line, .CurrentTransmissionType = SerialBaseClass.TransmissionType.Hex}
+            Assert.True(vcp.OpenPort())
+            Assert.False(vcp.WriteData("3A 3"))
+            vcp.ClosePort()
+            ' A handle gone invalid is opened again, but the message is not written.
+            Environment.SetEnvironmentVariable("SWM_D2XX_LINES", "SWM00001=" & d2xxLine.Line)
+            Dim d2xx As New SerialD2XX With {.PortName = "SWM00001"}
+            Assert.True(d2xx.OpenPort())
+            d2xx.ClosePort()
+            Assert.False(d2xx.WriteData(":98" & vbCr))
+            d2xx.ClosePort()
+        End Using
+    End Sub
+
 End Class
