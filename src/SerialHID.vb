@@ -15,11 +15,10 @@ Public Class SerialHID
     Private MyHid As New Hid
     Private MyDeviceManagement As New HidDeviceManagement
     ''' <summary>
-    ''' Shared, so each new SerialHID replaces both timers for all instances; the handlers attached
-    ''' in the constructor belong to the newest instance.
+    ''' Each SerialHID has its own timers, with the handlers attached in its constructor.
     ''' </summary>
-    Private Shared tmrReadTimeout As System.Timers.Timer
-    Private Shared tmrContinuousDataCollect As System.Timers.Timer
+    Private tmrReadTimeout As System.Timers.Timer
+    Private tmrContinuousDataCollect As System.Timers.Timer
 
     '   Boolean values that represent true (1) or false (0).
     Private success As Boolean = False
@@ -236,9 +235,15 @@ Public Class SerialHID
                                 currentAsyncResult = fileStreamdevicedata.BeginRead(lenBuffer, 0, lenBuffer.Length, AddressOf GetInputReportData, lenBuffer)
                             Else
 
-                                '   Do a synchronous read:
+                                '   Do a synchronous read; it waits no longer than the timeout timer.
 
-                                fileStreamdevicedata.Read(lenBuffer, 0, lenBuffer.Length)
+                                Dim readResult As IAsyncResult = fileStreamdevicedata.BeginRead(lenBuffer, 0, lenBuffer.Length, Nothing, Nothing)
+                                If Not readResult.AsyncWaitHandle.WaitOne(CInt(tmrReadTimeout.Interval)) Then
+                                    ' Closed, so the read left waiting holds up no later transfer.
+                                    CloseCommunications()
+                                    Throw New TimeoutException("HID: no input report.")
+                                End If
+                                fileStreamdevicedata.EndRead(readResult)
                                 transferInProgress = False
                             End If
                             success = True
@@ -695,7 +700,8 @@ Public Class SerialHID
     End Function
     '---------------------------------------------------------------------------------
     Public Overrides Function readLine() As String
-        ' Synchronous read: blocks until a report arrives, then cuts the text at the first CR.
+        ' Synchronous read: waits for a report, at most the read timeout, then cuts the text at the
+        ' first CR.
         Return BufferToMsg(ReadInputReports(False))
     End Function
     '---------------------------------------------------------------------------------

@@ -173,6 +173,23 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
+    Public Sub HidReadOfASilentUnitEndsAtTheTimeout()
+        Using unit As New StandInUnit("HID0")
+            unit.Start("--hid", unit.Line & ".hid", "--silent-after", "0")
+            Environment.SetEnvironmentVariable("SWM_HID_LINES", unit.Line)
+            Ui.Run(Sub()
+                       Dim hid As New SerialHID
+                       Assert.True(hid.FindTheHid())
+                       Assert.True(hid.WriteData(":99" & vbCr))
+                       ' The read that timed out holds up no later one.
+                       Dim read As Task(Of String) = Task.Run(Function() hid.readLine() & hid.readLine())
+                       Assert.True(Ui.WaitFor(Function() read.IsCompleted, 8))
+                       hid.ClosePort()
+                   End Sub)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WriteThatSendsNothingReportsFailure()
         Using line As StandInUnit = New StandInUnit("COM1").Start(), d2xxLine As StandInUnit = New StandInUnit("D2XX0").Start()
             ' A hex message that is odd once its spaces are gone.
