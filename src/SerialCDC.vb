@@ -80,6 +80,7 @@ Public Class SerialCDC
     Dim retry As Integer
     Dim registry As New Registry
     Private flagRunning As Boolean = False
+    Private flagPaused As Boolean = True ' from pauseRX to resumeRX: readLine leaves the handler off
 
     ''' <summary>
     ''' 1 discards the input buffer and 2 discards the output buffer. Any other value, or a closed
@@ -330,9 +331,11 @@ Public Class SerialCDC
         retry = 0
         If flagUseEvent Then
             ' Removing before adding keeps the handler attached once. Attaching it twice would run
-            ' rx twice for the same data.
+            ' rx twice for the same data. While paused it stays removed.
             RemoveHandler comPort.DataReceived, AddressOf DataReceived
-            AddHandler comPort.DataReceived, AddressOf DataReceived
+            If Not flagPaused Then
+                AddHandler comPort.DataReceived, AddressOf DataReceived
+            End If
         Else
             _btAutoEvent2.Set()
         End If
@@ -451,6 +454,7 @@ Public Class SerialCDC
     Public Overrides Sub resumeRX()
 
         retry = 0
+        flagPaused = False
         comPort.WriteTimeout = 3000
         comPort.ReadTimeout = 3000
         Log.logMsg(0, "CDC: set Read/Write Timeout to: " & 3000.ToString & ".")
@@ -468,6 +472,7 @@ Public Class SerialCDC
     Public Overrides Sub pauseRX()
 
         retry = 0
+        flagPaused = True
         tmrBP.Stop()
 
         If flagUseEvent Then

@@ -178,6 +178,7 @@ Public Class SerialD2XX
 
         If (my_Status <> 0) Then
             logMsg(0, "D2X: Set timeouts " + _portName + " failed status [" + my_Status.ToString + "].")
+            D2XX_Unit_NET.FT_Close(D2XX_Unit_NET.FT_Handle)
             Return False
         End If
 

@@ -169,6 +169,10 @@ Public Class SerialVCP
     ''' True while rx is consuming a frame; ClosePort waits for it to clear.
     ''' </summary>
     Private flagRunning As Boolean = False
+    ''' <summary>
+    ''' True from pauseRX to resumeRX; while set, readLine leaves the receive handler detached.
+    ''' </summary>
+    Private flagPaused As Boolean = True
 
     ''' <summary>
     ''' Runs on a timer thread when no frame has arrived for 3 s. It sends the sync command and
@@ -378,9 +382,7 @@ Public Class SerialVCP
             line = comPort.ReadLine()
         Catch ex As Exception
             Log.logMsg(3, "VCP: readLine error [" & ex.Message & "].")
-            ' After a read failure only the polling gate is reopened; the event handler stays
-            ' detached.
-            _btAutoEvent2.Set()
+            enableEvent()
             Return ""
         End Try
 
@@ -390,15 +392,17 @@ Public Class SerialVCP
     End Function
 
     ''' <summary>
-    ''' Re-arms background receive and clears the watchdog retry count.
+    ''' Re-arms background receive, unless it is paused, and clears the watchdog retry count.
     ''' </summary>
     Private Sub enableEvent()
         retry = 0
 
         If flagUseEvent = True Then
-            ' Removing first keeps the handler attached at most once.
+            ' Removing first keeps the handler attached at most once, and off while paused.
             RemoveHandler comPort.DataReceived, AddressOf DataReceived
-            AddHandler comPort.DataReceived, AddressOf DataReceived
+            If Not flagPaused Then
+                AddHandler comPort.DataReceived, AddressOf DataReceived
+            End If
         Else
             _btAutoEvent2.Set()
         End If
@@ -517,6 +521,7 @@ Public Class SerialVCP
     ''' </summary>
     Public Overrides Sub resumeRX()
         retry = 0
+        flagPaused = False
 
         Log.logMsg(0, "VCP: set Read/Write Timeout to: " & 3000.ToString & ".")
         comPort.WriteTimeout = 3000
@@ -540,6 +545,7 @@ Public Class SerialVCP
     ''' </summary>
     Public Overrides Sub pauseRX()
         retry = 0
+        flagPaused = True
         tmrBP.Stop()
 
         If flagUseEvent Then
