@@ -80,9 +80,14 @@ Public Class ConnectionTests
                        Dim a As chData = dataRead.readMeter(sink.Frames.Last(), 0)
                        Assert.Equal(40.0F, a.wFwd)
                        Assert.Equal("3.0", Format(a.swrValue, "0.0"))
-                       ' The last poll ends before the connection closes.
+                       ' A second driver, as another connect window makes, leaves this one's
+                       ' polling to it. The last poll ends before the connection closes.
+                       Dim other As New SerialHID
                        con.stopContinuosRxData()
                        Ui.WaitFor(Function() False, 0.5)
+                       Dim polls As Integer = unit.Received().Count(Function(c) c = ":12")
+                       Ui.WaitFor(Function() False, 0.5)
+                       Assert.Equal(polls, unit.Received().Count(Function(c) c = ":12"))
                        con.stopConnection()
                        con.Dispose()
                    End Sub)
