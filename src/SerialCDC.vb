@@ -575,8 +575,9 @@ Public Class SerialCDC
                     End If
                 End If
 
-            Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
+            Catch ex As Threading.ThreadAbortException
                 ' The abort from ClosePort ends the thread without restarting the watchdog.
+            Catch ex As Exception
                 Log.logMsg(4, "CDC: bpS RX exception [" & ex.Message & "].")
                 tmrBP.Start()
                 bytesNr = 1

@@ -647,8 +647,9 @@ Public Class SerialVCP
                         stateMachine = 1
                     End If
                 End If
-            Catch ex As Exception When Not TypeOf ex Is ThreadAbortException
+            Catch ex As ThreadAbortException
                 ' The abort from ClosePort ends the thread without restarting the watchdog.
+            Catch ex As Exception
                 Log.logMsg(4, "VCP: bpS error [" & ex.Message & "].")
                 tmrBP.Start()
                 stateMachine = 1
