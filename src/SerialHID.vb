@@ -653,6 +653,8 @@ Public Class SerialHID
                                 ' sending needs the device to have an Input report as well.
                                 Dim myFileStream As New FileStream(hidHandle, FileAccess.ReadWrite, inputReportBuffer.Length, False)
 
+                                ' The stream of an earlier search is closed, with the handle it holds.
+                                If (fileStreamdevicedata IsNot Nothing) Then fileStreamdevicedata.Close()
                                 fileStreamdevicedata = myFileStream
 
                             End If
