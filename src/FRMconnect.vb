@@ -108,7 +108,7 @@ Public Class frmConnect
 
             ' The unit must acknowledge this before the alive timer starts; the result is not
             ' checked here.
-            sendAck(":95" & Chr(13))
+            sendAck(CMD_TAKECONTROL)
 
 
             ' tmrVisible hides the form after its 1000 ms interval.
@@ -151,7 +151,7 @@ Public Class frmConnect
 
                 Log.logMsg(0, "CON: read ID msg on port [" & portName & "].")
 
-                response = sendAndReceive(":99" & Chr(13))
+                response = sendAndReceive(CMD_ID)
 
                 ' CompareMethod.Text makes the match case-insensitive; the ID includes two
                 ' trailing spaces.
@@ -314,7 +314,7 @@ Public Class frmConnect
             If comm.OpenPort() Then
 
                 Log.logMsg(2, "CON: Send CMD_ID.")
-                comm.WriteData(":99" & Chr(13))
+                comm.WriteData(CMD_ID)
 
                 Dim response As String = comm.readLine
 
@@ -434,7 +434,7 @@ Public Class frmConnect
         ' only after it.
         comm.pauseRX()
 
-        sendAck(":96" & Chr(13))
+        sendAck(CMD_EXITCONTROL)
 
         comm.ClosePort()
 
@@ -525,7 +525,7 @@ Public Class frmConnect
 
         Log.logMsg(1, "CON: start RX events.")
 
-        sendCMD(":11" & Chr(13))
+        sendCMD(CMD_StartData)
 
         comm.resumeRX()
 
@@ -535,7 +535,7 @@ Public Class frmConnect
     Public Sub stopContinuosRxData()
         Log.logMsg(1, "CON: stop RX events")
 
-        sendCMD(":10" & Chr(13))
+        sendCMD(CMD_StopData)
 
         ' Waits with no time limit, pumping UI messages, until frmMain.status reaches 0.
         Do
@@ -700,7 +700,7 @@ Public Class frmConnect
         ' after a loss no further checks run.
         tmrOnLine.Enabled = False
 
-        If sendAck(":98" & Chr(13)) Then
+        If sendAck(CMD_ALIVE) Then
             Log.logMsg(0, "CON: test connection OK")
             startOnLineTimer()
             Log.flagDebug = flagDebugStatus

@@ -600,7 +600,7 @@ Public Class SerialCDC
             comPort.DiscardOutBuffer()
             comPort.DiscardInBuffer()
             enableEvent()
-            WriteData(":11" & Chr(13))
+            WriteData(CMD_SYNC)
             retry = 0
         End If
 
@@ -624,7 +624,7 @@ Public Class SerialCDC
 
         tmrBP.Stop()
         Try
-            comPort.Write(":11" & Chr(13))
+            comPort.Write(CMD_SYNC)
         Catch ex As Exception
             Log.logMsg(4, "CDC: background RX timer, error [" & ex.Message & "].")
             pauseRX()

@@ -503,9 +503,8 @@ Public Class SerialD2XX
         tmrTimer.Stop()
 
         Try
-            ' Sends ":11" + CR, logged below as CMD_SYNC, to prompt the device after 3 s of
-            ' silence.
-            WriteData(":11" & vbCr)
+            ' Prompts the device after 3 s of silence.
+            WriteData(CMD_SYNC)
         Catch ex As Exception
             logMsg(4, "D2X: background RX timer, error: " + ex.Message)
             pauseRX()

@@ -742,7 +742,7 @@ Public Class SerialHID
             ' transferInProgress is True while a read is outstanding, so no new command is sent
             ' until the previous read has completed.
             If transferInProgress = False Then
-                SendOutputReports(CommonFunctions.StrToByteArray(":12" + Chr(13)))
+                SendOutputReports(CommonFunctions.StrToByteArray(CMD_OneShot))
                 ' success is the class field left by SendOutputReports; a failed send has already
                 ' closed the device.
                 If success = False Then

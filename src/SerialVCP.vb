@@ -183,7 +183,7 @@ Public Class SerialVCP
         tmrBP.Stop()
 
         Try
-            comPort.Write(":11" & vbCr)
+            comPort.Write(CMD_SYNC)
         Catch ex As Exception
             Log.logMsg(4, "VCP: background RX timer, error: " & ex.Message)
             pauseRX()
@@ -675,7 +675,7 @@ Public Class SerialVCP
         comPort.DiscardInBuffer()
         enableEvent()
 
-        WriteData(":11" & vbCr)
+        WriteData(CMD_SYNC)
         retry = 0
     End Sub
 

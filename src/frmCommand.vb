@@ -68,39 +68,39 @@ Public Class frmCommand
     Private Sub btnAuto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAuto.Click
         ' Each mode and range button sends its own command through sendAck and then ":11" through
         ' sendCMD. New buttons should keep both calls in this order.
-        frmConnect.sendAck(":00" & vbCr)
-        frmConnect.sendCMD(":11" & vbCr)
+        frmConnect.sendAck(CMD_AutoChannel)
+        frmConnect.sendCMD(CMD_StartData)
     End Sub
     '-------------------------------------------------------------------------------
 
     Private Sub btnPwrA_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPwrA.Click
-        frmConnect.sendAck(":04" & vbCr)
-        frmConnect.sendCMD(":11" & vbCr)
+        frmConnect.sendAck(CMD_PWRA)
+        frmConnect.sendCMD(CMD_StartData)
     End Sub
 
     Private Sub btnPwrB_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPwrB.Click
-        frmConnect.sendAck(":05" & vbCr)
-        frmConnect.sendCMD(":11" & vbCr)
+        frmConnect.sendAck(CMD_PWRB)
+        frmConnect.sendCMD(CMD_StartData)
     End Sub
 
     Private Sub btnSwrA_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSwrA.Click
-        frmConnect.sendAck(":01" & vbCr)
-        frmConnect.sendCMD(":11" & vbCr)
+        frmConnect.sendAck(CMD_SWRA)
+        frmConnect.sendCMD(CMD_StartData)
     End Sub
 
     Private Sub btnSwrB_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSwrB.Click
-        frmConnect.sendAck(":02" & vbCr)
-        frmConnect.sendCMD(":11" & vbCr)
+        frmConnect.sendAck(CMD_SWRB)
+        frmConnect.sendCMD(CMD_StartData)
     End Sub
 
     Private Sub btnAB_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAB.Click
-        frmConnect.sendAck(":03" & vbCr)
-        frmConnect.sendCMD(":11" & vbCr)
+        frmConnect.sendAck(CMD_AB)
+        frmConnect.sendCMD(CMD_StartData)
     End Sub
 
     Private Sub btnScale_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnScale.Click
-        frmConnect.sendAck(":06" & vbCr)
-        frmConnect.sendCMD(":11" & vbCr)
+        frmConnect.sendAck(CMD_ScaleMode)
+        frmConnect.sendCMD(CMD_StartData)
     End Sub
 
 
@@ -110,42 +110,42 @@ Public Class frmCommand
     ''' :35.
     ''' </summary>
     Private Sub rbScaleA1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rbScaleA1.Click
-        frmConnect.sendAck(":31" & vbCr)
-        frmConnect.sendCMD(":11" & vbCr)
+        frmConnect.sendAck(CMD_Scala100A)
+        frmConnect.sendCMD(CMD_StartData)
     End Sub
 
     Private Sub rbScaleA2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rbScaleA2.Click
-        frmConnect.sendAck(":32" & vbCr)
-        frmConnect.sendCMD(":11" & vbCr)
+        frmConnect.sendAck(CMD_Scala1KA)
+        frmConnect.sendCMD(CMD_StartData)
     End Sub
 
     Private Sub rbScaleAauto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rbScaleAauto.Click
-        frmConnect.sendAck(":30" & vbCr)
-        frmConnect.sendCMD(":11" & vbCr)
+        frmConnect.sendAck(CMD_ScalaAutoA)
+        frmConnect.sendCMD(CMD_StartData)
     End Sub
 
     Private Sub rbScaleB1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rbScaleB1.Click
-        frmConnect.sendAck(":34" & vbCr)
-        frmConnect.sendCMD(":11" & vbCr)
+        frmConnect.sendAck(CMD_Scala100B)
+        frmConnect.sendCMD(CMD_StartData)
     End Sub
 
     Private Sub rbScaleB2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rbScaleB2.Click
-        frmConnect.sendAck(":35" & vbCr)
-        frmConnect.sendCMD(":11" & vbCr)
+        frmConnect.sendAck(CMD_Scala1KB)
+        frmConnect.sendCMD(CMD_StartData)
     End Sub
 
     Private Sub rbScaleBAuto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rbScaleBAuto.Click
-        frmConnect.sendAck(":33" & vbCr)
-        frmConnect.sendCMD(":11" & vbCr)
+        frmConnect.sendAck(CMD_ScalaAutoB)
+        frmConnect.sendCMD(CMD_StartData)
     End Sub
 
     Private Sub btnLCDplus_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLCDplus.Click
         ' LCD adjustment goes through sendCMD alone, with no sendAck call and no trailing ":11".
-        frmConnect.sendCMD(":36+" & vbCr)
+        frmConnect.sendCMD(CMD_LCDplus)
     End Sub
 
     Private Sub btnLCDminus_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLCDminus.Click
-        frmConnect.sendCMD(":36-" & vbCr)
+        frmConnect.sendCMD(CMD_LCDminus)
     End Sub
     '-------------------------------------------------------------------------------
 

@@ -287,13 +287,13 @@ Public Class frmMain
             Log.logMsg(2, "SWR: SWM unit read parameters.")
             ' Each command ends with CR. An empty reply counts as failure and leaves the earlier
             ' values in place.
-            ris = frmConnect.sendAndReceive(":16" & vbCr)
+            ris = frmConnect.sendAndReceive(CMD_Config)
             If ris <> "" Then
                 dataRead.readBridgeConfig(ris)
             Else
                 Log.logMsg(4, "SWR: SWM unit ERROR reading configuration.")
             End If
-            ris = frmConnect.sendAndReceive(":17" & vbCr)
+            ris = frmConnect.sendAndReceive(CMD_RxScaleMultiplier)
             If ris <> "" Then
                 dataRead.readScaleMultiplier(ris)
             Else
@@ -667,7 +667,7 @@ Public Class frmMain
             ' Once the unit is switched off, status is set to 0 so FormClosing does not try
             ' stopConnection on it; receiving stops and the port closes here instead, without a
             ' command.
-            frmConnect.sendCMD(":90" & vbCr)
+            frmConnect.sendCMD(CMD_GOTO_SLEEP)
             frmConnect.status = 0
             frmConnect.comm.pauseRX()
             frmConnect.comm.ClosePort()

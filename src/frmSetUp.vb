@@ -189,22 +189,22 @@ Public Class frmSetUp
             meterConfig.wDelay1 = CInt(nudDelay1.Value)
             ' Each unit command is ':' plus a two-digit code plus the value padded to five digits
             ' plus CR. For example, wDelay1 = 32 is sent as ":2300032" followed by CR.
-            sendIfOnLine(":23" & Format(meterConfig.wDelay1, "00000") & vbCr)
+            sendIfOnLine(CMD_SetDelay1 & Format(meterConfig.wDelay1, FORMAT_Z5) & vbCr)
         End If
 
         If nudDelay2.Value <> meterConfig.wDelay2 Then
             meterConfig.wDelay2 = CInt(nudDelay2.Value)
-            sendIfOnLine(":24" & Format(meterConfig.wDelay2, "00000") & vbCr)
+            sendIfOnLine(CMD_SetDelay2 & Format(meterConfig.wDelay2, FORMAT_Z5) & vbCr)
         End If
 
         If nudnFwdMin.Value <> meterConfig.nFwdMin Then
             meterConfig.nFwdMin = CInt(nudnFwdMin.Value)
-            sendIfOnLine(":20" & Format(meterConfig.nFwdMin, "00000") & vbCr)
+            sendIfOnLine(CMD_SetnFwdMin & Format(meterConfig.nFwdMin, FORMAT_Z5) & vbCr)
         End If
 
         If nudScaleDelay.Value <> meterConfig.scalaDelay Then
             meterConfig.scalaDelay = CInt(nudScaleDelay.Value)
-            sendIfOnLine(":29" & Format(meterConfig.scalaDelay, "00000") & vbCr)
+            sendIfOnLine(CMD_SetScaleDelay & Format(meterConfig.scalaDelay, FORMAT_Z5) & vbCr)
         End If
 
         registry.WriteRegistry("Main", "SwrMinimized", cbMinimize.Checked)
@@ -221,18 +221,18 @@ Public Class frmSetUp
         registry.WriteRegistry("ChA", "OnTop", PanelSetUpChannel0.cbOnTop.Checked)
         If PanelSetUpChannel0.nudMaxSwr.Value <> channelConfig(0).maxSWR Then
             channelConfig(0).maxSWR = CInt(PanelSetUpChannel0.nudMaxSwr.Value)
-            sendIfOnLine(":21" & Format(channelConfig(0).maxSWR, "00000") & vbCr)
+            sendIfOnLine(CMD_SetSwrMaxA & Format(channelConfig(0).maxSWR, FORMAT_Z5) & vbCr)
         End If
 
         If PanelSetUpChannel0.nudScaleMin.Value <> channelConfig(0).wScalaMin Then
             channelConfig(0).wScalaMin = CInt(PanelSetUpChannel0.nudScaleMin.Value)
             ' Scale limits go to the unit multiplied by 10. A minimum of 25 is sent as ":2500250".
-            sendIfOnLine(":25" & Format(channelConfig(0).wScalaMin * 10, "00000") & vbCr)
+            sendIfOnLine(CMD_SetScaleMinA & Format(channelConfig(0).wScalaMin * 10, FORMAT_Z5) & vbCr)
         End If
 
         If PanelSetUpChannel0.nudScaleMax.Value <> channelConfig(0).wScalaMax Then
             channelConfig(0).wScalaMax = CInt(PanelSetUpChannel0.nudScaleMax.Value)
-            sendIfOnLine(":26" & Format(channelConfig(0).wScalaMax * 10, "00000") & vbCr)
+            sendIfOnLine(CMD_SetScaleMaxA & Format(channelConfig(0).wScalaMax * 10, FORMAT_Z5) & vbCr)
         End If
         If PanelSetUpChannel0.cbExpandBar.Checked Then
             channelConfig(0).scalaExp = 512
@@ -241,7 +241,7 @@ Public Class frmSetUp
         End If
         ' The expand-bar flag is sent on every save, not only when it changed. It is 512 when
         ' checked and 0 otherwise.
-        sendIfOnLine(":38" & Format(channelConfig(0).scalaExp, "00000") & vbCr)
+        sendIfOnLine(CMD_ScalaExpA & Format(channelConfig(0).scalaExp, FORMAT_Z5) & vbCr)
         registry.WriteRegistry("ChA", "Meter", PanelSetUpChannel0.comboGui.SelectedIndex)
         registry.WriteRegistry("ChA", "PeakDelay", PanelSetUpChannel0.nudPeakDelay.Value)
         registry.WriteRegistry("ChA", "PeakDown", PanelSetUpChannel0.nudPeakDown.Value)
@@ -251,24 +251,24 @@ Public Class frmSetUp
         registry.WriteRegistry("ChB", "OnTop", PanelSetUpChannel1.cbOnTop.Checked)
         If PanelSetUpChannel1.nudMaxSwr.Value <> channelConfig(1).maxSWR Then
             channelConfig(1).maxSWR = CInt(PanelSetUpChannel1.nudMaxSwr.Value)
-            sendIfOnLine(":22" & Format(channelConfig(1).maxSWR, "00000") & vbCr)
+            sendIfOnLine(CMD_SetSwrMaxB & Format(channelConfig(1).maxSWR, FORMAT_Z5) & vbCr)
         End If
 
         If PanelSetUpChannel1.nudScaleMin.Value <> channelConfig(1).wScalaMin Then
             channelConfig(1).wScalaMin = CInt(PanelSetUpChannel1.nudScaleMin.Value)
-            sendIfOnLine(":27" & Format(channelConfig(1).wScalaMin * 10, "00000") & vbCr)
+            sendIfOnLine(CMD_SetScaleMinB & Format(channelConfig(1).wScalaMin * 10, FORMAT_Z5) & vbCr)
         End If
 
         If PanelSetUpChannel1.nudScaleMax.Value <> channelConfig(1).wScalaMax Then
             channelConfig(1).wScalaMax = CInt(PanelSetUpChannel1.nudScaleMax.Value)
-            sendIfOnLine(":28" & Format(channelConfig(1).wScalaMax * 10, "00000") & vbCr)
+            sendIfOnLine(CMD_SetScaleMaxB & Format(channelConfig(1).wScalaMax * 10, FORMAT_Z5) & vbCr)
         End If
         If PanelSetUpChannel1.cbExpandBar.Checked Then
             channelConfig(1).scalaExp = 512
         Else
             channelConfig(1).scalaExp = 0
         End If
-        sendIfOnLine(":39" & Format(channelConfig(1).scalaExp, "00000") & vbCr)
+        sendIfOnLine(CMD_ScalaExpB & Format(channelConfig(1).scalaExp, FORMAT_Z5) & vbCr)
         registry.WriteRegistry("ChB", "Meter", PanelSetUpChannel1.comboGui.SelectedIndex)
         registry.WriteRegistry("ChB", "PeakDelay", PanelSetUpChannel1.nudPeakDelay.Value)
         registry.WriteRegistry("ChB", "PeakDown", PanelSetUpChannel1.nudPeakDown.Value)
@@ -283,7 +283,7 @@ Public Class frmSetUp
             tx = tx + numeroScala(PanelSetUpChannel0.cbScaleMult2.Text)
             tx = tx + numeroScala(PanelSetUpChannel1.cbScaleMult1.Text)
             tx = tx + numeroScala(PanelSetUpChannel1.cbScaleMult2.Text)
-            sendIfOnLine(":37" & tx & vbCr)
+            sendIfOnLine(CMD_TxScaleMultiplier & tx & vbCr)
         End If
 
         ' Data log path
