@@ -18,7 +18,7 @@ Public Class frmConnect
     ''' </summary>
     Private Sub frmConnect_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Me.Icon = My.Resources.serialPort
-        lblAuthor.Text = "2CH SWR Meter by teltatix v02.06"
+        lblAuthor.Text = STR_ID_0 & " v" & CURRENT_SW
         ProgressBar1.Visible = False
 
         _bridge = registry.ReadRegistry("Main", "Bridge", "NONE")
@@ -155,23 +155,23 @@ Public Class frmConnect
 
                 ' CompareMethod.Text makes the match case-insensitive; the ID includes two
                 ' trailing spaces.
-                If InStr(response, "2ChSWR-1  ", CompareMethod.Text) > 0 Then
+                If InStr(response, STR_ID_1, CompareMethod.Text) > 0 Then
 
                     ' Mid$ is 1-based: (19, 5) takes characters 19 to 23, and (8, 10) takes
                     ' characters 8 to 17.
                     versionFW = Mid$(response, 19, 5)
 
-                    descrFW = "SWM2 RS232"
+                    descrFW = DESC_ID_1
                     Log.logMsg(0, "CON: board [" & Mid(response, 8, 10) & _
                                "] [" & versionFW & "] FOUND on port [" & portName & "].")
                     myStatus = 2
                     testHid = True
 
-                ElseIf (InStr(response, "2ChSWR-2  ", CompareMethod.Text) > 0) Then
+                ElseIf (InStr(response, STR_ID_2, CompareMethod.Text) > 0) Then
 
                     versionFW = Mid$(response, 19, 5)
 
-                    descrFW = "SWM3 USB"
+                    descrFW = DESC_ID_2
                     Log.logMsg(0, "CON: board [" & Mid(response, 8, 10) & _
                                "] [" & versionFW & "] FOUND on port [" & portName & "].")
                     myStatus = 2
@@ -318,20 +318,20 @@ Public Class frmConnect
 
                 Dim response As String = comm.readLine
 
-                If InStr(response, "2ChSWR-1  ", CompareMethod.Text) > 0 Then
+                If InStr(response, STR_ID_1, CompareMethod.Text) > 0 Then
 
                     versionFW = Mid$(response, 19, 5)
-                    descrFW = "SWM2 RS232"
+                    descrFW = DESC_ID_1
                     Log.logMsg(0, "CON: [" & Mid$(response, 8, 10) & _
                                "] v" & versionFW & " FOUND on port [" & portName & "].")
                     ' On a match the port is left open for the rest of the session; it is closed
                     ' only on a mismatch or an exception.
                     Return True
 
-                ElseIf InStr(response, "2ChSWR-2  ", CompareMethod.Text) > 0 Then
+                ElseIf InStr(response, STR_ID_2, CompareMethod.Text) > 0 Then
 
                     versionFW = Mid$(response, 19, 5)
-                    descrFW = "SWM3 USB"
+                    descrFW = DESC_ID_2
 
                     Log.logMsg(0, "CON: [" & Mid$(response, 8, 10) & _
                                "] v" & versionFW & " FOUND on port [" & portName & "].")

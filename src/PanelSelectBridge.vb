@@ -17,8 +17,8 @@ Public Class PanelSelectBridge
         Me.InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-        rbSWM2.Text = "SWM2 RS232"
-        rbSWM3.Text = "SWM3 USB"
+        rbSWM2.Text = DESC_ID_1
+        rbSWM3.Text = DESC_ID_2
 
         ' Unknown or empty stored values fall back to none.
         bridge = regSettings.ReadRegistry("Main", "Bridge", "NONE")

@@ -8,7 +8,7 @@ Public Class Registry
 
     Sub New()
         ' The trailing backslash lets Section be appended directly to form the subkey path.
-        keyValue = "Software\BrareVik\SWR Meter\"
+        keyValue = REGISTRY_KEY
     End Sub
 
     ''' <summary>

@@ -565,14 +565,14 @@ Public Class SerialHID
                             '   Find out if the device matches the one we're looking for.
 
                             '   Test for vendorID and productID.
-                            If ((MyHid.DeviceAttributes.VendorID = &H4D8) And (MyHid.DeviceAttributes.ProductID = &HFE01)) Then
+                            If ((MyHid.DeviceAttributes.VendorID = VENDOR_ID) And (MyHid.DeviceAttributes.ProductID = &HFE01)) Then
                                 ' Only this VID/PID pair ends the search, and its handle stays
                                 ' open for the capability queries below; every other opened handle
                                 ' is closed.
                                 myDeviceDetected = True
                                 myDevicePathName = devicePathName(MyDeviceIndex)
                                 ' Padded to four hex digits, e.g. VID[04D8] PID[FE01].
-                                Log.logMsg(MessageType.Info, "HID: SWM unit board detected VID[" & Hex(CUShort(&H4D8)).PadLeft(4, "0") & "] PID[" & Hex(CUShort(&HFE01)).PadLeft(4, "0") & "][" + Hex(MyHid.DeviceAttributes.VersionNumber).PadLeft(4, "0") + "].")
+                                Log.logMsg(MessageType.Info, "HID: SWM unit board detected VID[" & Hex(VENDOR_ID).PadLeft(4, "0") & "] PID[" & Hex(CUShort(&HFE01)).PadLeft(4, "0") & "][" + Hex(MyHid.DeviceAttributes.VersionNumber).PadLeft(4, "0") + "].")
                             Else
 
                                 '   This is not the device we're looking for.

@@ -28,7 +28,7 @@ Public Class frmLog
         Dim fi As System.Reflection.FieldInfo
 
         Me.Location = New Point(frmX, frmY)
-        Me.Text = "Debug Log 2CH SWR Meter by teltatix"
+        Me.Text = "Debug Log " & STR_ID_0
         CMDtable = CommonFunctions.GetCMDTable()
 
         fieldInfos = GetType(Log.MessageType).GetFields()
@@ -66,7 +66,7 @@ Public Class frmLog
         Log.logMsg(Log.MessageType.Info, "LOG: .Net Framework [" & DetectFramework.FrameworkVersion & "].")
         Dim strFileName As String
         strFileName = System.IO.Path.GetFileName(Application.ExecutablePath)
-        Log.logMsg(Log.MessageType.Info, "LOG: S/W [" & strFileName & "] vers. [02.06].")
+        Log.logMsg(Log.MessageType.Info, "LOG: S/W [" & strFileName & "] vers. [" & CURRENT_SW & "].")
 
         updatePortList(frmConnect.readPortList())
         Log.logMsg(Log.MessageType.Info, "LOG: Logging alive messages [" & CommonFunctions.flagAliveMsg.ToString & "]")

@@ -73,7 +73,7 @@ Public Class frmMain
         ' get Debug Flag from Registry
         Log.flagDebug = registry.ReadRegistry("Main", "Debug", False)
         CommonFunctions.flagAliveMsg = registry.ReadRegistry("Main", "DebugAliveMsg", True)
-        Log.debugLogFileName = (registry.ReadRegistry("Main", "DebugLogPath", CommonFunctions.getdataDir()) + "\" + "SwrMeterDebug.log")
+        Log.debugLogFileName = (registry.ReadRegistry("Main", "DebugLogPath", CommonFunctions.getdataDir()) + "\" + DEBUG_LOG_FILENAME)
         If Log.flagDebug Then
             frmLog.Show()
         End If
@@ -334,7 +334,7 @@ Public Class frmMain
     End Sub
     ' Update registry information from previous release
     Private Sub updateRegistry()
-        Dim Version As String = registry.ReadRegistry("Main", "Version", "02.06")
+        Dim Version As String = registry.ReadRegistry("Main", "Version", CURRENT_SW)
         ' Ordinal string comparison, so it only works with two-digit fields: "02.03" < "02.04" and
         ' is wiped, "02.06" is kept. A missing key defaults to "02.06", so a fresh install skips
         ' the wipe.
@@ -346,7 +346,7 @@ Public Class frmMain
         ' ReadRegistry call in this load returns its default.
         registry.DeleteRegistry(Nothing, Nothing)
         ' write initial Version
-        Version = "02.06"
+        Version = CURRENT_SW
         registry.WriteRegistry("Main", "Version", Version)
     End Sub
     '-----------------------------------------------------------------------------------------------------
@@ -391,7 +391,7 @@ Public Class frmMain
         Dim DataPwrZero As Boolean = registry.ReadRegistry("Main", "DataPwrZero", False) ' do not save data with zero power
 
         ' set filename to save
-        dataLogFileName = (registry.ReadRegistry("Main", "DataLogPath", CommonFunctions.getdataDir()) + "\" + "SwrMeter.csv")
+        dataLogFileName = (registry.ReadRegistry("Main", "DataLogPath", CommonFunctions.getdataDir()) + "\" + DATA_LOG_FILENAME)
         Log.logTitle("Start DataLog mode")
 
         ' open/create file data log
@@ -488,13 +488,13 @@ Public Class frmMain
         Try
             ' Numbers and the date use the current culture's format. The ';' separator keeps a
             ' comma decimal such as "1,5" inside one field.
-            stream.Write(";")
+            stream.Write(CSV_CHAR)
             stream.Write(data.wFwd)
-            stream.Write(";")
+            stream.Write(CSV_CHAR)
             stream.Write(data.wRev)
-            stream.Write(";")
+            stream.Write(CSV_CHAR)
             stream.Write(data.wFwdMax)
-            stream.Write(";")
+            stream.Write(CSV_CHAR)
             stream.Write(data.wRevMax)
         Catch ex As Exception
             Log.logMsg(4, "SWR: ERROR(1) writing DataLog file [" & ex.Message & "].")

@@ -41,7 +41,7 @@ Public Class frmSetUp
         End If
         readParameters()
 
-        lblSWversion.Text = "S/W v02.06  -  " & descrFW & " F/W v" & versionFW
+        lblSWversion.Text = "S/W v" & CURRENT_SW & "  -  " & descrFW & " F/W v" & versionFW
 
         ' This runs after readParameters because ckbDebug is only loaded from the registry there.
         ' The Debug tab is shown only when debug mode is on.
@@ -139,7 +139,7 @@ Public Class frmSetUp
 
         ' Data Log Path
         txtDataLogPath.Text = registry.ReadRegistry("Main", "DataLogPath", getdataDir())
-        lblDataLogPath.Text = "[SwrMeter.csv] file path"
+        lblDataLogPath.Text = "[" & DATA_LOG_FILENAME & "] file path"
         cbDataLogPwrZero.Checked = registry.ReadRegistry("Main", "DataPwrZero", False)
         cbDataLogClearFile.Checked = registry.ReadRegistry("Main", "DataClear", False)
         ' The default of 1000 lies within nudDataLogTime's 100 to 10000 range.
@@ -172,7 +172,7 @@ Public Class frmSetUp
         ' DEBUG
         ckbDebug.Checked = registry.ReadRegistry("Main", "Debug", False)
         txtDebugLogPath.Text = registry.ReadRegistry("Main", "DebugLogPath", getdataDir())
-        lblDebugLogPath.Text = "[SwrMeterDebug.log] file path"
+        lblDebugLogPath.Text = "[" & DEBUG_LOG_FILENAME & "] file path"
 
     End Sub
 
