@@ -25,7 +25,7 @@ Public Class frmConnect
 
         _usbDriver = registry.ReadRegistry("UsbPort", "UsbDrive", "NONE")
 
-        Log.logMsg(0, "CON: loading drive: [" & _usbDriver & "].")
+        Log.logMsg(MessageType.Info, "CON: loading drive: [" & _usbDriver & "].")
 
         ' Any value not listed, including the "NONE" default for a missing key, falls through to
         ' CDC.
@@ -55,14 +55,14 @@ Public Class frmConnect
                     MsgBox("D2XX direct driver not found (library FT2DXX.DLL)." & Chr(13) & _
                            "Please refer to: http://www.ftdichip.com/", MsgBoxStyle.Critical, _
                            "SWR Meter - USB Driver")
-                    Log.logMsg(4, "FTD2XX.DLL library not found. Program END.")
+                    Log.logMsg(MessageType.Error, "FTD2XX.DLL library not found. Program END.")
                     End
                 End Try
 
                 comm = New SerialD2XX
 
             Case Else
-                Log.logMsg(0, "CON: USB/COMM drive: [" & _usbDriver & "] forced to [CDC].")
+                Log.logMsg(MessageType.Info, "CON: USB/COMM drive: [" & _usbDriver & "] forced to [CDC].")
                 _usbDriver = "CDC"
 
                 comm = New SerialCDC
@@ -149,7 +149,7 @@ Public Class frmConnect
 
                 portName = "HID"
 
-                Log.logMsg(0, "CON: read ID msg on port [" & portName & "].")
+                Log.logMsg(MessageType.Info, "CON: read ID msg on port [" & portName & "].")
 
                 response = sendAndReceive(CMD_ID)
 
@@ -162,7 +162,7 @@ Public Class frmConnect
                     versionFW = Mid$(response, 19, 5)
 
                     descrFW = DESC_ID_1
-                    Log.logMsg(0, "CON: board [" & Mid(response, 8, 10) & _
+                    Log.logMsg(MessageType.Info, "CON: board [" & Mid(response, 8, 10) & _
                                "] [" & versionFW & "] FOUND on port [" & portName & "].")
                     myStatus = 2
                     testHid = True
@@ -172,19 +172,19 @@ Public Class frmConnect
                     versionFW = Mid$(response, 19, 5)
 
                     descrFW = DESC_ID_2
-                    Log.logMsg(0, "CON: board [" & Mid(response, 8, 10) & _
+                    Log.logMsg(MessageType.Info, "CON: board [" & Mid(response, 8, 10) & _
                                "] [" & versionFW & "] FOUND on port [" & portName & "].")
                     myStatus = 2
                     testHid = True
 
                 Else
-                    Log.logMsg(3, "CON: board not recognized, got [" & response & "].")
+                    Log.logMsg(MessageType.Warning, "CON: board not recognized, got [" & response & "].")
                     myStatus = 0
                     testHid = False
                 End If
 
             Else
-                Log.logMsg(0, "CON: *** NO board FOUND ***.")
+                Log.logMsg(MessageType.Info, "CON: *** NO board FOUND ***.")
                 myStatus = 0
 
                 testHid = False
@@ -194,7 +194,7 @@ Public Class frmConnect
 
             myStatus = 0
 
-            Log.logMsg(0, "CON: testHid exception [" & ex.Message & "].")
+            Log.logMsg(MessageType.Info, "CON: testHid exception [" & ex.Message & "].")
 
             myStatus = 0
 
@@ -230,7 +230,7 @@ Public Class frmConnect
                 If testPort(portName) Then
                     myPortName = "Board found on last used port: " & portName & "."
 
-                    Log.logMsg(0, "CON: " & myPortName)
+                    Log.logMsg(MessageType.Info, "CON: " & myPortName)
 
                     lblMessage.Text = myPortName
                     lblMessage.Refresh()
@@ -263,7 +263,7 @@ Public Class frmConnect
 
                 myPortName = "Forced to search port: " & portName & "."
 
-                Log.logMsg(0, "CON: " & myPortName)
+                Log.logMsg(MessageType.Info, "CON: " & myPortName)
                 lblMessage.Text = myPortName
                 lblMessage.Refresh()
 
@@ -277,7 +277,7 @@ Public Class frmConnect
             ' not found
             myStatus = 0
 
-            Log.logMsg(3, "CON: *** NO board FOUND ***.")
+            Log.logMsg(MessageType.Warning, "CON: *** NO board FOUND ***.")
 
             Return False
 
@@ -285,7 +285,7 @@ Public Class frmConnect
 
             myStatus = 0
 
-            Log.logMsg(0, "CON: testSerial exception [" & ex.Message & "].")
+            Log.logMsg(MessageType.Info, "CON: testSerial exception [" & ex.Message & "].")
 
             Return False
 
@@ -295,7 +295,7 @@ Public Class frmConnect
 
     Private Function testPort(ByVal portName As String) As Boolean
 
-        Log.logMsg(0, "CON: Search for board ID on port [" & portName & "].")
+        Log.logMsg(MessageType.Info, "CON: Search for board ID on port [" & portName & "].")
 
         '*************************
         With comm
@@ -313,7 +313,7 @@ Public Class frmConnect
             ' If OpenPort returns False, no command is sent and the result is False.
             If comm.OpenPort() Then
 
-                Log.logMsg(2, "CON: Send CMD_ID.")
+                Log.logMsg(MessageType.Sent, "CON: Send CMD_ID.")
                 comm.WriteData(CMD_ID)
 
                 Dim response As String = comm.readLine
@@ -322,7 +322,7 @@ Public Class frmConnect
 
                     versionFW = Mid$(response, 19, 5)
                     descrFW = DESC_ID_1
-                    Log.logMsg(0, "CON: [" & Mid$(response, 8, 10) & _
+                    Log.logMsg(MessageType.Info, "CON: [" & Mid$(response, 8, 10) & _
                                "] v" & versionFW & " FOUND on port [" & portName & "].")
                     ' On a match the port is left open for the rest of the session; it is closed
                     ' only on a mismatch or an exception.
@@ -333,14 +333,14 @@ Public Class frmConnect
                     versionFW = Mid$(response, 19, 5)
                     descrFW = DESC_ID_2
 
-                    Log.logMsg(0, "CON: [" & Mid$(response, 8, 10) & _
+                    Log.logMsg(MessageType.Info, "CON: [" & Mid$(response, 8, 10) & _
                                "] v" & versionFW & " FOUND on port [" & portName & "].")
                     Return True
                 Else
                     versionFW = "--.--"
                     descrFW = ""
 
-                    Log.logMsg(3, "CON: Board NOT found, got [" & response & "].")
+                    Log.logMsg(MessageType.Warning, "CON: Board NOT found, got [" & response & "].")
                     comm.ClosePort()
 
                 End If
@@ -351,7 +351,7 @@ Public Class frmConnect
 
             comm.ClosePort()
 
-            Log.logMsg(4, "CON: exception [" & ex.Message & "].")
+            Log.logMsg(MessageType.Error, "CON: exception [" & ex.Message & "].")
 
             Return False
 
@@ -377,7 +377,7 @@ Public Class frmConnect
                 Raise(dataPowerEvent, New Object() {sender, bufferRX})
 
             Case Else
-                Log.logMsg(4, "CON: Wrong record type [" & bufferRX(1).ToString & "].")
+                Log.logMsg(MessageType.Error, "CON: Wrong record type [" & bufferRX(1).ToString & "].")
         End Select
 
     End Sub
@@ -412,12 +412,12 @@ Public Class frmConnect
 
         stopOnlineTimer()
         myStatus = 0
-        Log.logMsg(0, "CON: offline disable alive timer.")
+        Log.logMsg(MessageType.Info, "CON: offline disable alive timer.")
     End Sub
 
     Private Sub setOnLine()
 
-        Log.logMsg(0, "CON: online enable alive timer.")
+        Log.logMsg(MessageType.Info, "CON: online enable alive timer.")
         myStatus = 2
         startOnLineTimer()
 
@@ -439,7 +439,7 @@ Public Class frmConnect
         comm.ClosePort()
 
         myStatus = 0
-        Log.logMsg(0, "CON: connection on port [" & portName & "] closed.")
+        Log.logMsg(MessageType.Info, "CON: connection on port [" & portName & "] closed.")
     End Sub
 
     Public Function sendAck(ByVal msg As String) As Boolean
@@ -447,7 +447,7 @@ Public Class frmConnect
         Dim n As Integer
         Dim response As String = ""
 
-        Log.logMsg(2, "CON: SendACK [" & msg & "].")
+        Log.logMsg(MessageType.Sent, "CON: SendACK [" & msg & "].")
 
         ' Up to three attempts; the reply must equal ":ACK " exactly, including the trailing
         ' space.
@@ -458,11 +458,11 @@ Public Class frmConnect
                 response = comm.readLine()
 
                 If response = ":ACK " Then
-                    Log.logMsg(1, "CON: SendACK received [" & response & "].")
+                    Log.logMsg(MessageType.Received, "CON: SendACK received [" & response & "].")
                     Return True
                 End If
             End If
-            Log.logMsg(3, "CON: SendACK retry [" & n.ToString & "].")
+            Log.logMsg(MessageType.Warning, "CON: SendACK retry [" & n.ToString & "].")
 
             ' Both buffers are purged between attempts so a late reply is not read as the answer
             ' to the next try.
@@ -471,7 +471,7 @@ Public Class frmConnect
 
         Next
 
-        Log.logMsg(3, "CON: SendACK missed ACK.")
+        Log.logMsg(MessageType.Warning, "CON: SendACK missed ACK.")
         Return False
 
     End Function
@@ -481,7 +481,7 @@ Public Class frmConnect
         Dim n As Integer
         Dim response As String = ""
 
-        Log.logMsg(2, "CON: Send&Receive [" & msg & "].")
+        Log.logMsg(MessageType.Sent, "CON: Send&Receive [" & msg & "].")
 
         For n = 1 To 3
 
@@ -491,18 +491,18 @@ Public Class frmConnect
 
             ' Any non-empty line is accepted; after three empty reads the result is "".
             If response <> "" Then
-                Log.logMsg(1, "CON: Send&Receive received [" & response & "].")
+                Log.logMsg(MessageType.Received, "CON: Send&Receive received [" & response & "].")
                 Return response
             End If
 
-            Log.logMsg(3, "CON: Send&Receive retry [" & n.ToString & "].")
+            Log.logMsg(MessageType.Warning, "CON: Send&Receive retry [" & n.ToString & "].")
 
             comm.purgeBuffer(1)
             comm.purgeBuffer(2)
 
         Next
 
-        Log.logMsg(1, "CON: [" & portName & "] Send&Receive timeout, no msg received.")
+        Log.logMsg(MessageType.Received, "CON: [" & portName & "] Send&Receive timeout, no msg received.")
 
         Return ""
 
@@ -511,7 +511,7 @@ Public Class frmConnect
 
     Public Function sendCMD(ByVal msg As String) As Boolean
 
-        Log.logMsg(2, "CON: SendCMD [" & msg & "].")
+        Log.logMsg(MessageType.Sent, "CON: SendCMD [" & msg & "].")
 
         Return comm.WriteData(msg)
 
@@ -519,21 +519,21 @@ Public Class frmConnect
 
     Public Sub startContinuosRxData()
 
-        Log.logMsg(0, "CON: disable alive timer.")
+        Log.logMsg(MessageType.Info, "CON: disable alive timer.")
         ' No alive exchange may run while the unit streams data.
         stopOnlineTimer()
 
-        Log.logMsg(1, "CON: start RX events.")
+        Log.logMsg(MessageType.Received, "CON: start RX events.")
 
         sendCMD(CMD_StartData)
 
         comm.resumeRX()
 
-        Log.logMsg(1, "CON: enabled RX events.")
+        Log.logMsg(MessageType.Received, "CON: enabled RX events.")
 
     End Sub
     Public Sub stopContinuosRxData()
-        Log.logMsg(1, "CON: stop RX events")
+        Log.logMsg(MessageType.Received, "CON: stop RX events")
 
         sendCMD(CMD_StopData)
 
@@ -543,11 +543,11 @@ Public Class frmConnect
         Loop Until (frmMain.status = 0)
 
         comm.pauseRX()
-        Log.logMsg(1, "CON: disabled RX events.")
+        Log.logMsg(MessageType.Received, "CON: disabled RX events.")
 
         ' The alive timer restarts only after the stream has stopped and receive is paused.
         startOnLineTimer()
-        Log.logMsg(0, "CON: enable alive timer.")
+        Log.logMsg(MessageType.Info, "CON: enable alive timer.")
 
     End Sub
 
@@ -606,7 +606,7 @@ Public Class frmConnect
 
     Private Sub btnExit_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnExit.Click
         comm.ClosePort()
-        Log.logMsg(0, "CON: exit")
+        Log.logMsg(MessageType.Info, "CON: exit")
         End
     End Sub
 
@@ -654,7 +654,7 @@ Public Class frmConnect
         ' The dialog is only hidden; status stays 0 and the alive timer stays stopped. Ending it
         ' through DialogResult lets Mono enable the other windows again, as hiding it does not.
         Me.DialogResult = Windows.Forms.DialogResult.Cancel
-        Log.logMsg(0, "CON: continue OFF LINE")
+        Log.logMsg(MessageType.Info, "CON: continue OFF LINE")
     End Sub
     Private Sub tmrVisible_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrVisible.Tick
 
@@ -686,7 +686,7 @@ Public Class frmConnect
 
         ' Ticks do nothing after stopOnlineTimer, even if the timer still raises one.
         If flagOnLineTimer = False Then
-            Log.logMsg(3, "CON: tmrOnLine elapsed but disabled.")
+            Log.logMsg(MessageType.Warning, "CON: tmrOnLine elapsed but disabled.")
             Exit Sub
         End If
 
@@ -701,13 +701,13 @@ Public Class frmConnect
         tmrOnLine.Enabled = False
 
         If sendAck(CMD_ALIVE) Then
-            Log.logMsg(0, "CON: test connection OK")
+            Log.logMsg(MessageType.Info, "CON: test connection OK")
             startOnLineTimer()
             Log.flagDebug = flagDebugStatus
         Else
             ' The flag is restored before logging so the loss is always written.
             Log.flagDebug = flagDebugStatus
-            Log.logMsg(3, "CON: connection LOST")
+            Log.logMsg(MessageType.Warning, "CON: connection LOST")
             comm.ClosePort()
             myStatus = 0
             RaiseEvent connectionLost(Me, "2")

@@ -58,7 +58,7 @@ Public Class PanelSelectBridge
         regSettings.WriteRegistry("Main", "Bridge", bridge)
         regSettings.WriteRegistry("UsbPort", "UsbDrive", driverUSB)
 
-        Log.logMsg(0, "SET: SWM unit selection updated [" & bridge & "] [" & driverUSB & "].")
+        Log.logMsg(MessageType.Info, "SET: SWM unit selection updated [" & bridge & "] [" & driverUSB & "].")
 
         Return driverUSB
 

@@ -34,7 +34,7 @@ Public Class Registry
             ' Immediately close this key so that it can be safely reopened for read operations: 
             reg.Close()
             My.Computer.Registry.CurrentUser.Close()
-            Log.logMsg(3, "REG: created new key [" & Section & "] [" & Key & " / " & DefaultValue.ToString & "].")
+            Log.logMsg(MessageType.Warning, "REG: created new key [" & Section & "] [" & Key & " / " & DefaultValue.ToString & "].")
             Return DefaultValue
         Else
             ' check if the argument is there, and fix if necessary
@@ -43,7 +43,7 @@ Public Class Registry
                 ' Flush makes the newly written default reach storage before the value is read
                 ' back.
                 My.Computer.Registry.CurrentUser.Flush()
-                Log.logMsg(3, "REG: created new key [" & Section & "] [" & Key & "] value [" & DefaultValue.ToString & "].")
+                Log.logMsg(MessageType.Warning, "REG: created new key [" & Section & "] [" & Key & "] value [" & DefaultValue.ToString & "].")
             End If
             ' The returned type follows what is stored. A value written as a String comes back as
             ' a String even when an Integer default is passed.
@@ -74,7 +74,7 @@ Public Class Registry
             ' Immediately close this key so that it can be safely reopened for read operations: 
             reg.Close()
             My.Computer.Registry.CurrentUser.Close()
-            Log.logMsg(3, "REG: created new key [" & Section & "] [" & Key & "] value [" & Value.ToString & "].")
+            Log.logMsg(MessageType.Warning, "REG: created new key [" & Section & "] [" & Key & "] value [" & Value.ToString & "].")
             Exit Sub
         Else
             ' write the new value
@@ -103,15 +103,15 @@ Public Class Registry
             If Key IsNot Nothing Then
                 ' Passing False means a missing value does not throw.
                 reg.DeleteValue(Key, False)
-                Log.logMsg(3, "REG: deleted key: [" & Section & "] [" & Key & "].")
+                Log.logMsg(MessageType.Warning, "REG: deleted key: [" & Section & "] [" & Key & "].")
             Else
                 ' DeleteSubKey throws if the section has child subkeys.
                 My.Computer.Registry.CurrentUser.DeleteSubKey(key2)
-                Log.logMsg(3, "REG: deleted key: [" & Section & "].")
+                Log.logMsg(MessageType.Warning, "REG: deleted key: [" & Section & "].")
             End If
         Else
             My.Computer.Registry.CurrentUser.DeleteSubKeyTree(keyValue)
-            Log.logMsg(3, "REG: deleted all key: [" & keyValue & "].")
+            Log.logMsg(MessageType.Warning, "REG: deleted all key: [" & keyValue & "].")
         End If
         reg.Close()
         My.Computer.Registry.CurrentUser.Close()
@@ -131,7 +131,7 @@ Public Class Registry
             My.Computer.Registry.CurrentUser.Close()
             reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
             ' set the default value; GetValue() returns this argument if key does not exist
-            Log.logMsg(3, "REG: created new key: [" & Section & "] [" & Key & "] value [" & Value & "].")
+            Log.logMsg(MessageType.Warning, "REG: created new key: [" & Section & "] [" & Key & "] value [" & Value & "].")
         End If
         reg.SetValue(Key, Value)
         reg.Close()
@@ -154,7 +154,7 @@ Public Class Registry
             My.Computer.Registry.CurrentUser.Close()
             reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
             ' set the default value; GetValue() returns this argument if key does not exist
-            Log.logMsg(3, "REG: created new key [" & Section & "] [" & Key & "] value [" & Value.ToString & "].")
+            Log.logMsg(MessageType.Warning, "REG: created new key [" & Section & "] [" & Key & "] value [" & Value.ToString & "].")
         End If
         reg.SetValue(Key, Value)
         reg.Close()

@@ -121,8 +121,8 @@ Public Class SerialCDC
         Me._btAutoEvent2.Reset()
         Me._bt.Start()
         myP += 1
-        Log.logMsg(0, "CDC: created RX [" & Me._bt.Name & "] thread.")
-        Log.logMsg(0, "CDC: RX interrupt mode [" & flagUseEvent.ToString & "].")
+        Log.logMsg(MessageType.Info, "CDC: created RX [" & Me._bt.Name & "] thread.")
+        Log.logMsg(MessageType.Info, "CDC: RX interrupt mode [" & flagUseEvent.ToString & "].")
 
         ' tmrBP timer instantiation
         tmrBP = New Timers.Timer(3000)
@@ -142,7 +142,7 @@ Public Class SerialCDC
     Public Overrides Function WriteData(ByVal msg As String) As Boolean
 
         If Not (comPort.IsOpen = True) Then
-            Log.logMsg(3, "CDC WriteData: Port is closed.")
+            Log.logMsg(MessageType.Warning, "CDC WriteData: Port is closed.")
             Return False
         End If
 
@@ -157,8 +157,8 @@ Public Class SerialCDC
                     Try
                         comPort.Write(msg)
                     Catch ex As Exception
-                        Log.logMsg(3, "CDC WriteData txt: " & ex.Message)
-                        Log.logMsg(3, "CDC WriteData timeout: " & comPort.WriteTimeout.ToString)
+                        Log.logMsg(MessageType.Warning, "CDC WriteData txt: " & ex.Message)
+                        Log.logMsg(MessageType.Warning, "CDC WriteData timeout: " & comPort.WriteTimeout.ToString)
                         Application.DoEvents()
                         Return False
                     End Try
@@ -192,7 +192,7 @@ Public Class SerialCDC
                         comPort.Write(newMsg, 0, newMsg.Length)
 
                     Catch ex As FormatException
-                        Log.logMsg(3, "CDC WriteData hex: " & ex.Message)
+                        Log.logMsg(MessageType.Warning, "CDC WriteData hex: " & ex.Message)
                         Return False
                     End Try
 
@@ -201,7 +201,7 @@ Public Class SerialCDC
                     comPort.Write(msg)
             End Select
         Catch ex As Exception
-            Log.logMsg(3, "CDC WriteData: " & ex.Message)
+            Log.logMsg(MessageType.Warning, "CDC WriteData: " & ex.Message)
             Return False
         End Try
 
@@ -234,19 +234,19 @@ Public Class SerialCDC
             comPort.Open()
             comPort.NewLine = CStr(Chr(13))
 
-            Log.logMsg(0, "CDC: open port [" & _portName & "].")
+            Log.logMsg(MessageType.Info, "CDC: open port [" & _portName & "].")
 
             ' everything is correct
             Return True
         Catch ex As Exception
-            Log.logMsg(4, "CDC: open port error [" & ex.Message & "].")
+            Log.logMsg(MessageType.Error, "CDC: open port error [" & ex.Message & "].")
             Return False
 
         End Try
     End Function
 
     Public Overrides Sub ClosePort()
-        Log.logMsg(0, "CDC: start closing port [" & _portName & "].")
+        Log.logMsg(MessageType.Info, "CDC: start closing port [" & _portName & "].")
 
         tmrBP.Stop()
 
@@ -261,7 +261,7 @@ Public Class SerialCDC
             RemoveHandler comPort.DataReceived, AddressOf DataReceived
             ' Stopped again, as the rx call waited for restarts it.
             tmrBP.Stop()
-            Log.logMsg(0, "CDC: port [" & _portName & "] RX handler removed.")
+            Log.logMsg(MessageType.Info, "CDC: port [" & _portName & "] RX handler removed.")
 
         Else
             _bt.Abort()
@@ -270,17 +270,17 @@ Public Class SerialCDC
         Try
             If comPort.IsOpen Then
                 comPort.Close()
-                Log.logMsg(0, "CDC: port [" & _portName & "] closed.")
+                Log.logMsg(MessageType.Info, "CDC: port [" & _portName & "] closed.")
             End If
         Catch ex As Exception
-            Log.logMsg(4, "CDC: port [" & _portName & "] closing error: " & ex.Message & ".")
+            Log.logMsg(MessageType.Error, "CDC: port [" & _portName & "] closing error: " & ex.Message & ".")
         End Try
 
         Try
             comPort.Dispose()
 
         Catch ex As Exception
-            Log.logMsg(4, "CDC: port [" & _portName & "] dispose error: " & ex.Message & ".")
+            Log.logMsg(MessageType.Error, "CDC: port [" & _portName & "] dispose error: " & ex.Message & ".")
         End Try
 
     End Sub
@@ -309,7 +309,7 @@ Public Class SerialCDC
                 comPort.Open()
             End If
         Catch ex As Exception
-            Log.logMsg(3, "CDC: readLine openPort error [" & ex.Message & "].")
+            Log.logMsg(MessageType.Warning, "CDC: readLine openPort error [" & ex.Message & "].")
             Return ""
         End Try
 
@@ -317,7 +317,7 @@ Public Class SerialCDC
             ' just do a plain read
             str = comPort.ReadLine
         Catch ex As Exception
-            Log.logMsg(3, "CDC: readLine error [" & ex.Message & "].")
+            Log.logMsg(MessageType.Warning, "CDC: readLine error [" & ex.Message & "].")
             str = ""
         End Try
 
@@ -351,7 +351,7 @@ Public Class SerialCDC
                     Exit Sub
                 End If
             Catch ex As Exception
-                Log.logMsg(4, "CDC: receive event error 1 [" & ex.Message & "].")
+                Log.logMsg(MessageType.Error, "CDC: receive event error 1 [" & ex.Message & "].")
                 Exit Sub
             End Try
 
@@ -365,7 +365,7 @@ Public Class SerialCDC
                         Exit Do
                     End If
                 Catch ex As Exception
-                    Log.logMsg(4, "CDC: receive event error 2 [" & ex.Message & "].")
+                    Log.logMsg(MessageType.Error, "CDC: receive event error 2 [" & ex.Message & "].")
                     Exit Do
                 End Try
             Loop
@@ -383,11 +383,11 @@ Public Class SerialCDC
             Try
                 comPort.Read(comBuffer, 0, 5)
             Catch ex As Exception
-                Log.logMsg(4, "CDC: bpI background RX buffer error [" & ex.Message & "].")
+                Log.logMsg(MessageType.Error, "CDC: bpI background RX buffer error [" & ex.Message & "].")
             End Try
 
             If comBuffer(0) <> &H3A Then
-                Log.logMsg(4, "CDC: bpI ERROR ':' not found bytes received:" & bytesNr.ToString)
+                Log.logMsg(MessageType.Error, "CDC: bpI ERROR ':' not found bytes received:" & bytesNr.ToString)
                 resync()
 
             Else
@@ -399,15 +399,15 @@ Public Class SerialCDC
                 ' on as the sweep-off sequence. A count of 0 without a CR falls through to the CR
                 ' check below and is logged.
                 If bytesNr = 1 And comBuffer(4) = 13 Then
-                    Log.logMsg(1, "CDC: bpI Sweep OFF sequence received.")
+                    Log.logMsg(MessageType.Received, "CDC: bpI Sweep OFF sequence received.")
                     ProcessingEventHex(Me, comBuffer)
                 ElseIf bytesNr > maxBufferSize Then
-                    Log.logMsg(4, "CDC: bpI ERROR buffer size: [" & bytesNr.ToString & "].")
+                    Log.logMsg(MessageType.Error, "CDC: bpI ERROR buffer size: [" & bytesNr.ToString & "].")
                     Dim str As String = System.Text.Encoding.ASCII.GetString(comBuffer)
                     ' InStr returns a position, so the Or is non-zero when either reply text
                     ' appears in the header.
                     If InStr(str, "ACK") Or InStr(str, "NAK") Then
-                        Log.logMsg(4, "CDC: bpI ERROR buffer size: ignored [" & str & "].")
+                        Log.logMsg(MessageType.Error, "CDC: bpI ERROR buffer size: ignored [" & str & "].")
                         comPort.DiscardInBuffer()
                     Else
                         resync()
@@ -420,11 +420,11 @@ Public Class SerialCDC
                         Try
                             comBuffer(i + 3) = comPort.ReadByte()
                         Catch ex As Exception
-                            Log.logMsg(4, "CDC: bpI background RX comPort error [" & ex.Message & "].")
+                            Log.logMsg(MessageType.Error, "CDC: bpI background RX comPort error [" & ex.Message & "].")
                             ' The flag is cleared before leaving so a waiting ClosePort can go on.
                             ' The rest of the frame is discarded.
                             flagRunning = False
-                            Log.logMsg(4, "CDC: bpI background RX buffer discarded.")
+                            Log.logMsg(MessageType.Error, "CDC: bpI background RX buffer discarded.")
                             comPort.DiscardInBuffer()
                             Exit Sub
                         End Try
@@ -432,7 +432,7 @@ Public Class SerialCDC
                     If comBuffer(bytesNr + 3) = 13 Then
                         ProcessingEventHex(Me, comBuffer)
                     Else
-                        Log.logMsg(4, "CDC: bpI ERROR CR not found bytes recived:" & bytesNr.ToString)
+                        Log.logMsg(MessageType.Error, "CDC: bpI ERROR CR not found bytes recived:" & bytesNr.ToString)
                     End If
                 End If
             End If
@@ -457,7 +457,7 @@ Public Class SerialCDC
         flagPaused = False
         comPort.WriteTimeout = 3000
         comPort.ReadTimeout = 3000
-        Log.logMsg(0, "CDC: set Read/Write Timeout to: " & 3000.ToString & ".")
+        Log.logMsg(MessageType.Info, "CDC: set Read/Write Timeout to: " & 3000.ToString & ".")
 
         If flagUseEvent Then
             RemoveHandler comPort.DataReceived, AddressOf DataReceived
@@ -466,7 +466,7 @@ Public Class SerialCDC
             _btAutoEvent.Set()
         End If
 
-        Log.logMsg(0, "CDC: resume background RX, [useEvent= " & flagUseEvent.ToString & "].")
+        Log.logMsg(MessageType.Info, "CDC: resume background RX, [useEvent= " & flagUseEvent.ToString & "].")
     End Sub
 
     Public Overrides Sub pauseRX()
@@ -481,11 +481,11 @@ Public Class SerialCDC
             _btAutoEvent.Reset()
         End If
 
-        Log.logMsg(0, "CDC: pause background RX [" & _bt.Name & "].")
+        Log.logMsg(MessageType.Info, "CDC: pause background RX [" & _bt.Name & "].")
 
         comPort.WriteTimeout = 500
         comPort.ReadTimeout = 500
-        Log.logMsg(0, "CDC: set Read/Write Timeout to: " & 500.ToString & ".")
+        Log.logMsg(MessageType.Info, "CDC: set Read/Write Timeout to: " & 500.ToString & ".")
 
     End Sub
 
@@ -533,26 +533,26 @@ Public Class SerialCDC
                     Try
                         comPort.Read(comBuffer, 0, 5)
                     Catch ex As Exception
-                        Log.logMsg(4, "CDC: bpS background RX buffer error [" & ex.Message & "].")
+                        Log.logMsg(MessageType.Error, "CDC: bpS background RX buffer error [" & ex.Message & "].")
                     End Try
 
                     If comBuffer(0) <> &H3A Then
-                        Log.logMsg(4, "CDC: bpS ERROR ':' not found, bytes received [" & bytesNr.ToString & "].")
+                        Log.logMsg(MessageType.Error, "CDC: bpS ERROR ':' not found, bytes received [" & bytesNr.ToString & "].")
                         resync()
                         bytesNr = 1
                     Else
                         bytesNr = (CInt(comBuffer(2)) + CInt(comBuffer(3)) * 256) * 2 + 1
 
                         If bytesNr = 1 And comBuffer(4) = 13 Then
-                            Log.logMsg(1, "CDC: bpS Sweep OFF sequence received.")
+                            Log.logMsg(MessageType.Received, "CDC: bpS Sweep OFF sequence received.")
                             ProcessingEventHex(Me, comBuffer)
                             ' After sweep-off the thread blocks again until resumeRX is called.
                             _btAutoEvent.Reset()
                         ElseIf bytesNr > maxBufferSize Then
-                            Log.logMsg(4, "CDC: bpS ERROR buffer size: [" & bytesNr.ToString & "].")
+                            Log.logMsg(MessageType.Error, "CDC: bpS ERROR buffer size: [" & bytesNr.ToString & "].")
                             Dim str As String = System.Text.Encoding.ASCII.GetString(comBuffer)
                             If InStr(str, "ACK") Or InStr(str, "NAK") Then
-                                Log.logMsg(4, "CDC: bpS ERROR buffer size ignored [" & str & "].")
+                                Log.logMsg(MessageType.Error, "CDC: bpS ERROR buffer size ignored [" & str & "].")
                             Else
                                 resync()
                             End If
@@ -568,7 +568,7 @@ Public Class SerialCDC
                             If comBuffer(bytesNr + 3) = 13 Then
                                 ProcessingEventHex(Me, comBuffer)
                             Else
-                                Log.logMsg(4, "CDC: bpS ERROR CR not found, bytes received [" & bytesNr.ToString & "].")
+                                Log.logMsg(MessageType.Error, "CDC: bpS ERROR CR not found, bytes received [" & bytesNr.ToString & "].")
                                 bytesNr = 1
                             End If
                         End If
@@ -578,14 +578,14 @@ Public Class SerialCDC
             Catch ex As Threading.ThreadAbortException
                 ' The abort from ClosePort ends the thread without restarting the watchdog.
             Catch ex As Exception
-                Log.logMsg(4, "CDC: bpS RX exception [" & ex.Message & "].")
+                Log.logMsg(MessageType.Error, "CDC: bpS RX exception [" & ex.Message & "].")
                 tmrBP.Start()
                 bytesNr = 1
             End Try
         Loop
 
         tmrBP.Stop()
-        Log.logMsg(4, "CDC: bpS unexpected ERROR RX terminated.")
+        Log.logMsg(MessageType.Error, "CDC: bpS unexpected ERROR RX terminated.")
 
         Return True
 
@@ -594,7 +594,7 @@ Public Class SerialCDC
     Private Sub resync()
 
         If comPort.IsOpen Then
-            Log.logMsg(0, "CDC: resync, clear RX/TX buffer & send CMD_SYNC.")
+            Log.logMsg(MessageType.Info, "CDC: resync, clear RX/TX buffer & send CMD_SYNC.")
             ' Both buffers are discarded so the next bytes read start at a fresh frame after the
             ' sync command.
             comPort.DiscardOutBuffer()
@@ -626,7 +626,7 @@ Public Class SerialCDC
         Try
             comPort.Write(CMD_SYNC)
         Catch ex As Exception
-            Log.logMsg(4, "CDC: background RX timer, error [" & ex.Message & "].")
+            Log.logMsg(MessageType.Error, "CDC: background RX timer, error [" & ex.Message & "].")
             pauseRX()
             ClosePort()
             ProcessingConnectionLost(Me, "1a")
@@ -634,12 +634,12 @@ Public Class SerialCDC
         End Try
         retry = retry + 1
         If retry > 3 Then
-            Log.logMsg(3, "CDC: background RX timer retry ERROR, STOP timer.")
+            Log.logMsg(MessageType.Warning, "CDC: background RX timer retry ERROR, STOP timer.")
             pauseRX()
             ClosePort()
             ProcessingConnectionLost(Me, "1b")
         Else
-            Log.logMsg(3, "CDC: background RX timer retry [" & retry.ToString & "], sent CMD_SYNC.")
+            Log.logMsg(MessageType.Warning, "CDC: background RX timer retry [" & retry.ToString & "], sent CMD_SYNC.")
             tmrBP.Start()
         End If
 
@@ -664,7 +664,7 @@ Public Class SerialCDC
             Return comBuffer
         Else
             'not a proper format of Hex string
-            Log.logMsg(3, "CDC: invalid Hex format.")
+            Log.logMsg(MessageType.Warning, "CDC: invalid Hex format.")
             write = False
             Return Nothing
         End If

@@ -128,7 +128,7 @@ Public Class SerialD2XX
         AddHandler tmrTimer.Elapsed, AddressOf tmrTimer_Elapsed
         tmrTimer.Stop()
 
-        logMsg(0, "D2X: created RX [" + _bt.Name + "] thread.")
+        logMsg(MessageType.Info, "D2X: created RX [" + _bt.Name + "] thread.")
     End Sub
 
 
@@ -150,7 +150,7 @@ Public Class SerialD2XX
                 OpenPort()
                 Return False
             Case Else
-                logMsg(0, "Write: " + _portName + " Failed: " + my_Status.ToString + ".")
+                logMsg(MessageType.Info, "Write: " + _portName + " Failed: " + my_Status.ToString + ".")
                 Return False
         End Select
 
@@ -168,7 +168,7 @@ Public Class SerialD2XX
                                            D2XX_Unit_NET.FT_Handle)
 
         If (my_Status <> 0) Then
-            logMsg(0, "D2X: Open " + _portName + " failed status [" + my_Status.ToString + "].")
+            logMsg(MessageType.Info, "D2X: Open " + _portName + " failed status [" + my_Status.ToString + "].")
             Return False
         End If
 
@@ -177,7 +177,7 @@ Public Class SerialD2XX
         my_Status = D2XX_Unit_NET.FT_SetTimeouts(D2XX_Unit_NET.FT_Handle, 500, 500)
 
         If (my_Status <> 0) Then
-            logMsg(0, "D2X: Set timeouts " + _portName + " failed status [" + my_Status.ToString + "].")
+            logMsg(MessageType.Info, "D2X: Set timeouts " + _portName + " failed status [" + my_Status.ToString + "].")
             D2XX_Unit_NET.FT_Close(D2XX_Unit_NET.FT_Handle)
             Return False
         End If
@@ -186,7 +186,7 @@ Public Class SerialD2XX
         my_Status = D2XX_Unit_NET.FT_SetBaudRate(D2XX_Unit_NET.FT_Handle, 115200)
 
         If (my_Status <> 0) Then
-            logMsg(0, "D2X: Set baudrate " + _portName + " failed status [" + my_Status.ToString + "].")
+            logMsg(MessageType.Info, "D2X: Set baudrate " + _portName + " failed status [" + my_Status.ToString + "].")
         End If
 
         ' 8 data bits, one stop bit, no parity.
@@ -195,7 +195,7 @@ Public Class SerialD2XX
                                                         0, _
                                                         0)
         If (my_Status <> 0) Then
-            logMsg(0, "D2X: Set characteristics " + _portName + " failed status [" + my_Status.ToString + "].")
+            logMsg(MessageType.Info, "D2X: Set characteristics " + _portName + " failed status [" + my_Status.ToString + "].")
         End If
 
         my_Status = D2XX_Unit_NET.FT_SetFlowControl(D2XX_Unit_NET.FT_Handle, _
@@ -203,17 +203,17 @@ Public Class SerialD2XX
                                     0, _
                                     0)
         If (my_Status <> 0) Then
-            logMsg(0, "D2X: Set flows " + _portName + " failed status [" + my_Status.ToString + "].")
+            logMsg(MessageType.Info, "D2X: Set flows " + _portName + " failed status [" + my_Status.ToString + "].")
         End If
 
         ' 3 purges both RX and TX, so stale bytes are not read as a frame header.
         my_Status = D2XX_Unit_NET.FT_Purge(D2XX_Unit_NET.FT_Handle, _
                                         3)
         If (my_Status <> 0) Then
-            logMsg(0, "D2X: Purge buffers " + _portName + " failed status [" + my_Status.ToString + "].")
+            logMsg(MessageType.Info, "D2X: Purge buffers " + _portName + " failed status [" + my_Status.ToString + "].")
         End If
 
-        logMsg(0, "D2X: Open port: " + _portName + ".")
+        logMsg(MessageType.Info, "D2X: Open port: " + _portName + ".")
         Return True
 
     End Function
@@ -226,11 +226,11 @@ Public Class SerialD2XX
         my_Status = D2XX_Unit_NET.FT_Close(D2XX_Unit_NET.FT_Handle)
 
         If my_Status <> 0 Then
-            logMsg(0, "Close: " + _portName + " Failed: " + my_Status.ToString + ".")
+            logMsg(MessageType.Info, "Close: " + _portName + " Failed: " + my_Status.ToString + ".")
             Return
         End If
 
-        logMsg(0, "Port: " + _portName + " closed.")
+        logMsg(MessageType.Info, "Port: " + _portName + " closed.")
 
     End Sub
 
@@ -325,23 +325,23 @@ Public Class SerialD2XX
 
     Public Overrides Sub resumeRX()
 
-        logMsg(0, "D2X: set Read/Write Timeout to: " + (3000).ToString + ".")
+        logMsg(MessageType.Info, "D2X: set Read/Write Timeout to: " + (3000).ToString + ".")
         ' The long timeout is set before the gate opens, so the reader's blocking reads can wait
         ' up to 3 s.
         my_Status = D2XX_Unit_NET.FT_SetTimeouts(D2XX_Unit_NET.FT_Handle, 3000, 3000)
         If (my_Status = 0) Then
-            logMsg(0, "D2X: set Read/Write Timeout to: " + (3000).ToString + ".")
+            logMsg(MessageType.Info, "D2X: set Read/Write Timeout to: " + (3000).ToString + ".")
         Else
-            logMsg(3, "D2X: set Read/Write Timeout FAILED status [" + my_Status.ToString + "].")
+            logMsg(MessageType.Warning, "D2X: set Read/Write Timeout FAILED status [" + my_Status.ToString + "].")
         End If
 
         _btAutoEvent.Set()
         tmrTimer.Start()
-        logMsg(0, "D2X: resume background RX [" + _bt.Name + "].")
+        logMsg(MessageType.Info, "D2X: resume background RX [" + _bt.Name + "].")
     End Sub
 
     Public Overrides Sub pauseRX()
-        logMsg(0, "D2X: pause background RX [" + _bt.Name + "].")
+        logMsg(MessageType.Info, "D2X: pause background RX [" + _bt.Name + "].")
         ' The gate is closed before timeouts drop back to 500 ms, so the reader stops at its next
         ' wait; the watchdog stops with it and starts again on resume.
         _btAutoEvent.Reset()
@@ -349,9 +349,9 @@ Public Class SerialD2XX
 
         my_Status = D2XX_Unit_NET.FT_SetTimeouts(D2XX_Unit_NET.FT_Handle, 500, 500)
         If (my_Status = 0) Then
-            logMsg(0, "D2X: set Read/Write Timeout to: " + (500).ToString + ".")
+            logMsg(MessageType.Info, "D2X: set Read/Write Timeout to: " + (500).ToString + ".")
         Else
-            logMsg(3, "D2X: set Read/Write Timeout FAILED status [" + my_Status.ToString + "].")
+            logMsg(MessageType.Warning, "D2X: set Read/Write Timeout FAILED status [" + my_Status.ToString + "].")
         End If
 
     End Sub
@@ -410,14 +410,14 @@ Public Class SerialD2XX
                                 Dim discard_Buffer(loop1 - 1) As Byte
                                 D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_Read_Bytes(D2XX_Unit_NET.FT_Handle, discard_Buffer(0), loop1, Bytes_Read)
                                 Array.Copy(discard_Buffer, 0, Read_Buffer, 5, Math.Max(0, Math.Min(Math.Min(Bytes_Read, loop1), Read_Buffer.Length - 5)))
-                                logMsg(4, "D2X: ERROR buffer size:" + loop1.ToString + ".")
+                                logMsg(MessageType.Error, "D2X: ERROR buffer size:" + loop1.ToString + ".")
 
                                 ' check for an "ACK" response
                                 unused = System.Text.Encoding.ASCII.GetString(Read_Buffer)
                                 ' An ACK or NAK reply read as a header produces a bogus length. In
                                 ' that case the RX buffer is not purged.
                                 If InStr(unused, "ACK") Or InStr(unused, "NAK") Then
-                                    logMsg(4, "D2X: ERROR buffer size: ignored [" + unused + "].")
+                                    logMsg(MessageType.Error, "D2X: ERROR buffer size: ignored [" + unused + "].")
                                 Else
                                     resync()
                                 End If
@@ -443,12 +443,12 @@ Public Class SerialD2XX
                                     If Read_Buffer(Read_Buffer.GetLength(0) - 1) = &HD Then
                                         ProcessingEventHex(Me, Read_Buffer)
                                     Else
-                                        logMsg(4, "D2X: ERROR missed CR.")
+                                        logMsg(MessageType.Error, "D2X: ERROR missed CR.")
                                         resync()
                                         loop1 = 1
                                     End If
                                 Else
-                                    logMsg(4, "D2X: ERROR status:" + D2XX_Unit_NET.FT_Status.ToString + " bytes expected:" + loop1.ToString + " received:" + Bytes_Read.ToString + ".")
+                                    logMsg(MessageType.Error, "D2X: ERROR status:" + D2XX_Unit_NET.FT_Status.ToString + " bytes expected:" + loop1.ToString + " received:" + Bytes_Read.ToString + ".")
                                     resync()
                                     loop1 = 1
                                 End If
@@ -456,20 +456,20 @@ Public Class SerialD2XX
                         End If
                     Else
                         ' no ":" and lost data, reset the buffers
-                        logMsg(4, "D2X: ERROR ':' not found status:" + D2XX_Unit_NET.FT_Status.ToString + " bytes received:" + Bytes_Read.ToString)
+                        logMsg(MessageType.Error, "D2X: ERROR ':' not found status:" + D2XX_Unit_NET.FT_Status.ToString + " bytes received:" + Bytes_Read.ToString)
                         resync()
                         loop1 = 1
                     End If
                 End If
             Catch ex As Exception
-                logMsg(4, "D2X: background RX error [" + ex.Message + "].")
+                logMsg(MessageType.Error, "D2X: background RX error [" + ex.Message + "].")
                 ' Any exception resets the frame state and the loop continues.
                 loop1 = 1
             End Try
         End While
 
         tmrTimer.Stop()
-        logMsg(4, "D2X: unexpected ERROR bp [" + _bt.Name + "] terminated.")
+        logMsg(MessageType.Error, "D2X: unexpected ERROR bp [" + _bt.Name + "] terminated.")
         Return True
 
     End Function
@@ -477,7 +477,7 @@ Public Class SerialD2XX
     Private Sub resync()
         ' 1 purges only the RX queue. Pending TX data is kept.
         D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_Purge(D2XX_Unit_NET.FT_Handle, 1)
-        logMsg(0, "D2X: Resync purge RX buffer." + D2XX_Unit_NET.FT_Status.ToString)
+        logMsg(MessageType.Info, "D2X: Resync purge RX buffer." + D2XX_Unit_NET.FT_Status.ToString)
     End Sub
 
     Public Overrides Sub ProcessingEventHex(ByVal sender As Object, ByVal bufferRX() As Byte)
@@ -506,7 +506,7 @@ Public Class SerialD2XX
             ' Prompts the device after 3 s of silence.
             WriteData(CMD_SYNC)
         Catch ex As Exception
-            logMsg(4, "D2X: background RX timer, error: " + ex.Message)
+            logMsg(MessageType.Error, "D2X: background RX timer, error: " + ex.Message)
             pauseRX()
             ClosePort()
 
@@ -523,7 +523,7 @@ Public Class SerialD2XX
         ' The fourth elapse ends retrying, about 12 s of silence. RX is paused and the port closed
         ' before the loss is reported.
         If retry > 3 Then
-            logMsg(3, "D2X: background RX timer retry ERROR, STOP timer.")
+            logMsg(MessageType.Warning, "D2X: background RX timer retry ERROR, STOP timer.")
             pauseRX()
             ClosePort()
 
@@ -532,7 +532,7 @@ Public Class SerialD2XX
             Return
         End If
 
-        logMsg(3, "D2X: background RX timer retry " + retry.ToString + ", sent CMD_SYNC.")
+        logMsg(MessageType.Warning, "D2X: background RX timer retry " + retry.ToString + ", sent CMD_SYNC.")
 
         tmrTimer.Start()
 

@@ -134,8 +134,8 @@ Public Class SerialVCP
         _btAutoEvent2.Reset()
         _bt.Start()
         myP += 1
-        Log.logMsg(0, "VCP: created RX [" & _bt.Name & "] thread.")
-        Log.logMsg(0, "VCP: RX interrupt mode [" & flagUseEvent.ToString & "].")
+        Log.logMsg(MessageType.Info, "VCP: created RX [" & _bt.Name & "] thread.")
+        Log.logMsg(MessageType.Info, "VCP: RX interrupt mode [" & flagUseEvent.ToString & "].")
 
         ' Receive watchdog: each frame restarts it; each lapse sends the sync command.
         tmrBP = New Timers.Timer(3000)
@@ -185,7 +185,7 @@ Public Class SerialVCP
         Try
             comPort.Write(CMD_SYNC)
         Catch ex As Exception
-            Log.logMsg(4, "VCP: background RX timer, error: " & ex.Message)
+            Log.logMsg(MessageType.Error, "VCP: background RX timer, error: " & ex.Message)
             pauseRX()
             ClosePort()
             ProcessingConnectionLost(Me, "1")
@@ -197,14 +197,14 @@ Public Class SerialVCP
         ' the last one (4 x 3000 ms).
         retry += 1
         If retry > 3 Then
-            Log.logMsg(3, "VCP: background RX timer retry ERROR, STOP timer.")
+            Log.logMsg(MessageType.Warning, "VCP: background RX timer retry ERROR, STOP timer.")
             pauseRX()
             ClosePort()
             ProcessingConnectionLost(Me, "1b")
             Log.logTitle("VCP: connection lost.")
             Exit Sub
         Else
-            Log.logMsg(3, "VCP: background RX timer #" & retry.ToString & ", sent CMD_SYNC.")
+            Log.logMsg(MessageType.Warning, "VCP: background RX timer #" & retry.ToString & ", sent CMD_SYNC.")
         End If
 
         tmrBP.Start()
@@ -219,7 +219,7 @@ Public Class SerialVCP
         If Not (comPort.IsOpen = True) Then
 
             'This is a recurring error.
-            Log.logMsg(3, "VCP WriteData: Port is closed.")
+            Log.logMsg(MessageType.Warning, "VCP WriteData: Port is closed.")
             Return (False)
 
         Else
@@ -235,7 +235,7 @@ Public Class SerialVCP
                             Next
 
                         Catch ex As Exception
-                            Log.logMsg(3, "VCP WriteData txt: " & ex.Message)
+                            Log.logMsg(MessageType.Warning, "VCP WriteData txt: " & ex.Message)
                             Application.DoEvents()
                             Return (False)
                         End Try
@@ -253,7 +253,7 @@ Public Class SerialVCP
 
                         Catch ex As FormatException
                             '   Display error message
-                            Log.logMsg(3, "VCP WriteData hex: " & ex.Message)
+                            Log.logMsg(MessageType.Warning, "VCP WriteData hex: " & ex.Message)
                             Return (False)
                         End Try
 
@@ -263,7 +263,7 @@ Public Class SerialVCP
 
                 End Select
             Catch ex As Exception
-                Log.logMsg(3, "VCP WriteData: " & ex.Message)
+                Log.logMsg(MessageType.Warning, "VCP WriteData: " & ex.Message)
                 Return (False)
             End Try
         End If
@@ -300,10 +300,10 @@ Public Class SerialVCP
             ' readLine relies on CR as the line terminator.
             comPort.NewLine = vbCr
 
-            Log.logMsg(0, "VCP: open port [" & _portName & "].")
+            Log.logMsg(MessageType.Info, "VCP: open port [" & _portName & "].")
             Return (True)
         Catch ex As Exception
-            Log.logMsg(4, "VCP: port [" & _portName & "] open error " & ex.Message & ".")
+            Log.logMsg(MessageType.Error, "VCP: port [" & _portName & "] open error " & ex.Message & ".")
             Return (False)
         End Try
     End Function
@@ -326,7 +326,7 @@ Public Class SerialVCP
             RemoveHandler comPort.DataReceived, AddressOf DataReceived
             ' Stopped again, as the rx call waited for restarts it.
             tmrBP.Stop()
-            Log.logMsg(0, "VCP: port [" & _portName & "] RX handler removed.")
+            Log.logMsg(MessageType.Info, "VCP: port [" & _portName & "] RX handler removed.")
 
         Else
             _bt.Abort()
@@ -336,11 +336,11 @@ Public Class SerialVCP
             If comPort.IsOpen Then
                 comPort.Close()
 
-                Log.logMsg(0, "VCP: close port [" & _portName & "].")
+                Log.logMsg(MessageType.Info, "VCP: close port [" & _portName & "].")
 
             End If
         Catch ex As Exception
-            Log.logMsg(4, "VCP: port [" & _portName & "] close error: " & ex.Message)
+            Log.logMsg(MessageType.Error, "VCP: port [" & _portName & "] close error: " & ex.Message)
         End Try
 
         comPort.Dispose()
@@ -374,14 +374,14 @@ Public Class SerialVCP
                 comPort.Open()
             End If
         Catch ex As Exception
-            Log.logMsg(3, "VCP: readLine openPort error [" & ex.Message & "].")
+            Log.logMsg(MessageType.Warning, "VCP: readLine openPort error [" & ex.Message & "].")
             Return ""
         End Try
 
         Try
             line = comPort.ReadLine()
         Catch ex As Exception
-            Log.logMsg(3, "VCP: readLine error [" & ex.Message & "].")
+            Log.logMsg(MessageType.Warning, "VCP: readLine error [" & ex.Message & "].")
             enableEvent()
             Return ""
         End Try
@@ -419,7 +419,7 @@ Public Class SerialVCP
         Try
             If Not comPort.IsOpen Then Exit Sub
         Catch ex As Exception
-            Log.logMsg(4, "VCP: receive event error 1 [" & ex.Message & "].")
+            Log.logMsg(MessageType.Error, "VCP: receive event error 1 [" & ex.Message & "].")
             Exit Sub
         End Try
 
@@ -432,7 +432,7 @@ Public Class SerialVCP
                         Exit Do
                     End If
                 Catch ex As Exception
-                    Log.logMsg(4, "VCP: receive event error 2 [" & ex.Message & "].")
+                    Log.logMsg(MessageType.Error, "VCP: receive event error 2 [" & ex.Message & "].")
                     Exit Do
                 End Try
             Loop
@@ -454,7 +454,7 @@ Public Class SerialVCP
             Try
                 comPort.Read(buf, 0, 5)
             Catch ex As Exception
-                Log.logMsg(4, "VCP: bpI background RX comPort error [" & ex.Message & "].")
+                Log.logMsg(MessageType.Error, "VCP: bpI background RX comPort error [" & ex.Message & "].")
                 flagRunning = False
                 Exit Sub
             End Try
@@ -464,17 +464,17 @@ Public Class SerialVCP
 
                 ' Count 0 with CR in byte 4 is the 5-byte sweep-off frame.
                 If bytesNr = 1 And buf(4) = 13 Then
-                    Log.logMsg(1, "VCP: bpI Sweep OFF sequence received.")
+                    Log.logMsg(MessageType.Received, "VCP: bpI Sweep OFF sequence received.")
                     ProcessingEventHex(Me, buf)
 
                 ElseIf bytesNr > maxBufferSize Then
                     ' A header that declares more than 8192 bytes is not a data frame. An ACK or
                     ' NAK text reply is only logged; anything else forces a resync.
-                    Log.logMsg(4, "VCP: bpI ERROR buffer size: [" & bytesNr.ToString & "].")
+                    Log.logMsg(MessageType.Error, "VCP: bpI ERROR buffer size: [" & bytesNr.ToString & "].")
                     Dim strResponce As String
                     strResponce = System.Text.Encoding.ASCII.GetString(buf)
                     If (InStr(strResponce, "ACK") Or InStr(strResponce, "NAK")) Then
-                        Log.logMsg(4, "VCP: bpI ERROR buffer size: ignored [" & strResponce & "].")
+                        Log.logMsg(MessageType.Error, "VCP: bpI ERROR buffer size: ignored [" & strResponce & "].")
                     Else
                         resync()
                     End If
@@ -489,7 +489,7 @@ Public Class SerialVCP
                             buf(i + 3) = comPort.ReadByte()
                         Next
                     Catch ex As Exception
-                        Log.logMsg(4, "VCP: bpI background RX comPort error [" & ex.Message & "].")
+                        Log.logMsg(MessageType.Error, "VCP: bpI background RX comPort error [" & ex.Message & "].")
                         flagRunning = False
                         Exit Sub
                     End Try
@@ -497,12 +497,12 @@ Public Class SerialVCP
                     If buf(bytesNr + 3) = 13 Then
                         ProcessingEventHex(Me, buf)
                     Else
-                        Log.logMsg(4, "VCP: bpI ERROR CR not found bytes recived:" & bytesNr.ToString)
+                        Log.logMsg(MessageType.Error, "VCP: bpI ERROR CR not found bytes recived:" & bytesNr.ToString)
                     End If
                 End If
 
             Else
-                Log.logMsg(4, "VCP: bpI ERROR ':' not found bytes recived:" & bytesNr.ToString)
+                Log.logMsg(MessageType.Error, "VCP: bpI ERROR ':' not found bytes recived:" & bytesNr.ToString)
                 resync()
             End If
 
@@ -523,7 +523,7 @@ Public Class SerialVCP
         retry = 0
         flagPaused = False
 
-        Log.logMsg(0, "VCP: set Read/Write Timeout to: " & 3000.ToString & ".")
+        Log.logMsg(MessageType.Info, "VCP: set Read/Write Timeout to: " & 3000.ToString & ".")
         comPort.WriteTimeout = 3000
         comPort.ReadTimeout = 3000
 
@@ -534,7 +534,7 @@ Public Class SerialVCP
             _btAutoEvent.Set()
         End If
 
-        Log.logMsg(0, "VCP: resume background RX, [useEvent= " & flagUseEvent.ToString() & "].")
+        Log.logMsg(MessageType.Info, "VCP: resume background RX, [useEvent= " & flagUseEvent.ToString() & "].")
 
     End Sub
 
@@ -554,11 +554,11 @@ Public Class SerialVCP
             _btAutoEvent.Reset()
         End If
 
-        Log.logMsg(0, "VCP: pause background RX [" & _bt.Name & "].")
+        Log.logMsg(MessageType.Info, "VCP: pause background RX [" & _bt.Name & "].")
         comPort.WriteTimeout = 500
         comPort.ReadTimeout = 500
 
-        Log.logMsg(0, "VCP: set Read/Write Timeout to: " & 500.ToString & ".")
+        Log.logMsg(MessageType.Info, "VCP: set Read/Write Timeout to: " & 500.ToString & ".")
     End Sub
 
 
@@ -609,11 +609,11 @@ Public Class SerialVCP
                             _btAutoEvent.Reset()
 
                         ElseIf stateMachine > maxBufferSize Then
-                            Log.logMsg(4, "VCP: bpS ERROR buffer size:" & stateMachine.ToString & ".")
+                            Log.logMsg(MessageType.Error, "VCP: bpS ERROR buffer size:" & stateMachine.ToString & ".")
                             Dim strResponce As String
                             strResponce = System.Text.Encoding.ASCII.GetString(bufferRX)
                             If (InStr(strResponce, "ACK") Or InStr(strResponce, "NAK")) Then
-                                Log.logMsg(4, "VCP: bpS ERROR buffer size: ignored [" & strResponce & "].")
+                                Log.logMsg(MessageType.Error, "VCP: bpS ERROR buffer size: ignored [" & strResponce & "].")
                             Else
                                 resync()
                             End If
@@ -637,12 +637,12 @@ Public Class SerialVCP
                             If bufferRX(bufferRX.GetLength(0) - 1) = 13 Then 'check for CR
                                 ProcessingEventHex(Me, bufferRX)
                             Else
-                                Log.logMsg(4, "VCP: bpS ERROR CR not found bytes recived:" & stateMachine.ToString)
+                                Log.logMsg(MessageType.Error, "VCP: bpS ERROR CR not found bytes recived:" & stateMachine.ToString)
                                 stateMachine = 1
                             End If
                         End If
                     Else
-                        Log.logMsg(4, "VCP: bpS ERROR ':' not found bytes recived:" & stateMachine.ToString)
+                        Log.logMsg(MessageType.Error, "VCP: bpS ERROR ':' not found bytes recived:" & stateMachine.ToString)
                         resync()
                         stateMachine = 1
                     End If
@@ -650,14 +650,14 @@ Public Class SerialVCP
             Catch ex As ThreadAbortException
                 ' The abort from ClosePort ends the thread without restarting the watchdog.
             Catch ex As Exception
-                Log.logMsg(4, "VCP: bpS error [" & ex.Message & "].")
+                Log.logMsg(MessageType.Error, "VCP: bpS error [" & ex.Message & "].")
                 tmrBP.Start()
                 stateMachine = 1
             End Try
         Loop Until stateMachine = 0
 
         tmrBP.Stop()
-        Log.logMsg(4, "VCP: bpS unexpected ERROR [" & _bt.Name & "] terminated.")
+        Log.logMsg(MessageType.Error, "VCP: bpS unexpected ERROR [" & _bt.Name & "] terminated.")
         Return True
     End Function
 
@@ -667,11 +667,11 @@ Public Class SerialVCP
     ''' </summary>
     Private Sub resync()
         If Not comPort.IsOpen Then
-            Log.logMsg(0, "VCP: resync, port is closed.")
+            Log.logMsg(MessageType.Info, "VCP: resync, port is closed.")
             Exit Sub
         End If
 
-        Log.logMsg(0, "VCP: resync, clear RX/TX buffer & send CMD_SYNC.")
+        Log.logMsg(MessageType.Info, "VCP: resync, clear RX/TX buffer & send CMD_SYNC.")
         comPort.DiscardInBuffer()
         enableEvent()
 
@@ -710,7 +710,7 @@ Public Class SerialVCP
             write = True
             Return (comBuffer)
         Else
-            Log.logMsg(3, "Invalid Hex format.")
+            Log.logMsg(MessageType.Warning, "Invalid Hex format.")
             write = False
             Return Nothing
         End If

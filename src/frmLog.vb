@@ -107,7 +107,7 @@ Public Class frmLog
     Private Sub SetDisplayText(ByVal newText As String, ByVal messageType As Integer)
 
 
-        If (messageType = 5) Then
+        If (messageType = Log.MessageType.Fatal) Then
             ' Turns the whole list red, not just this line, and stays red. The message box holds
             ' up the UI thread until it is closed.
             lbHex.ForeColor = Color.Red

@@ -56,7 +56,7 @@ Public Class frmMain
             registry.WriteRegistry("Main", "SwrMeterPosY", Me.Location.Y)
         End If
 
-        Log.logMsg(0, "SWR: SwrMeter program exit.")
+        Log.logMsg(MessageType.Info, "SWR: SwrMeter program exit.")
         ' terminate log
         If Log.flagDebug Then
             Log.logTitle("Closing debug mode")
@@ -85,7 +85,7 @@ Public Class frmMain
         ' bridge unit definition first time (next time let user change)
         ' and check if bridge_unit key exists
         bridge = registry.ReadRegistry("Main", "Bridge", "NONE")
-        Log.logMsg(0, "SWR: SWM unit [" & bridge & "].")
+        Log.logMsg(MessageType.Info, "SWR: SWM unit [" & bridge & "].")
         If bridge = "NONE" Then
             ' The bridge selection dialog appears only when no Bridge key is stored.
             frmSelectBridge.ShowDialog()
@@ -129,7 +129,7 @@ Public Class frmMain
         If (swrAlarmMode = 0) Then
             btnSwrAlarm.Visible = False
         End If
-        Log.logMsg(0, "SWR: alarm mode [" & swrAlarmMode.ToString() & "], delay [" & tmrSwrAlarm.Interval.ToString() & "].")
+        Log.logMsg(MessageType.Info, "SWR: alarm mode [" & swrAlarmMode.ToString() & "], delay [" & tmrSwrAlarm.Interval.ToString() & "].")
 
         ' set OnAir form depending on Form saved coordinates
         frmOnAir.Show()
@@ -192,7 +192,7 @@ Public Class frmMain
 
         ' The message box is modal, so the log line is written only after the user dismisses it.
         MsgBox("[" & status & "] Connection lost.", MsgBoxStyle.Exclamation, "SWR Meter")
-        Log.logMsg(3, "SWR: SWM unit NOT CONNECTED.")
+        Log.logMsg(MessageType.Warning, "SWR: SWM unit NOT CONNECTED.")
     End Sub
     ' Data power available event from connection thread
     Private Sub updateDataChannel(ByVal sender As Object, ByVal bufferRX() As Byte)
@@ -206,13 +206,13 @@ Public Class frmMain
             ' and still lets ChB update.
             frmChA.panelChA.meterData = dataRead.readMeter(bufferRX, 0) ' 0 means ChA
         Catch ex As Exception
-            Log.logMsg(4, "SWR: ERROR data chA [" & ex.Message & "].")
+            Log.logMsg(MessageType.Error, "SWR: ERROR data chA [" & ex.Message & "].")
         End Try
 
         Try
             frmChB.panelChB.meterData = dataRead.readMeter(bufferRX, 1) ' 1 means ChB
         Catch ex As Exception
-            Log.logMsg(4, "SWR: ERROR data chB [" & ex.Message & "].")
+            Log.logMsg(MessageType.Error, "SWR: ERROR data chB [" & ex.Message & "].")
         End Try
 
         ' Check if any output is On Air
@@ -230,10 +230,10 @@ Public Class frmMain
     End Sub
     Private Sub connect()
         Log.logTitle("Start Connection")
-        Log.logMsg(0, "SWR: SWM unit starting connection.")
+        Log.logMsg(MessageType.Info, "SWR: SWM unit starting connection.")
         frmConnect.ShowDialog()
         If frmConnect.status = 2 Then
-            Log.logMsg(0, "SWR: SWM unit CONNECTED.")
+            Log.logMsg(MessageType.Info, "SWR: SWM unit CONNECTED.")
             setOnLineButton(True)
             If flagDataLog Then
                 setOnLineLed(3)
@@ -243,13 +243,13 @@ Public Class frmMain
         Else ' not connected
             setOnLineButton(False)
             setOnLineLed(0)
-            Log.logMsg(3, "SWR: SWM unit NOT CONNECTED.")
+            Log.logMsg(MessageType.Warning, "SWR: SWM unit NOT CONNECTED.")
         End If
         Log.logTitle("Start Connection executed")
     End Sub
     Private Sub disconnect()
         Log.logTitle("Stop Connection")
-        Log.logMsg(0, "SWR: SWM unit closing connection.")
+        Log.logMsg(MessageType.Info, "SWR: SWM unit closing connection.")
 
         ' turn off TimerRcvFast
         frmConnect.stopContinuosRxData()
@@ -258,7 +258,7 @@ Public Class frmMain
         
         setOnLineButton(False)
         setOnLineLed(0)
-        Log.logMsg(0, "SWR: SWM unit connection CLOSED.")
+        Log.logMsg(MessageType.Info, "SWR: SWM unit connection CLOSED.")
 
         CommonFunctions.versionFW = "--.--"
 
@@ -284,23 +284,23 @@ Public Class frmMain
 
         ' read configuration file from SWM unit
         If frmConnect.status = 2 Then
-            Log.logMsg(2, "SWR: SWM unit read parameters.")
+            Log.logMsg(MessageType.Sent, "SWR: SWM unit read parameters.")
             ' Each command ends with CR. An empty reply counts as failure and leaves the earlier
             ' values in place.
             ris = frmConnect.sendAndReceive(CMD_Config)
             If ris <> "" Then
                 dataRead.readBridgeConfig(ris)
             Else
-                Log.logMsg(4, "SWR: SWM unit ERROR reading configuration.")
+                Log.logMsg(MessageType.Error, "SWR: SWM unit ERROR reading configuration.")
             End If
             ris = frmConnect.sendAndReceive(CMD_RxScaleMultiplier)
             If ris <> "" Then
                 dataRead.readScaleMultiplier(ris)
             Else
-                Log.logMsg(4, "SWR: SWM unit ERROR reading scale multiplier.")
+                Log.logMsg(MessageType.Error, "SWR: SWM unit ERROR reading scale multiplier.")
             End If
         Else ' use DEFAULT parameters (as when connected)
-            Log.logMsg(3, "SWR: SWM unit not connected, use DEFAULT values.")
+            Log.logMsg(MessageType.Warning, "SWR: SWM unit not connected, use DEFAULT values.")
         End If
 
         ' Show ChA form depending on saved coordinates
@@ -408,13 +408,13 @@ Public Class frmMain
                 msgFileCreation = "SWR: Open/Create DataLog ["
             End If
         Catch e As Exception
-            Log.logMsg(4, "SWR: ERROR(0) opening/creating DataLog [" & e.Message & "].")
+            Log.logMsg(MessageType.Error, "SWR: ERROR(0) opening/creating DataLog [" & e.Message & "].")
             ' Resets the button, LED and menu to the logging-off state so the GUI does not show
             ' logging that never started.
             stopDataLog()
             Exit Sub
         End Try
-        Log.logMsg(0, msgFileCreation & dataLogFileName & "].")
+        Log.logMsg(MessageType.Info, msgFileCreation & dataLogFileName & "].")
 
         ' Must be present to avoid ignore field inside FRGraph or default viewer
         headFile = "DateTime;PwrDirA;PwrRefA;PwrDirMaxA;PwrRefMaxA;PwrDirB;PwrRefB;PwrDirMaxB;PwrRefMaxB"
@@ -432,7 +432,7 @@ Public Class frmMain
         setOnLineLed(3)
         tsmLog.Checked = True
 
-        Log.logMsg(0, "SWR: Start collecting DataLog.")
+        Log.logMsg(MessageType.Info, "SWR: Start collecting DataLog.")
     End Sub
     ' Write Data; when DataPwrZero is set, records with no power are not written
     '
@@ -455,7 +455,7 @@ Public Class frmMain
             streamWrite = New StreamWriter(dataLogFileName, True)
         Catch ex As Exception
             ' The file may be held by another program for a while: the next tick tries again.
-            Log.logMsg(4, "SWR: ERROR(2) writing DataLog file [" & ex.Message & "].")
+            Log.logMsg(MessageType.Error, "SWR: ERROR(2) writing DataLog file [" & ex.Message & "].")
             tmrDataLog.Enabled = True ' attiva nuova lettura file CSV
             Exit Sub
         End Try
@@ -475,7 +475,7 @@ Public Class frmMain
                 streamWrite.Close()
                 tmrDataLog.Enabled = True ' attiva nuova lettura file CSV
             Catch ex As Exception
-                Log.logMsg(4, "SWR: ERROR(2) writing DataLog file [" & ex.Message & "].")
+                Log.logMsg(MessageType.Error, "SWR: ERROR(2) writing DataLog file [" & ex.Message & "].")
                 tmrDataLog.Enabled = True ' attiva nuova lettura file CSV
             End Try
         End SyncLock
@@ -497,7 +497,7 @@ Public Class frmMain
             stream.Write(CSV_CHAR)
             stream.Write(data.wRevMax)
         Catch ex As Exception
-            Log.logMsg(4, "SWR: ERROR(1) writing DataLog file [" & ex.Message & "].")
+            Log.logMsg(MessageType.Error, "SWR: ERROR(1) writing DataLog file [" & ex.Message & "].")
         End Try
     End Sub
     ' Stop DataLog operations
@@ -508,7 +508,7 @@ Public Class frmMain
         setOnLineLed(2)
         tsmLog.Checked = False
 
-        Log.logMsg(0, "SWR: Stop collecting DataLog.")
+        Log.logMsg(MessageType.Info, "SWR: Stop collecting DataLog.")
         Log.logTitle("Stop DataLog mode")
     End Sub
     ' Start SWR Alarm timer
@@ -634,12 +634,12 @@ Public Class frmMain
             ' The mode is re-read because disabling set it to 0.
             swrAlarmMode = registry.ReadRegistry("Main", "SwrAlarmMode", 0)
             enableSwrAlarm()
-            Log.logMsg(0, "SWR: alarm enabled.")
+            Log.logMsg(MessageType.Info, "SWR: alarm enabled.")
         Else
             btnSwrAlarm.Text = "Enable SWR Alarm"
             swrAlarmMode = 0
             tmrSwrAlarm.Enabled = False
-            Log.logMsg(0, "SWR: alarm disabled.")
+            Log.logMsg(MessageType.Info, "SWR: alarm disabled.")
         End If
     End Sub
 
@@ -663,7 +663,7 @@ Public Class frmMain
 
     Private Sub tsmSleep_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsmSleep.Click
         If frmConnect.status = 2 Then
-            Log.logMsg(0, "SWR: Switch OFF SWM unit.")
+            Log.logMsg(MessageType.Info, "SWR: Switch OFF SWM unit.")
             ' Once the unit is switched off, status is set to 0 so FormClosing does not try
             ' stopConnection on it; receiving stops and the port closes here instead, without a
             ' command.
@@ -750,23 +750,23 @@ Public Class frmMain
         ' branch.
         swrAlarmCounter += 1
         If (swrAlarmCounter > 10) Then
-            Log.logMsg(0, "SWR: alarm disabled, counter overflow [" & swrAlarmCounter.ToString() & "].")
+            Log.logMsg(MessageType.Info, "SWR: alarm disabled, counter overflow [" & swrAlarmCounter.ToString() & "].")
             swrAlarmMode = 0
             swrAlarmCounter = 0
             btnSwrAlarm.Text = "Enable SWR Alarm"
         End If
-        Log.logMsg(0, "SWR: Alarm engaged, mode[" & swrAlarmMode.ToString() & "].")
+        Log.logMsg(MessageType.Info, "SWR: Alarm engaged, mode[" & swrAlarmMode.ToString() & "].")
 
         Select Case swrAlarmMode
             Case 0 'disabled
-                Log.logMsg(0, "SWR: alarm disabled.")
+                Log.logMsg(MessageType.Info, "SWR: alarm disabled.")
             Case 1  'message
                 ' The mode is cleared before the modal MsgBox because the timer keeps running. A
                 ' tick that arrives while the box is open then finds mode 0.
                 swrAlarmMode = 0
                 MsgBox("SWR ALARM has been engaged (alarm will be disabled).", MsgBoxStyle.Exclamation, "SWR Alarm Engaed")
                 btnSwrAlarm.Text = "Enable SWR Alarm"
-                Log.logMsg(0, "SWR: alarm disabled.")
+                Log.logMsg(MessageType.Info, "SWR: alarm disabled.")
             Case 2  'message and reset
                 ' The timer stops and, as in mode 1, the mode is cleared while the modal MsgBox is
                 ' open, so no reading restarts it; the mode is set again before the restart.
@@ -775,27 +775,27 @@ Public Class frmMain
                 MsgBox("SWR ALARM has been engaged [" & swrAlarmCounter.ToString() & "]." & Chr(13) & "Alarm will be restarted.",
                        MsgBoxStyle.Exclamation, "SWR Alarm Engaed")
                 swrAlarmMode = 2
-                Log.logMsg(0, "SWR: alarm enabled.")
+                Log.logMsg(MessageType.Info, "SWR: alarm enabled.")
                 enableSwrAlarm()
             Case 3  'disable and execute pgm
                 ' Mode 3 fires once: the mode is cleared before the program starts, and a failed
                 ' start is only logged.
                 swrAlarmMode = 0
                 btnSwrAlarm.Text = "Enable SWR Alarm"
-                Log.logMsg(0, "SWR: disable alarm & execute: [" & swrProgramName & "].")
+                Log.logMsg(MessageType.Info, "SWR: disable alarm & execute: [" & swrProgramName & "].")
                 Try
                     ' Process.Start opens the file with its associated program, so a sound file
                     ' such as the default path is played rather than executed.
                     System.Diagnostics.Process.Start(swrProgramName)
                 Catch ee As Exception
-                    Log.logMsg(0, "SWR: execute ERROR [" & ee.Message & "].")
+                    Log.logMsg(MessageType.Info, "SWR: execute ERROR [" & ee.Message & "].")
                 End Try
             Case 4  'repeted and execute pgm on reset
-                Log.logMsg(0, "SWR: enable alarm again & execute [" & swrProgramName & "].")
+                Log.logMsg(MessageType.Info, "SWR: enable alarm again & execute [" & swrProgramName & "].")
                 Try
                     System.Diagnostics.Process.Start(swrProgramName)
                 Catch ee As Exception
-                    Log.logMsg(0, "SWR: execute ERROR [" & ee.Message & "].")
+                    Log.logMsg(MessageType.Info, "SWR: execute ERROR [" & ee.Message & "].")
                 End Try
                 enableSwrAlarm()
         End Select

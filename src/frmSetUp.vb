@@ -35,7 +35,7 @@ Public Class frmSetUp
                 Exit Sub
             End If
 
-            Call logMsg(3, "SET: NOT CONNECTED, continue SETUP mode")
+            Call logMsg(MessageType.Warning, "SET: NOT CONNECTED, continue SETUP mode")
         Else
             lblPortInUse.Text = "Connected to port: " & frmConnect.portInUse
         End If
@@ -67,7 +67,7 @@ Public Class frmSetUp
             lbPort.Items.Add(item)
             temp = temp + item + " "
         Next
-        Call logMsg(0, "SET: Port list: " & temp)
+        Call logMsg(MessageType.Info, "SET: Port list: " & temp)
     End Sub
 
     '------------------------------------------------------------------------------------- 
@@ -323,7 +323,7 @@ Public Class frmSetUp
         If (frmConnect.status = 0) Then
             MsgBox("The SWM unit is not connected." & vbCr & _
              "The on line parameters will be NOT SAVED.", vbExclamation, "SWR Meter")
-            Call logMsg(3, "SET: SWM unit not Connected, on line parameters NOT SAVED.")
+            Call logMsg(MessageType.Warning, "SET: SWM unit not Connected, on line parameters NOT SAVED.")
         End If
         ' Values are saved before the restart so the new instance reads them from the registry.
         updateParameters()
@@ -378,7 +378,7 @@ Public Class frmSetUp
                "Please confirm.", vbCritical + vbOKCancel, "SetUp - Restore defaults") = vbCancel Then
             Exit Sub
         End If
-        Call logMsg(0, "SET: delete windows registry.")
+        Call logMsg(MessageType.Info, "SET: delete windows registry.")
         ' After the keys are deleted the program ends. On the next start every ReadRegistry call
         ' falls back to its default value.
         registry.DeleteRegistry(Nothing, Nothing)
@@ -419,9 +419,9 @@ Public Class frmSetUp
                 Dim pgmName As String
                 pgmName = OpenFileDialog1.FileName
                 tbSwrUserPgm.Text = pgmName
-                Call logMsg(0, "SET: Alarm pgm to run: " & pgmName)
+                Call logMsg(MessageType.Info, "SET: Alarm pgm to run: " & pgmName)
             Catch ex As Exception
-                Call logMsg(0, "SET: Alarm pgm to run ERROR " & ex.Message)
+                Call logMsg(MessageType.Info, "SET: Alarm pgm to run ERROR " & ex.Message)
             End Try
         End If
     End Sub
