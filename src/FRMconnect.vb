@@ -142,7 +142,7 @@ Public Class frmConnect
 
         Dim response As String
 
-        myStatus = 1
+        myStatus = onLineStatus.inProgress
 
         Try
             If (comm.FindTheHid()) Then
@@ -164,7 +164,7 @@ Public Class frmConnect
                     descrFW = DESC_ID_1
                     Log.logMsg(MessageType.Info, "CON: board [" & Mid(response, 8, 10) & _
                                "] [" & versionFW & "] FOUND on port [" & portName & "].")
-                    myStatus = 2
+                    myStatus = onLineStatus.onLine
                     testHid = True
 
                 ElseIf (InStr(response, STR_ID_2, CompareMethod.Text) > 0) Then
@@ -174,29 +174,29 @@ Public Class frmConnect
                     descrFW = DESC_ID_2
                     Log.logMsg(MessageType.Info, "CON: board [" & Mid(response, 8, 10) & _
                                "] [" & versionFW & "] FOUND on port [" & portName & "].")
-                    myStatus = 2
+                    myStatus = onLineStatus.onLine
                     testHid = True
 
                 Else
                     Log.logMsg(MessageType.Warning, "CON: board not recognized, got [" & response & "].")
-                    myStatus = 0
+                    myStatus = onLineStatus.offLine
                     testHid = False
                 End If
 
             Else
                 Log.logMsg(MessageType.Info, "CON: *** NO board FOUND ***.")
-                myStatus = 0
+                myStatus = onLineStatus.offLine
 
                 testHid = False
             End If
 
         Catch ex As Exception
 
-            myStatus = 0
+            myStatus = onLineStatus.offLine
 
             Log.logMsg(MessageType.Info, "CON: testHid exception [" & ex.Message & "].")
 
-            myStatus = 0
+            myStatus = onLineStatus.offLine
 
             testHid = False
         End Try
@@ -205,7 +205,7 @@ Public Class frmConnect
 
     Private Function testSerial() As Boolean
         Dim myPortName As String
-        myStatus = 1
+        myStatus = onLineStatus.inProgress
 
         Try
             ' Auto mode tries the last used port first, then every listed port; forced mode tries
@@ -235,7 +235,7 @@ Public Class frmConnect
                     lblMessage.Text = myPortName
                     lblMessage.Refresh()
                     Me.Refresh()
-                    myStatus = 2
+                    myStatus = onLineStatus.onLine
                     Return True
                 Else
                     ' The loop variable is the class field, so after a hit portName holds the
@@ -247,7 +247,7 @@ Public Class frmConnect
 
                         If testPort(portName) Then
                             registry.WriteRegistry("UsbPort", "LastPort", portName)
-                            myStatus = 2
+                            myStatus = onLineStatus.onLine
                             Return True
 
                         End If
@@ -268,14 +268,14 @@ Public Class frmConnect
                 lblMessage.Refresh()
 
                 If testPort(portName) Then
-                    myStatus = 2
+                    myStatus = onLineStatus.onLine
                     Return True
                 End If
 
             End If
 
             ' not found
-            myStatus = 0
+            myStatus = onLineStatus.offLine
 
             Log.logMsg(MessageType.Warning, "CON: *** NO board FOUND ***.")
 
@@ -283,7 +283,7 @@ Public Class frmConnect
 
         Catch ex As Exception
 
-            myStatus = 0
+            myStatus = onLineStatus.offLine
 
             Log.logMsg(MessageType.Info, "CON: testSerial exception [" & ex.Message & "].")
 
@@ -383,7 +383,7 @@ Public Class frmConnect
     End Sub
 
     Private Sub myThreadConnectionLost(ByVal sender As Object, ByVal status As String)
-        myStatus = 0
+        myStatus = onLineStatus.offLine
         Raise(connectionLostEvent, New Object() {sender, status})
     End Sub
 
@@ -411,14 +411,14 @@ Public Class frmConnect
     Private Sub setOffLine()
 
         stopOnlineTimer()
-        myStatus = 0
+        myStatus = onLineStatus.offLine
         Log.logMsg(MessageType.Info, "CON: offline disable alive timer.")
     End Sub
 
     Private Sub setOnLine()
 
         Log.logMsg(MessageType.Info, "CON: online enable alive timer.")
-        myStatus = 2
+        myStatus = onLineStatus.onLine
         startOnLineTimer()
 
     End Sub
@@ -438,7 +438,7 @@ Public Class frmConnect
 
         comm.ClosePort()
 
-        myStatus = 0
+        myStatus = onLineStatus.offLine
         Log.logMsg(MessageType.Info, "CON: connection on port [" & portName & "] closed.")
     End Sub
 
@@ -631,9 +631,9 @@ Public Class frmConnect
 
             tryToConnect()
 
-            ' Status 2 means a unit was found and the retries stop; otherwise the loop waits 2 s,
+            ' On line means a unit was found and the retries stop; otherwise the loop waits 2 s,
             ' then tries again.
-            If myStatus = 2 Then
+            If myStatus = onLineStatus.onLine Then
                 Exit For
             End If
 
@@ -651,7 +651,7 @@ Public Class frmConnect
     End Sub
 
     Private Sub btnContinue_Click1(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnContinue.Click
-        ' The dialog is only hidden; status stays 0 and the alive timer stays stopped. Ending it
+        ' The dialog is only hidden; status stays off line and the alive timer stays stopped. Ending it
         ' through DialogResult lets Mono enable the other windows again, as hiding it does not.
         Me.DialogResult = Windows.Forms.DialogResult.Cancel
         Log.logMsg(MessageType.Info, "CON: continue OFF LINE")
@@ -709,7 +709,7 @@ Public Class frmConnect
             Log.flagDebug = flagDebugStatus
             Log.logMsg(MessageType.Warning, "CON: connection LOST")
             comm.ClosePort()
-            myStatus = 0
+            myStatus = onLineStatus.offLine
             RaiseEvent connectionLost(Me, "2")
         End If
 

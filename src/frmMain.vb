@@ -44,7 +44,7 @@ Public Class frmMain
     Private Sub frmMain_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Log.logTitle("Start closing program")
         ' Attempt to disconnect properly
-        If frmConnect.status = 2 Then
+        If frmConnect.status = onLineStatus.onLine Then
             frmConnect.stopConnection()
         End If
         saveStatus()
@@ -109,7 +109,7 @@ Public Class frmMain
         ' start connection when app is opened
         If registry.ReadRegistry("UsbPort", "AutoConnect", True) Then
             ' Connecting has to come before readStatus, which asks the unit for its configuration
-            ' only when status is 2.
+            ' only when it is on line.
             connect()
         End If
 
@@ -137,7 +137,7 @@ Public Class frmMain
         frmOnAir.Visible = registry.ReadRegistry("Main", "OnAirVisible", False)
 
         ' start acquisition from SWM unit
-        If frmConnect.status = 2 Then
+        If frmConnect.status = onLineStatus.onLine Then
             frmConnect.startContinuosRxData()
             If (swrAlarmMode <> 0) Then
                 btnSwrAlarm.Visible = True
@@ -196,8 +196,8 @@ Public Class frmMain
     End Sub
     ' Data power available event from connection thread
     Private Sub updateDataChannel(ByVal sender As Object, ByVal bufferRX() As Byte)
-        ' Readings that arrive after the connection left state 2 are dropped.
-        If frmConnect.status <> 2 Then
+        ' Readings that arrive while the connection is not on line are dropped.
+        If frmConnect.status <> onLineStatus.onLine Then
             Exit Sub
         End If
 
@@ -232,7 +232,7 @@ Public Class frmMain
         Log.logTitle("Start Connection")
         Log.logMsg(MessageType.Info, "SWR: SWM unit starting connection.")
         frmConnect.ShowDialog()
-        If frmConnect.status = 2 Then
+        If frmConnect.status = onLineStatus.onLine Then
             Log.logMsg(MessageType.Info, "SWR: SWM unit CONNECTED.")
             setOnLineButton(True)
             If flagDataLog Then
@@ -283,7 +283,7 @@ Public Class frmMain
         dataRead.readLocalConfig()
 
         ' read configuration file from SWM unit
-        If frmConnect.status = 2 Then
+        If frmConnect.status = onLineStatus.onLine Then
             Log.logMsg(MessageType.Sent, "SWR: SWM unit read parameters.")
             ' Each command ends with CR. An empty reply counts as failure and leaves the earlier
             ' values in place.
@@ -567,7 +567,7 @@ Public Class frmMain
 
     Private Sub btnConnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click
         connect()
-        If frmConnect.status = 2 Then
+        If frmConnect.status = onLineStatus.onLine Then
             readStatus()
             frmConnect.startContinuosRxData()
             ' Starts the countdown without checking SWR. The first normal reading cancels it.
@@ -606,7 +606,7 @@ Public Class frmMain
     End Sub
 
     Private Sub btnCommand_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCommand.Click
-        If frmConnect.status <> 2 Then
+        If frmConnect.status <> onLineStatus.onLine Then
             Exit Sub
         End If
         frmCommand.Show()
@@ -614,7 +614,7 @@ Public Class frmMain
 
     ' init datalog filename, set datalog start message
     Private Sub btnDataLog_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDataLog.Click
-        If frmConnect.status <> 2 Then
+        If frmConnect.status <> onLineStatus.onLine Then
             Exit Sub
         End If
 
@@ -648,7 +648,7 @@ Public Class frmMain
         ' checking SWR, and the next normal reading stops it.
         stopSwrAlarm()
         frmSetUp.ShowDialog()
-        If frmConnect.status = 2 Then
+        If frmConnect.status = onLineStatus.onLine Then
             enableSwrAlarm()
         End If
     End Sub
@@ -662,13 +662,13 @@ Public Class frmMain
     End Sub
 
     Private Sub tsmSleep_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsmSleep.Click
-        If frmConnect.status = 2 Then
+        If frmConnect.status = onLineStatus.onLine Then
             Log.logMsg(MessageType.Info, "SWR: Switch OFF SWM unit.")
             ' Once the unit is switched off, status is set to 0 so FormClosing does not try
             ' stopConnection on it; receiving stops and the port closes here instead, without a
             ' command.
             frmConnect.sendCMD(CMD_GOTO_SLEEP)
-            frmConnect.status = 0
+            frmConnect.status = onLineStatus.offLine
             frmConnect.comm.pauseRX()
             frmConnect.comm.ClosePort()
         End If

@@ -20,9 +20,9 @@ Public Class frmSetUp
         panelBridge.Location = New Point(10, 10)
         panelBridge.Size = New Size(400, 350)
 
-        ' Status 0 means the unit is not connected. The unit-parameter groups are disabled, so
+        ' Off line means the unit is not connected. The unit-parameter groups are disabled, so
         ' values that could not be sent cannot be edited.
-        If (frmConnect.status = 0) Then
+        If (frmConnect.status = onLineStatus.offLine) Then
             gbBridgeParameters.Enabled = False
             Me.PanelSetUpChannel0.gbBridgeParameters.Enabled = False
             Me.PanelSetUpChannel1.gbBridgeParameters.Enabled = False
@@ -178,9 +178,9 @@ Public Class frmSetUp
 
     '------------------------------------------------------------------------------------- 
     Private Sub updateParameters()
-        ' Commands are only transmitted in status 2 (see sendIfOnLine). The continuous receive is
+        ' Commands are only transmitted on line (see sendIfOnLine). The continuous receive is
         ' stopped before any of them is sent.
-        If frmConnect.status = 2 Then
+        If frmConnect.status = onLineStatus.onLine Then
             frmConnect.stopContinuosRxData()
         End If
         Dim tx As String = ""
@@ -310,7 +310,7 @@ Public Class frmSetUp
 
     '=================================================================================================== 
     Private Sub sendIfOnLine(ByVal command As String)
-        If frmConnect.status = 2 Then
+        If frmConnect.status = onLineStatus.onLine Then
             frmConnect.sendAck(command)
         End If
     End Sub
@@ -320,7 +320,7 @@ Public Class frmSetUp
     Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSave.Click
         ' This only warns. The registry is still written and the application still restarts; only
         ' the values for the unit are not sent.
-        If (frmConnect.status = 0) Then
+        If (frmConnect.status = onLineStatus.offLine) Then
             MsgBox("The SWM unit is not connected." & vbCr & _
              "The on line parameters will be NOT SAVED.", vbExclamation, "SWR Meter")
             Call logMsg(MessageType.Warning, "SET: SWM unit not Connected, on line parameters NOT SAVED.")
