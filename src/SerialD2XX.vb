@@ -140,13 +140,13 @@ Public Class SerialD2XX
     Public Overrides Function WriteData(ByVal msg As String) As Boolean
         Dim ftWrite_bytes As Integer
 
-        ' Status 1 is FT_INVALID_HANDLE. The port is reopened and False is returned, since msg is
-        ' not written again here; the caller may send it again.
+        ' An invalid handle reopens the port and returns False, since msg is not written again
+        ' here; the caller may send it again.
         my_Status = D2XX_Unit_NET.FT_Write_String(D2XX_Unit_NET.FT_Handle, msg, Len(msg), ftWrite_bytes)
 
         Select Case my_Status
-            Case 0
-            Case 1
+            Case D2XX_Unit_NET.FT_OK
+            Case D2XX_Unit_NET.FT_INVALID_HANDLE
                 OpenPort()
                 Return False
             Case Else
@@ -161,13 +161,12 @@ Public Class SerialD2XX
     Public Overrides Function OpenPort() As Boolean
 
         D2XX_Unit_NET.FT_Serial_Number = _portName
-        ' Flag 1 is FT_OPEN_BY_SERIAL_NUMBER, matching the serial numbers listed by
-        ' SetPortNameValues.
+        ' Opened by serial number, matching the serial numbers listed by SetPortNameValues.
         my_Status = D2XX_Unit_NET.FT_OpenByDescription(D2XX_Unit_NET.FT_Serial_Number, _
-                                                        1, _
+                                                        D2XX_Unit_NET.FT_OPEN_BY_SERIAL_NUMBER, _
                                            D2XX_Unit_NET.FT_Handle)
 
-        If (my_Status <> 0) Then
+        If (my_Status <> D2XX_Unit_NET.FT_OK) Then
             logMsg(MessageType.Info, "D2X: Open " + _portName + " failed status [" + my_Status.ToString + "].")
             Return False
         End If
@@ -176,7 +175,7 @@ Public Class SerialD2XX
         ' counts as open.
         my_Status = D2XX_Unit_NET.FT_SetTimeouts(D2XX_Unit_NET.FT_Handle, 500, 500)
 
-        If (my_Status <> 0) Then
+        If (my_Status <> D2XX_Unit_NET.FT_OK) Then
             logMsg(MessageType.Info, "D2X: Set timeouts " + _portName + " failed status [" + my_Status.ToString + "].")
             D2XX_Unit_NET.FT_Close(D2XX_Unit_NET.FT_Handle)
             Return False
@@ -185,7 +184,7 @@ Public Class SerialD2XX
 
         my_Status = D2XX_Unit_NET.FT_SetBaudRate(D2XX_Unit_NET.FT_Handle, 115200)
 
-        If (my_Status <> 0) Then
+        If (my_Status <> D2XX_Unit_NET.FT_OK) Then
             logMsg(MessageType.Info, "D2X: Set baudrate " + _portName + " failed status [" + my_Status.ToString + "].")
         End If
 
@@ -194,7 +193,7 @@ Public Class SerialD2XX
                                                         8, _
                                                         0, _
                                                         0)
-        If (my_Status <> 0) Then
+        If (my_Status <> D2XX_Unit_NET.FT_OK) Then
             logMsg(MessageType.Info, "D2X: Set characteristics " + _portName + " failed status [" + my_Status.ToString + "].")
         End If
 
@@ -202,14 +201,14 @@ Public Class SerialD2XX
                                     0, _
                                     0, _
                                     0)
-        If (my_Status <> 0) Then
+        If (my_Status <> D2XX_Unit_NET.FT_OK) Then
             logMsg(MessageType.Info, "D2X: Set flows " + _portName + " failed status [" + my_Status.ToString + "].")
         End If
 
-        ' 3 purges both RX and TX, so stale bytes are not read as a frame header.
+        ' Both RX and TX are purged, so stale bytes are not read as a frame header.
         my_Status = D2XX_Unit_NET.FT_Purge(D2XX_Unit_NET.FT_Handle, _
-                                        3)
-        If (my_Status <> 0) Then
+                                        D2XX_Unit_NET.FT_PURGE_RX Or D2XX_Unit_NET.FT_PURGE_TX)
+        If (my_Status <> D2XX_Unit_NET.FT_OK) Then
             logMsg(MessageType.Info, "D2X: Purge buffers " + _portName + " failed status [" + my_Status.ToString + "].")
         End If
 
@@ -225,7 +224,7 @@ Public Class SerialD2XX
     Public Overrides Sub ClosePort()
         my_Status = D2XX_Unit_NET.FT_Close(D2XX_Unit_NET.FT_Handle)
 
-        If my_Status <> 0 Then
+        If my_Status <> D2XX_Unit_NET.FT_OK Then
             logMsg(MessageType.Info, "Close: " + _portName + " Failed: " + my_Status.ToString + ".")
             Return
         End If
@@ -251,7 +250,7 @@ Public Class SerialD2XX
         ' &H80000000 is FT_LIST_NUMBER_ONLY.
         openStatus = D2XX_Unit_NET.FT_GetNumberOfDevices(numDevs, unused, &H80000000)
 
-        If openStatus <> 0 Then
+        If openStatus <> D2XX_Unit_NET.FT_OK Then
             Return
         End If
 
@@ -260,7 +259,7 @@ Public Class SerialD2XX
             ' &H40000001 lists by index and returns the serial number.
             openStatus = D2XX_Unit_NET.FT_GetDeviceString(i, Buffer, &H40000001)
 
-            If openStatus <> 0 Then
+            If openStatus <> D2XX_Unit_NET.FT_OK Then
                 ' Entries already added stay in obj.
                 Return
             End If
@@ -292,7 +291,7 @@ Public Class SerialD2XX
             cc = Chr(ftRead_byte)
             ' A timeout or error drops any partial line and returns "". The CR itself is never
             ' included.
-            If (D2XX_Unit_NET.FT_Status <> 0) Or (ftBytes_read <> 1) Then
+            If (D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK) Or (ftBytes_read <> 1) Then
                 retStr = ""
                 parseDone = True
                 Exit While
@@ -312,7 +311,7 @@ Public Class SerialD2XX
 
         _btAutoEvent2.Reset()
         D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_Read_Bytes(D2XX_Unit_NET.FT_Handle, comBuffer(0), bytesNr, ftReadBytes)
-        If (D2XX_Unit_NET.FT_Status = 0) And (ftReadBytes = bytesNr) Then
+        If (D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_OK) And (ftReadBytes = bytesNr) Then
             ' check whether the requested nr of bytes is received
             _btAutoEvent2.Set()
             Return True
@@ -329,7 +328,7 @@ Public Class SerialD2XX
         ' The long timeout is set before the gate opens, so the reader's blocking reads can wait
         ' up to 3 s.
         my_Status = D2XX_Unit_NET.FT_SetTimeouts(D2XX_Unit_NET.FT_Handle, 3000, 3000)
-        If (my_Status = 0) Then
+        If (my_Status = D2XX_Unit_NET.FT_OK) Then
             logMsg(MessageType.Info, "D2X: set Read/Write Timeout to: " + (3000).ToString + ".")
         Else
             logMsg(MessageType.Warning, "D2X: set Read/Write Timeout FAILED status [" + my_Status.ToString + "].")
@@ -348,7 +347,7 @@ Public Class SerialD2XX
         tmrTimer.Stop()
 
         my_Status = D2XX_Unit_NET.FT_SetTimeouts(D2XX_Unit_NET.FT_Handle, 500, 500)
-        If (my_Status = 0) Then
+        If (my_Status = D2XX_Unit_NET.FT_OK) Then
             logMsg(MessageType.Info, "D2X: set Read/Write Timeout to: " + (500).ToString + ".")
         Else
             logMsg(MessageType.Warning, "D2X: set Read/Write Timeout FAILED status [" + my_Status.ToString + "].")
@@ -380,7 +379,7 @@ Public Class SerialD2XX
                 tmrTimer.Start()
                 Do
                     D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_GetQueueStatus(D2XX_Unit_NET.FT_Handle, loop1)
-                    If (D2XX_Unit_NET.FT_Status <> 0) Then
+                    If (D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK) Then
                         loop1 = 0
                         ' A closed or failed handle is waited on at the pause gate, not polled.
                         _btAutoEvent.WaitOne()
@@ -391,7 +390,7 @@ Public Class SerialD2XX
                 retry = 0
 
                 D2XX_Unit_NET.FT_Status = Read_Data_Bytes(Read_Buffer, 5, Bytes_Read)
-                If (D2XX_Unit_NET.FT_Status = 0) And (Bytes_Read = 5) Then
+                If (D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_OK) And (Bytes_Read = 5) Then
                     If Read_Buffer(0) = 58 Then
                         ' character ":" first?
                         loop1 = (Read_Buffer(2) + (Read_Buffer(3) * &H100)) * 2
@@ -431,13 +430,13 @@ Public Class SerialD2XX
                                 tmrTimer.Start()
                                 Do
                                     D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_GetQueueStatus(D2XX_Unit_NET.FT_Handle, Bytes_Read)
-                                Loop Until Bytes_Read >= loop1 Or D2XX_Unit_NET.FT_Status <> 0
+                                Loop Until Bytes_Read >= loop1 Or D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK
                                 tmrTimer.Stop()
 
                                 D2XX_Unit_NET.FT_Status = Read_Data_Bytes(Read_Buffer2, loop1, Bytes_Read)
                                 ' Copy the read data to the reply buffer at the right position
                                 Array.Copy(Read_Buffer2, 0, Read_Buffer, 5, loop1)
-                                If (D2XX_Unit_NET.FT_Status = 0) Then
+                                If (D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_OK) Then
                                     ' The frame is delivered only if its final byte is CR.
                                     ' Otherwise the RX queue is purged to find the next ":".
                                     If Read_Buffer(Read_Buffer.GetLength(0) - 1) = &HD Then
@@ -475,8 +474,8 @@ Public Class SerialD2XX
     End Function
 
     Private Sub resync()
-        ' 1 purges only the RX queue. Pending TX data is kept.
-        D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_Purge(D2XX_Unit_NET.FT_Handle, 1)
+        ' Only the RX queue is purged. Pending TX data is kept.
+        D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_Purge(D2XX_Unit_NET.FT_Handle, D2XX_Unit_NET.FT_PURGE_RX)
         logMsg(MessageType.Info, "D2X: Resync purge RX buffer." + D2XX_Unit_NET.FT_Status.ToString)
     End Sub
 
