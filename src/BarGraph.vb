@@ -55,11 +55,11 @@ Public Class BarGraph
 
         ' Pixels per unit, by floating division: a 142 px control leaves 114 px, so a 0 to 100
         ' range gives 1.14 px per unit. A range with Maximum equal to Minimum counts as one unit.
-        Dim StepCard As Single = r.Width / Math.Max(_Maximun - _Minimun, 1)
+        Dim factor As Single = r.Width / Math.Max(_Maximun - _Minimun, 1)
 
         ' A control 28 px wide leaves no bar width; one pixel per unit is used rather than
         ' stacking everything at the left edge.
-        If StepCard = 0 Then StepCard = 1
+        If factor = 0 Then factor = 1
 
         fnt = New Font("Arial", 8, FontStyle.Bold, GraphicsUnit.Point, CType(0, Byte))
 
@@ -69,18 +69,18 @@ Public Class BarGraph
         ' read 0, 25, 50, 75 and 100.
         For i = _Minimun To _Maximun Step _StepScaleText
 
-            g.DrawString(i.ToString(), fnt, Brushes.Black, pos.X + StepCard * (i - _Minimun), pos.Y)
+            g.DrawString(i.ToString(), fnt, Brushes.Black, pos.X + factor * (i - _Minimun), pos.Y)
 
         Next
 
         ' Labels the right end with the maximum, which the loop misses when the span is not a
         ' multiple of _StepScaleText.
-        g.DrawString(_Maximun.ToString(), fnt, Brushes.Black, pos.X + StepCard * (_Maximun - _Minimun), pos.Y)
+        g.DrawString(_Maximun.ToString(), fnt, Brushes.Black, pos.X + factor * (_Maximun - _Minimun), pos.Y)
         fnt.Dispose()
 
         ' Each block covers 60% of one step, leaving a gap: Scale_100 at 1.14 px per unit gives
         ' CInt(5 * 1.14 * 0.6) = 3 px.
-        r.Width = CInt(_StepScale * StepCard * 0.6)
+        r.Width = CInt(_StepScale * factor * 0.6)
 
         ' One block per _StepScale units, so the bar grows in steps; a value of 0 still draws the
         ' block at 0. _StepScale must stay above zero or this loop never ends.
@@ -88,12 +88,12 @@ Public Class BarGraph
         For i = _Minimun To _Value Step _StepScale
 
             ' The bottom 20 px are kept for the labels.
-            g.FillRectangle(barBrush, r.X + StepCard * (i - _Minimun), r.Y, r.Width, r.Height - 20)
+            g.FillRectangle(barBrush, r.X + factor * (i - _Minimun), r.Y, r.Width, r.Height - 20)
         Next
         barBrush.Dispose()
 
         ' Peak marker: a red outline the size of one block at _ValueMax.
-        g.DrawRectangle(Pens.Red, r.X + StepCard * (_ValueMax - _Minimun), r.Y, r.Width, r.Height - 20)
+        g.DrawRectangle(Pens.Red, r.X + factor * (_ValueMax - _Minimun), r.Y, r.Width, r.Height - 20)
 
     End Sub
 

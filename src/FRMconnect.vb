@@ -46,11 +46,11 @@ Public Class frmConnect
             Case "D2XX"
 
                 'check for the library presence.. 
-                Dim ftHandleTemp As Integer = 0
+                Dim libraryVersion As Integer = 0
                 Try
                     ' This only checks that the D2XX library can be called; if the call throws,
                     ' the program ends at once with End.
-                    FT_Status = FT_GetLibraryVersion(ftHandleTemp)
+                    FT_Status = FT_GetLibraryVersion(libraryVersion)
                 Catch ex As Exception
                     MsgBox("D2XX direct driver not found (library FT2DXX.DLL)." & Chr(13) & _
                            "Please refer to: http://www.ftdichip.com/", MsgBoxStyle.Critical, _
@@ -204,7 +204,7 @@ Public Class frmConnect
     End Function
 
     Private Function testSerial() As Boolean
-        Dim myPortName As String
+        Dim message As String
         myStatus = onLineStatus.inProgress
 
         Try
@@ -228,11 +228,11 @@ Public Class frmConnect
                 ' A hit on the last port is not written back, since that value was read from the
                 ' same key.
                 If testPort(portName) Then
-                    myPortName = "Board found on last used port: " & portName & "."
+                    message = "Board found on last used port: " & portName & "."
 
-                    Log.logMsg(MessageType.Info, "CON: " & myPortName)
+                    Log.logMsg(MessageType.Info, "CON: " & message)
 
-                    lblMessage.Text = myPortName
+                    lblMessage.Text = message
                     lblMessage.Refresh()
                     Me.Refresh()
                     myStatus = onLineStatus.onLine
@@ -261,10 +261,10 @@ Public Class frmConnect
 
                 portName = registry.ReadRegistry("UsbPort", "ForcedPort", "COM1")
 
-                myPortName = "Forced to search port: " & portName & "."
+                message = "Forced to search port: " & portName & "."
 
-                Log.logMsg(MessageType.Info, "CON: " & myPortName)
-                lblMessage.Text = myPortName
+                Log.logMsg(MessageType.Info, "CON: " & message)
+                lblMessage.Text = message
                 lblMessage.Refresh()
 
                 If testPort(portName) Then
@@ -650,7 +650,7 @@ Public Class frmConnect
 
     End Sub
 
-    Private Sub btnContinue_Click1(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnContinue.Click
+    Private Sub btnContinue_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnContinue.Click
         ' The dialog is only hidden; status stays off line and the alive timer stays stopped. Ending it
         ' through DialogResult lets Mono enable the other windows again, as hiding it does not.
         Me.DialogResult = Windows.Forms.DialogResult.Cancel

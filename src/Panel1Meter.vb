@@ -70,10 +70,10 @@ Public Class Panel1Meter : Inherits panelBaseClass
         Dim drPwrMax As New Drawing.Pen(Color.Red, 2)
         Dim drPwr As New Drawing.Pen(Color.Black, 2)
         Dim buff As Drawing.BufferedGraphics
-        Dim g As Drawing.BufferedGraphicsContext
+        Dim bufGraphContext As Drawing.BufferedGraphicsContext
         Dim target As Graphics = Me.CreateGraphics()
-        g = BufferedGraphicsManager.Current
-        buff = g.Allocate(target, Me.DisplayRectangle)
+        bufGraphContext = BufferedGraphicsManager.Current
+        buff = bufGraphContext.Allocate(target, Me.DisplayRectangle)
         buff.Graphics.DrawImage(meterPic, 0, 0)
         Dim wattValueString As String
         ' Any non-zero alarm lights the lamp and turns both readouts red.
@@ -116,7 +116,7 @@ Public Class Panel1Meter : Inherits panelBaseClass
         End If
         buff.Render()
         buff.Dispose()
-        g.Dispose()
+        bufGraphContext.Dispose()
         target.Dispose()
         drPwrMax.Dispose()
         drPwr.Dispose()

@@ -94,24 +94,24 @@ Public Class Panel2Meter
   End Sub
 
   Public Overrides Sub redraw()
-    Dim graphics As BufferedGraphics
-    Dim infos As BufferedGraphicsContext
+    Dim bufGraph As BufferedGraphics
+    Dim bufGraphContext As BufferedGraphicsContext
 
     Dim penBlack As New Pen(Color.Black, 2)
     Dim penRed As New Pen(Color.Red, 2)
     Dim target As Graphics = Me.CreateGraphics
 
 
-    infos = BufferedGraphicsManager.Current
+    bufGraphContext = BufferedGraphicsManager.Current
     ' This paints straight onto the control rather than through Paint, so the frame lasts only
     ' until the next timer redraw.
-    graphics = infos.Allocate(target, Me.DisplayRectangle)
+    bufGraph = bufGraphContext.Allocate(target, Me.DisplayRectangle)
 
-    graphics.Graphics.DrawImage(meterPic, 0, 0)
+    bufGraph.Graphics.DrawImage(meterPic, 0, 0)
 
 
     ' Stampa fattore di scala
-    graphics.Graphics.DrawString("x" & channelData.fattScalaWatt.ToString, font1, brush1, 100, 80)
+    bufGraph.Graphics.DrawString("x" & channelData.fattScalaWatt.ToString, font1, brush1, 100, 80)
 
     ' Stampa valore di picco 
     Dim str As String
@@ -125,8 +125,8 @@ Public Class Panel2Meter
       str = String.Format("{0,5:G}W", Format(channelData.wFwdMax, "#,##0"))
       strWr = String.Format("{0,3:G}W", Format(channelData.wRevMax, "##0"))
     End If
-    graphics.Graphics.DrawString(str, font2, brush3, 153, 132)
-    graphics.Graphics.DrawString(strWr, font3, brush3, 215, 136)
+    bufGraph.Graphics.DrawString(str, font2, brush3, 153, 132)
+    bufGraph.Graphics.DrawString(strWr, font3, brush3, 215, 136)
 
     'Stampa valore SWR
     Dim imgRed As Bitmap
@@ -141,7 +141,7 @@ Public Class Panel2Meter
       imgRed = New Bitmap(res)
       _brush = brush3
     End If
-    graphics.Graphics.DrawImage(imgRed, 215, 15, 20, 20)
+    bufGraph.Graphics.DrawImage(imgRed, 215, 15, 20, 20)
     imgRed.Dispose()
     res.Dispose()
     ' The SWR scale ends at 5:1, so higher values show HIG instead of a number.
@@ -155,15 +155,15 @@ Public Class Panel2Meter
         str = "1:" & Format(channelData.swrValue, "0.0")
       End If
     End If
-    graphics.Graphics.DrawString(str, font2, _brush, 250, 132)
+    bufGraph.Graphics.DrawString(str, font2, _brush, 250, 132)
 
     ' The peak line is drawn first so the live black needle lies on top of it.
-    graphics.Graphics.DrawLine(penRed, needlePwrMaxLine.x1, needlePwrMaxLine.y1, needlePwrMaxLine.x2, needlePwrMaxLine.y2)
-    graphics.Graphics.DrawLine(penBlack, needlePwrLine.x1, needlePwrLine.y1, needlePwrLine.x2, needlePwrLine.y2)
-    graphics.Graphics.DrawLine(penBlack, needleSwrLine.x1, needleSwrLine.y1, needleSwrLine.x2, needleSwrLine.y2)
-    graphics.Render()
-    graphics.Dispose()
-    infos.Dispose()
+    bufGraph.Graphics.DrawLine(penRed, needlePwrMaxLine.x1, needlePwrMaxLine.y1, needlePwrMaxLine.x2, needlePwrMaxLine.y2)
+    bufGraph.Graphics.DrawLine(penBlack, needlePwrLine.x1, needlePwrLine.y1, needlePwrLine.x2, needlePwrLine.y2)
+    bufGraph.Graphics.DrawLine(penBlack, needleSwrLine.x1, needleSwrLine.y1, needleSwrLine.x2, needleSwrLine.y2)
+    bufGraph.Render()
+    bufGraph.Dispose()
+    bufGraphContext.Dispose()
     target.Dispose()
     penBlack.Dispose()
     penRed.Dispose()

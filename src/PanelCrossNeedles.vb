@@ -82,15 +82,15 @@ Public Class PanelCrossNeedles
   ''' control repaints or new data arrives.
   ''' </summary>
   Public Overrides Sub redraw()
-    Dim graphics As BufferedGraphics
-    Dim infos As BufferedGraphicsContext
+    Dim bufGraph As BufferedGraphics
+    Dim bufGraphContext As BufferedGraphicsContext
 
     Dim penBlack As New Pen(Color.Black, 2)
     Dim target As Graphics = Me.CreateGraphics
-    infos = BufferedGraphicsManager.Current
-    graphics = infos.Allocate(target, Me.DisplayRectangle)
+    bufGraphContext = BufferedGraphicsManager.Current
+    bufGraph = bufGraphContext.Allocate(target, Me.DisplayRectangle)
 
-    graphics.Graphics.DrawImage(meterPic, 0, 0)
+    bufGraph.Graphics.DrawImage(meterPic, 0, 0)
 
     ' Verifica se in allarme
     If channelData.swrAlarm <> 0 Then
@@ -100,7 +100,7 @@ Public Class PanelCrossNeedles
     End If
 
     ' Stampa fattore di scala
-    graphics.Graphics.DrawString("x" & channelData.fattScalaWatt.ToString, font1, brush1, 100, 80)
+    bufGraph.Graphics.DrawString("x" & channelData.fattScalaWatt.ToString, font1, brush1, 100, 80)
 
     ' Stampa valore di picco 
     Dim str As String
@@ -114,8 +114,8 @@ Public Class PanelCrossNeedles
         str = String.Format("{0,5:G}W", Format(channelData.wFwdMax, "#,##0"))
         strWr = String.Format("{0,3:G}W", Format(channelData.wRevMax, "##0"))
       End If
-      graphics.Graphics.DrawString(str, font2, brush3, 150, 132)
-      graphics.Graphics.DrawString(strWr, font3, brush3, 215, 138)
+      bufGraph.Graphics.DrawString(str, font2, brush3, 150, 132)
+      bufGraph.Graphics.DrawString(strWr, font3, brush3, 215, 138)
     End If
 
     'Stampa valore SWR
@@ -124,12 +124,12 @@ Public Class PanelCrossNeedles
     Else
       str = "1:" & Format(channelData.swrValue, "0.0")
     End If
-    graphics.Graphics.DrawString(str, font2, _brush, 250, 132)
-    graphics.Graphics.DrawLine(penBlack, needlePwrLine.x1, needlePwrLine.y1, needlePwrLine.x2, needlePwrLine.y2)
-    graphics.Graphics.DrawLine(penBlack, needleSwrLine.x1, needleSwrLine.y1, needleSwrLine.x2, needleSwrLine.y2)
-    graphics.Render()
-    graphics.Dispose()
-    infos.Dispose()
+    bufGraph.Graphics.DrawString(str, font2, _brush, 250, 132)
+    bufGraph.Graphics.DrawLine(penBlack, needlePwrLine.x1, needlePwrLine.y1, needlePwrLine.x2, needlePwrLine.y2)
+    bufGraph.Graphics.DrawLine(penBlack, needleSwrLine.x1, needleSwrLine.y1, needleSwrLine.x2, needleSwrLine.y2)
+    bufGraph.Render()
+    bufGraph.Dispose()
+    bufGraphContext.Dispose()
     target.Dispose()
     penBlack.Dispose()
 

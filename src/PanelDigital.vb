@@ -105,21 +105,21 @@ Public Class PanelDigital
 
         'Write the Power
         Dim mpwr As String
-        Dim mswr As String
+        Dim mrev As String
 
 
         'Alarm Point
         If Me.channelData.swrAlarm <> 0 Then
-            Using res As Bitmap = My.Resources.red_on, bmPwrLeft As Bitmap = New Bitmap(res)
+            Using res As Bitmap = My.Resources.red_on, lamp As Bitmap = New Bitmap(res)
                 Me.PwrBar1.ProgressBarColor = Color.Red
                 _brush = Brushes.Red
-                bufGraph.Graphics.DrawImage(bmPwrLeft, 172, 55, 20, 20)
+                bufGraph.Graphics.DrawImage(lamp, 172, 55, 20, 20)
             End Using
         Else
-            Using res As Bitmap = My.Resources.red_off, bmPwrLeft As Bitmap = New Bitmap(res)
+            Using res As Bitmap = My.Resources.red_off, lamp As Bitmap = New Bitmap(res)
                 Me.PwrBar1.ProgressBarColor = Color.Black
                 _brush = Brushes.Black
-                bufGraph.Graphics.DrawImage(bmPwrLeft, 172, 55, 20, 20)
+                bufGraph.Graphics.DrawImage(lamp, 172, 55, 20, 20)
             End Using
         End If
 
@@ -133,15 +133,15 @@ Public Class PanelDigital
         ' "1,235W" with an en-US separator.
         If Me.channelData.fattScalaWatt < 1 Then
             mpwr = String.Format("{0,5:g}W", Format(Me.channelData.wFwdMax, "0.0"))
-            mswr = String.Format("{0,3:G}W", Format(Me.channelData.wRevMax, "0.0"))
+            mrev = String.Format("{0,3:G}W", Format(Me.channelData.wRevMax, "0.0"))
         Else
             mpwr = String.Format("{0,5:G}W", Format(Me.channelData.wFwdMax, "#,##0"))
-            mswr = String.Format("{0,3:G}W", Format(Me.channelData.wRevMax, "##0"))
+            mrev = String.Format("{0,3:G}W", Format(Me.channelData.wRevMax, "##0"))
         End If
 
 
         bufGraph.Graphics.DrawString(mpwr, Me.font2, Me._brush, 10, 55)
-        bufGraph.Graphics.DrawString(mswr, Me.font3, Me._brush, 70, 59)
+        bufGraph.Graphics.DrawString(mrev, Me.font3, Me._brush, 70, 59)
 
 
         ' This test comes first, so an SWR of 5.0 or more shows "HIG" even when there is no

@@ -19,16 +19,16 @@ Public Class Registry
     Public Function ReadRegistry(ByVal Section As String, _
                                   ByVal Key As String, _
                                   ByVal DefaultValue As Object) As Object
-        Dim key2 As String = keyValue & Section
+        Dim sectionKey As String = keyValue & Section
         Dim reg As Microsoft.Win32.RegistryKey
 
         ' Opened writable because a missing value may have to be written here.
-        reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
+        reg = My.Computer.Registry.CurrentUser.OpenSubKey(sectionKey, True)
         If reg Is Nothing Then
             ' key does not exist, so create it (will succeed even if it exists already)
-            My.Computer.Registry.CurrentUser.CreateSubKey(key2).Close()
+            My.Computer.Registry.CurrentUser.CreateSubKey(sectionKey).Close()
             ' reopen it
-            reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
+            reg = My.Computer.Registry.CurrentUser.OpenSubKey(sectionKey, True)
             ' set the default value; GetValue() returns this argument if key does not exist
             reg.SetValue(Key, DefaultValue)
             ' Immediately close this key so that it can be safely reopened for read operations: 
@@ -60,15 +60,15 @@ Public Class Registry
                              ByVal Key As String, _
                              ByVal Value As Object)
 
-        Dim key2 As String = keyValue & Section
+        Dim sectionKey As String = keyValue & Section
         Dim reg As Microsoft.Win32.RegistryKey
 
-        reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
+        reg = My.Computer.Registry.CurrentUser.OpenSubKey(sectionKey, True)
         If reg Is Nothing Then
             ' key does not exist, so create it (will succeed even if it exists already)
-            My.Computer.Registry.CurrentUser.CreateSubKey(key2).Close()
+            My.Computer.Registry.CurrentUser.CreateSubKey(sectionKey).Close()
             ' reopen it
-            reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
+            reg = My.Computer.Registry.CurrentUser.OpenSubKey(sectionKey, True)
             ' set the default value; GetValue() returns this argument if key does not exist
             reg.SetValue(Key, Value)
             ' Immediately close this key so that it can be safely reopened for read operations: 
@@ -93,10 +93,10 @@ Public Class Registry
         '1 parameter (Section): just delete the subkey and all values 
         '2 parameters (Section, Key): delete the specific value 
         '0 parameters: just delete all the settings created by this application 
-        Dim key2 As String = keyValue & Section
+        Dim sectionKey As String = keyValue & Section
         Dim reg As Microsoft.Win32.RegistryKey
 
-        reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
+        reg = My.Computer.Registry.CurrentUser.OpenSubKey(sectionKey, True)
         ' An absent key makes every delete a no-op instead of an error.
         If reg Is Nothing Then Exit Sub
         If Section IsNot Nothing Then
@@ -106,7 +106,7 @@ Public Class Registry
                 Log.logMsg(MessageType.Warning, "REG: deleted key: [" & Section & "] [" & Key & "].")
             Else
                 ' DeleteSubKey throws if the section has child subkeys.
-                My.Computer.Registry.CurrentUser.DeleteSubKey(key2)
+                My.Computer.Registry.CurrentUser.DeleteSubKey(sectionKey)
                 Log.logMsg(MessageType.Warning, "REG: deleted key: [" & Section & "].")
             End If
         Else
@@ -121,15 +121,15 @@ Public Class Registry
                             ByVal Key As String, _
                             ByVal Value As String)
 
-        Dim key2 As String = keyValue & Section
+        Dim sectionKey As String = keyValue & Section
         Dim reg As Microsoft.Win32.RegistryKey
 
-        reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
+        reg = My.Computer.Registry.CurrentUser.OpenSubKey(sectionKey, True)
         If reg Is Nothing Then
             ' key does not exist, so create it (will succeed even if it exists already)
-            My.Computer.Registry.CurrentUser.CreateSubKey(key2).Close()
+            My.Computer.Registry.CurrentUser.CreateSubKey(sectionKey).Close()
             My.Computer.Registry.CurrentUser.Close()
-            reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
+            reg = My.Computer.Registry.CurrentUser.OpenSubKey(sectionKey, True)
             ' set the default value; GetValue() returns this argument if key does not exist
             Log.logMsg(MessageType.Warning, "REG: created new key: [" & Section & "] [" & Key & "] value [" & Value & "].")
         End If
@@ -144,15 +144,15 @@ Public Class Registry
                               ByVal Key As String, _
                               ByVal Value As Integer)
 
-        Dim key2 As String = keyValue & Section
+        Dim sectionKey As String = keyValue & Section
         Dim reg As Microsoft.Win32.RegistryKey
 
-        reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
+        reg = My.Computer.Registry.CurrentUser.OpenSubKey(sectionKey, True)
         If reg Is Nothing Then
             ' key does not exist, so create it (will succeed even if it exists already)
-            My.Computer.Registry.CurrentUser.CreateSubKey(key2).Close()
+            My.Computer.Registry.CurrentUser.CreateSubKey(sectionKey).Close()
             My.Computer.Registry.CurrentUser.Close()
-            reg = My.Computer.Registry.CurrentUser.OpenSubKey(key2, True)
+            reg = My.Computer.Registry.CurrentUser.OpenSubKey(sectionKey, True)
             ' set the default value; GetValue() returns this argument if key does not exist
             Log.logMsg(MessageType.Warning, "REG: created new key [" & Section & "] [" & Key & "] value [" & Value.ToString & "].")
         End If

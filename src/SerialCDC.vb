@@ -70,7 +70,7 @@ Public Class SerialCDC
 
     Private myRegistry As New Registry
 
-    Private myP As Integer = 0
+    Private threadNr As Integer = 0
 
     Private _bt As Threading.Thread ' CDC background thread
     Private _btAutoEvent As Threading.ManualResetEvent ' CDC background thread status control
@@ -112,7 +112,7 @@ Public Class SerialCDC
         ' configure background thread
         Me._bt = New Threading.Thread(AddressOf BackgroundProcess)
         Me._bt.IsBackground = True
-        Me._bt.Name = "CDC background " & myP.ToString
+        Me._bt.Name = "CDC background " & threadNr.ToString
         Me._btAutoEvent = New Threading.ManualResetEvent(False)
         Me._btAutoEvent2 = New Threading.ManualResetEvent(True)
         ' Both events start unsignalled, so the thread that starts next blocks until resumeRX and
@@ -120,7 +120,7 @@ Public Class SerialCDC
         Me._btAutoEvent.Reset()
         Me._btAutoEvent2.Reset()
         Me._bt.Start()
-        myP += 1
+        threadNr += 1
         Log.logMsg(MessageType.Info, "CDC: created RX [" & Me._bt.Name & "] thread.")
         Log.logMsg(MessageType.Info, "CDC: RX interrupt mode [" & flagUseEvent.ToString & "].")
 

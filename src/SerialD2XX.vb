@@ -36,7 +36,7 @@ Public Class SerialD2XX
     ''' before starting its next frame.
     ''' </summary>
     Private _btAutoEvent2 As ManualResetEvent
-    Private myP As Integer = 0
+    Private threadNr As Integer = 0
     ''' <summary>
     ''' Shared by every instance, so frame reads are serialised across all of them.
     ''' </summary>
@@ -112,12 +112,12 @@ Public Class SerialD2XX
         'background thread
         _bt = New Thread(AddressOf BackgroundProcess)
         _bt.IsBackground = True
-        _bt.Name = "D2XX background " + myP.ToString
+        _bt.Name = "D2XX background " + threadNr.ToString
         _btAutoEvent = New ManualResetEvent(False)
         ' Starts set so the reader is held only by the pause/resume gate.
         _btAutoEvent2 = New ManualResetEvent(True)
         _bt.Start()
-        myP = myP + 1
+        threadNr = threadNr + 1
 
         ' Armed while the reader waits for queued bytes. If it fires, the device has been silent
         ' for 3 s.
@@ -356,7 +356,7 @@ Public Class SerialD2XX
     End Sub
 
     Private Function BackgroundProcess() As Boolean
-        Dim loop1 As Integer
+        Dim bytesNr As Integer
         Dim Read_Buffer() As Byte
         Dim Read_Buffer2() As Byte
         Dim Bytes_Read As Integer
@@ -366,9 +366,9 @@ Public Class SerialD2XX
 
         ' Any nonzero value keeps the loop running. Error paths set 1 so reading continues. Only 0
         ' ends the thread.
-        loop1 = 6  ' sync with the entry
-        While (loop1)
-            Dim unused As String
+        bytesNr = 6  ' sync with the entry
+        While (bytesNr)
+            Dim str As String
             Try
                 _btAutoEvent2.WaitOne()
                 _btAutoEvent.WaitOne()
@@ -378,14 +378,14 @@ Public Class SerialD2XX
 
                 tmrTimer.Start()
                 Do
-                    D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_GetQueueStatus(D2XX_Unit_NET.FT_Handle, loop1)
+                    D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_GetQueueStatus(D2XX_Unit_NET.FT_Handle, bytesNr)
                     If (D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK) Then
-                        loop1 = 0
+                        bytesNr = 0
                         ' A closed or failed handle is waited on at the pause gate, not polled.
                         _btAutoEvent.WaitOne()
                     End If
                     ' A reply that readLine or readBytes waits for is left to them.
-                Loop Until loop1 >= 5 AndAlso _btAutoEvent2.WaitOne(0)
+                Loop Until bytesNr >= 5 AndAlso _btAutoEvent2.WaitOne(0)
                 tmrTimer.Stop()
                 retry = 0
 
@@ -393,49 +393,49 @@ Public Class SerialD2XX
                 If (D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_OK) And (Bytes_Read = 5) Then
                     If Read_Buffer(0) = 58 Then
                         ' character ":" first?
-                        loop1 = (Read_Buffer(2) + (Read_Buffer(3) * &H100)) * 2
+                        bytesNr = (Read_Buffer(2) + (Read_Buffer(3) * &H100)) * 2
                         ' A zero-length frame whose fifth byte is CR is delivered as is. RX then
                         ' pauses until resumeRX.
-                        If (loop1 = 0) And (Read_Buffer(4) = &HD) Then
+                        If (bytesNr = 0) And (Read_Buffer(4) = &HD) Then
                             ' this is an HID data with only one line "Y: 123<CR>"
                             ProcessingEventHex(Me, Read_Buffer)
                             _btAutoEvent.Reset()
-                            loop1 = 1
+                            bytesNr = 1
                         Else
                             ' Oversized lengths are read and thrown away. Up to 2 of those bytes
                             ' land at indices 5-6 for the ACK/NAK text check.
-                            If loop1 > bufferSize Then
+                            If bytesNr > bufferSize Then
                                 ' too big data for the HID buffer, clean the port receive buffer and try to resync
-                                Dim discard_Buffer(loop1 - 1) As Byte
-                                D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_Read_Bytes(D2XX_Unit_NET.FT_Handle, discard_Buffer(0), loop1, Bytes_Read)
-                                Array.Copy(discard_Buffer, 0, Read_Buffer, 5, Math.Max(0, Math.Min(Math.Min(Bytes_Read, loop1), Read_Buffer.Length - 5)))
-                                logMsg(MessageType.Error, "D2X: ERROR buffer size:" + loop1.ToString + ".")
+                                Dim discard_Buffer(bytesNr - 1) As Byte
+                                D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_Read_Bytes(D2XX_Unit_NET.FT_Handle, discard_Buffer(0), bytesNr, Bytes_Read)
+                                Array.Copy(discard_Buffer, 0, Read_Buffer, 5, Math.Max(0, Math.Min(Math.Min(Bytes_Read, bytesNr), Read_Buffer.Length - 5)))
+                                logMsg(MessageType.Error, "D2X: ERROR buffer size:" + bytesNr.ToString + ".")
 
                                 ' check for an "ACK" response
-                                unused = System.Text.Encoding.ASCII.GetString(Read_Buffer)
+                                str = System.Text.Encoding.ASCII.GetString(Read_Buffer)
                                 ' An ACK or NAK reply read as a header produces a bogus length. In
                                 ' that case the RX buffer is not purged.
-                                If InStr(unused, "ACK") Or InStr(unused, "NAK") Then
-                                    logMsg(MessageType.Error, "D2X: ERROR buffer size: ignored [" + unused + "].")
+                                If InStr(str, "ACK") Or InStr(str, "NAK") Then
+                                    logMsg(MessageType.Error, "D2X: ERROR buffer size: ignored [" + str + "].")
                                 Else
                                     resync()
                                 End If
 
-                                loop1 = 1
+                                bytesNr = 1
                             Else
                                 ' wait for the rest of data
-                                ReDim Preserve Read_Buffer(loop1 + 4)
-                                ReDim Preserve Read_Buffer2(loop1)
+                                ReDim Preserve Read_Buffer(bytesNr + 4)
+                                ReDim Preserve Read_Buffer2(bytesNr)
 
                                 tmrTimer.Start()
                                 Do
                                     D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_GetQueueStatus(D2XX_Unit_NET.FT_Handle, Bytes_Read)
-                                Loop Until Bytes_Read >= loop1 Or D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK
+                                Loop Until Bytes_Read >= bytesNr Or D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK
                                 tmrTimer.Stop()
 
-                                D2XX_Unit_NET.FT_Status = Read_Data_Bytes(Read_Buffer2, loop1, Bytes_Read)
+                                D2XX_Unit_NET.FT_Status = Read_Data_Bytes(Read_Buffer2, bytesNr, Bytes_Read)
                                 ' Copy the read data to the reply buffer at the right position
-                                Array.Copy(Read_Buffer2, 0, Read_Buffer, 5, loop1)
+                                Array.Copy(Read_Buffer2, 0, Read_Buffer, 5, bytesNr)
                                 If (D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_OK) Then
                                     ' The frame is delivered only if its final byte is CR.
                                     ' Otherwise the RX queue is purged to find the next ":".
@@ -444,12 +444,12 @@ Public Class SerialD2XX
                                     Else
                                         logMsg(MessageType.Error, "D2X: ERROR missed CR.")
                                         resync()
-                                        loop1 = 1
+                                        bytesNr = 1
                                     End If
                                 Else
-                                    logMsg(MessageType.Error, "D2X: ERROR status:" + D2XX_Unit_NET.FT_Status.ToString + " bytes expected:" + loop1.ToString + " received:" + Bytes_Read.ToString + ".")
+                                    logMsg(MessageType.Error, "D2X: ERROR status:" + D2XX_Unit_NET.FT_Status.ToString + " bytes expected:" + bytesNr.ToString + " received:" + Bytes_Read.ToString + ".")
                                     resync()
-                                    loop1 = 1
+                                    bytesNr = 1
                                 End If
                             End If
                         End If
@@ -457,13 +457,13 @@ Public Class SerialD2XX
                         ' no ":" and lost data, reset the buffers
                         logMsg(MessageType.Error, "D2X: ERROR ':' not found status:" + D2XX_Unit_NET.FT_Status.ToString + " bytes received:" + Bytes_Read.ToString)
                         resync()
-                        loop1 = 1
+                        bytesNr = 1
                     End If
                 End If
             Catch ex As Exception
                 logMsg(MessageType.Error, "D2X: background RX error [" + ex.Message + "].")
                 ' Any exception resets the frame state and the loop continues.
-                loop1 = 1
+                bytesNr = 1
             End Try
         End While
 

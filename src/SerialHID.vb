@@ -104,15 +104,15 @@ Public Class SerialHID
     Private Function SendOutputReports(ByVal outputReportBuffer() As Byte) As Boolean
         '   Attempt to send an Output report to the device.
 
-        Dim lenBuffer() As Byte = Nothing
+        Dim reportBuffer() As Byte = Nothing
 
         '   Copy the message after the report ID byte.
-        Array.Resize(lenBuffer, CInt(MyHid.Capabilities.OutputReportByteLength))
-        ' Copies the message to index 1 so lenBuffer(0), zero after Array.Resize, is the report
+        Array.Resize(reportBuffer, CInt(MyHid.Capabilities.OutputReportByteLength))
+        ' Copies the message to index 1 so reportBuffer(0), zero after Array.Resize, is the report
         ' ID. The message may be at most OutputReportByteLength - 1 bytes; a longer one makes
         ' BlockCopy throw before the Try, so the exception reaches the caller. Example: a 9-byte
         ' report carries up to 8 message bytes.
-        Buffer.BlockCopy(outputReportBuffer, 0, lenBuffer, 1, outputReportBuffer.Count)
+        Buffer.BlockCopy(outputReportBuffer, 0, reportBuffer, 1, outputReportBuffer.Count)
         outputReportBuffer(0) = 0
 
         '   Start the timer that causes a timeout if the wait period elapses.
@@ -134,14 +134,14 @@ Public Class SerialHID
                 If (MyHid.Capabilities.OutputReportByteLength > 0) Then
 
                     '   Set the buffer size to equal the number of bytes in an Output report.
-                    Array.Resize(lenBuffer, CInt(MyHid.Capabilities.OutputReportByteLength))
+                    Array.Resize(reportBuffer, CInt(MyHid.Capabilities.OutputReportByteLength))
 
                     If UseControlTransfersOnly Then
 
                         '   Write an Output report using control transfers.
 
                         '   The host will use an interrupt OUT pipe if one is present.
-                        success = MyHid.SendOutputReportViaControlTransfer(hidHandle, lenBuffer)
+                        success = MyHid.SendOutputReportViaControlTransfer(hidHandle, reportBuffer)
 
                     Else
                         '   Write an Output report using interrupt transfers
@@ -152,7 +152,7 @@ Public Class SerialHID
                             '   (as would be the case with a keyboard or mouse),
                             '   then writing to the device may cause an error or may take a long time.
 
-                            fileStreamdevicedata.Write(lenBuffer, 0, lenBuffer.Length)
+                            fileStreamdevicedata.Write(reportBuffer, 0, reportBuffer.Length)
                             ' Write failures arrive as exceptions and are handled by the Catch, so
                             ' reaching here means the report was written.
                             success = True
@@ -191,7 +191,7 @@ Public Class SerialHID
 
         '   Buffer for the Input report; for asynchronous reads it is passed
         '   to the callback function as its state.
-        Dim lenBuffer() As Byte = Nothing
+        Dim reportBuffer() As Byte = Nothing
 
         Try
             success = False
@@ -201,14 +201,14 @@ Public Class SerialHID
                 If (MyHid.Capabilities.InputReportByteLength > 0) Then
 
                     ' The length includes the report ID byte, so data starts at index 1.
-                    Array.Resize(lenBuffer, CInt(MyHid.Capabilities.InputReportByteLength))
+                    Array.Resize(reportBuffer, CInt(MyHid.Capabilities.InputReportByteLength))
 
                     If (UseControlTransfersOnly) Then
 
                         '   Read an Input report using control transfers.
 
                         '   The host will use an interrupt IN pipe if one is present.
-                        success = MyHid.GetInputReportViaControlTransfer(hidHandle, lenBuffer)
+                        success = MyHid.GetInputReportViaControlTransfer(hidHandle, reportBuffer)
 
                     Else
 
@@ -232,12 +232,12 @@ Public Class SerialHID
                                 '   BeginRead might read synchronously. 
 
                                 '   On completion, a callback function passes the input report to the main form:
-                                currentAsyncResult = fileStreamdevicedata.BeginRead(lenBuffer, 0, lenBuffer.Length, AddressOf GetInputReportData, lenBuffer)
+                                currentAsyncResult = fileStreamdevicedata.BeginRead(reportBuffer, 0, reportBuffer.Length, AddressOf GetInputReportData, reportBuffer)
                             Else
 
                                 '   Do a synchronous read; it waits no longer than the timeout timer.
 
-                                Dim readResult As IAsyncResult = fileStreamdevicedata.BeginRead(lenBuffer, 0, lenBuffer.Length, Nothing, Nothing)
+                                Dim readResult As IAsyncResult = fileStreamdevicedata.BeginRead(reportBuffer, 0, reportBuffer.Length, Nothing, Nothing)
                                 If Not readResult.AsyncWaitHandle.WaitOne(CInt(tmrReadTimeout.Interval)) Then
                                     ' Closed, so the read left waiting holds up no later transfer.
                                     CloseCommunications()
@@ -269,7 +269,7 @@ Public Class SerialHID
         ' Nothing when the handle is invalid or the device has no Input report. For an
         ' asynchronous read the buffer is returned before it is filled; the data arrives in
         ' GetInputReportData.
-        Return lenBuffer
+        Return reportBuffer
     End Function
 
     '---------------------------------------------------------------------------------
@@ -284,7 +284,7 @@ Public Class SerialHID
         Dim element As Integer
         Dim reportByteArray() As Byte = Nothing
         Dim reportRecd As String
-        Dim reportNode As String
+        Dim reportData As String
 
         Try
 
@@ -307,14 +307,14 @@ Public Class SerialHID
 
                 If (ar.IsCompleted) Then
                     '   Display the report data in the form's text box.
-                    reportNode = ""
+                    reportData = ""
                     ' Starts at 1 because index 0 is the report ID, shown separately. Example: {0,
                     ' &H3A, &H0D} displays ID [00] and Data [3A 0D ].
                     For element = 1 To UBound(reportByteArray)
                         reportRecd = String.Format("{0:X2} ", reportByteArray(element))
-                        reportNode = reportNode + reportRecd
+                        reportData = reportData + reportRecd
                     Next
-                    frmMain.MyMarshalToForm("AddItemToListBox", "Input Report ID: [" & String.Format("{0:X2} ", reportByteArray(0)) & "] Data: [" & reportNode & "]")
+                    frmMain.MyMarshalToForm("AddItemToListBox", "Input Report ID: [" & String.Format("{0:X2} ", reportByteArray(0)) & "] Data: [" & reportData & "]")
                     frmMain.MyMarshalToForm("TextBoxSelectionStart", "")
                 Else
                     frmMain.MyMarshalToForm("AddItemToListBox", "The attempt to read an Input report has failed.")
@@ -402,7 +402,7 @@ Public Class SerialHID
         '   Transforms the data received from the device into a string.
         '   Looks for CR to determine message end. 
 
-        Dim BufferPoint As UTF8Encoding
+        Dim utf8 As UTF8Encoding
         Dim retval() As Byte = New Byte(0) {0}
         Dim i As Int16 = 1  ' int 0 contains report ID
         Try
@@ -423,8 +423,8 @@ Public Class SerialHID
         ' A Nothing buffer gets past the loop but makes BlockCopy throw to the caller, since this
         ' is outside the Try.
         System.Buffer.BlockCopy(buffer, 1, retval, 0, i - 1)
-        BufferPoint = New UTF8Encoding
-        BufferToMsg = BufferPoint.GetString(retval)
+        utf8 = New UTF8Encoding
+        BufferToMsg = utf8.GetString(retval)
     End Function
 #End Region
 
@@ -572,7 +572,7 @@ Public Class SerialHID
                                 myDeviceDetected = True
                                 myDevicePathName = devicePathName(MyDeviceIndex)
                                 ' Padded to four hex digits, e.g. VID[04D8] PID[FE01].
-                                Log.logMsg(MessageType.Info, "HID: SWM unit board detected VID[" & Hex(VENDOR_ID).PadLeft(4, "0") & "] PID[" & Hex(CUShort(&HFE01)).PadLeft(4, "0") & "][" + Hex(MyHid.DeviceAttributes.VersionNumber).PadLeft(4, "0") + "].")
+                                Log.logMsg(MessageType.Info, "HID: SWM unit board detected VID[" & Hex(VENDOR_ID).PadLeft(4, "0") & "] PID[" & Hex(&HFE01).PadLeft(4, "0") & "][" + Hex(MyHid.DeviceAttributes.VersionNumber).PadLeft(4, "0") + "].")
                             Else
 
                                 '   This is not the device we're looking for.
@@ -766,7 +766,7 @@ Public Class SerialHID
                     ' buffer raises an exception, which skips the timer restart.
                     bytesNr = ((comBuffer(3) + (comBuffer(4) * 256)) * 2) + 1
                     '+4 = addr,cmd,bytesNr,chksum
-                    If comBuffer(bytesNr + 4) = Asc(Chr(13)) Then
+                    If comBuffer(bytesNr + 4) = 13 Then
                         ' Sizes comBufferRx to bytesNr + 4 elements, exactly the span from ':' to
                         ' the CR. With bytesNr = 9 it holds 13 bytes, copied from comBuffer(1)
                         ' through comBuffer(13).

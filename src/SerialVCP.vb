@@ -123,7 +123,7 @@ Public Class SerialVCP
         ' The thread starts now but parks on the two gates until polling mode opens them.
         _bt = New Thread(AddressOf BackgroundProcess)
         _bt.IsBackground = True
-        _bt.Name = "VCP background " & myP.ToString()
+        _bt.Name = "VCP background " & threadNr.ToString()
 
         _btAutoEvent = New ManualResetEvent(False)
         _btAutoEvent2 = New ManualResetEvent(True)
@@ -133,7 +133,7 @@ Public Class SerialVCP
         _btAutoEvent.Reset()
         _btAutoEvent2.Reset()
         _bt.Start()
-        myP += 1
+        threadNr += 1
         Log.logMsg(MessageType.Info, "VCP: created RX [" & _bt.Name & "] thread.")
         Log.logMsg(MessageType.Info, "VCP: RX interrupt mode [" & flagUseEvent.ToString & "].")
 
@@ -153,7 +153,7 @@ Public Class SerialVCP
     ''' </summary>
     Private write As Boolean = True
     Dim myRegistry As New Registry
-    Dim myP As Integer = 0
+    Dim threadNr As Integer = 0
     Private _bt As Thread
     Private _btAutoEvent As ManualResetEvent
     Private _btAutoEvent2 As ManualResetEvent
@@ -566,13 +566,13 @@ Public Class SerialVCP
     ''' Polling receive loop, used only when flagUseEvent is False.
     ''' </summary>
     Private Function BackgroundProcess() As Boolean
-        ' stateMachine is both a byte count and the loop exit flag: 0 ends the thread, so each
+        ' bytesNr is both a byte count and the loop exit flag: 0 ends the thread, so each
         ' branch leaves it nonzero.
-        Dim stateMachine As Integer
+        Dim bytesNr As Integer
         Dim bufferRX(maxBufferSize) As Byte
         Dim packed As String = ""
 
-        stateMachine = 4
+        bytesNr = 4
         Do
 
             Try
@@ -588,28 +588,28 @@ Public Class SerialVCP
                 tmrBP.Start()
 
                 Do
-                    stateMachine = comPort.BytesToRead
+                    bytesNr = comPort.BytesToRead
 
-                Loop Until stateMachine >= 5 AndAlso _btAutoEvent2.WaitOne(0)
+                Loop Until bytesNr >= 5 AndAlso _btAutoEvent2.WaitOne(0)
 
                 tmrBP.Stop()
                 retry = 0
 
-                If stateMachine >= 5 Then
+                If bytesNr >= 5 Then
                     comPort.Read(bufferRX, 0, 5)
 
                     If bufferRX(0) = 58 Then
-                        stateMachine = ((bufferRX(2) + bufferRX(3) * 256) * 2)
+                        bytesNr = ((bufferRX(2) + bufferRX(3) * 256) * 2)
 
                         ' The sweep-off frame closes the main gate; the thread waits until
                         ' resumeRX sets it again.
-                        If stateMachine = 0 And bufferRX(4) = 13 Then
+                        If bytesNr = 0 And bufferRX(4) = 13 Then
                             ProcessingEventHex(Me, bufferRX)
-                            stateMachine = 5
+                            bytesNr = 5
                             _btAutoEvent.Reset()
 
-                        ElseIf stateMachine > maxBufferSize Then
-                            Log.logMsg(MessageType.Error, "VCP: bpS ERROR buffer size:" & stateMachine.ToString & ".")
+                        ElseIf bytesNr > maxBufferSize Then
+                            Log.logMsg(MessageType.Error, "VCP: bpS ERROR buffer size:" & bytesNr.ToString & ".")
                             Dim strResponce As String
                             strResponce = System.Text.Encoding.ASCII.GetString(bufferRX)
                             If (InStr(strResponce, "ACK") Or InStr(strResponce, "NAK")) Then
@@ -617,34 +617,34 @@ Public Class SerialVCP
                             Else
                                 resync()
                             End If
-                            stateMachine = 1
+                            bytesNr = 1
 
-                        ElseIf stateMachine = 0 Then
-                            stateMachine = 1
+                        ElseIf bytesNr = 0 Then
+                            bytesNr = 1
 
                         Else
                             ' Payload is 2 x count bytes at offset 5, so the buffer holds
-                            ' stateMachine + 5 bytes and CR sits at the last index.
-                            ReDim Preserve bufferRX(stateMachine + 4)
+                            ' bytesNr + 5 bytes and CR sits at the last index.
+                            ReDim Preserve bufferRX(bytesNr + 4)
                             tmrBP.Start()
                             Do
                                 Thread.Sleep(1)
-                            Loop Until comPort.BytesToRead >= stateMachine
+                            Loop Until comPort.BytesToRead >= bytesNr
                             tmrBP.Stop()
                             tmrBP.Interval = 3000
 
-                            comPort.Read(bufferRX, 5, stateMachine)
+                            comPort.Read(bufferRX, 5, bytesNr)
                             If bufferRX(bufferRX.GetLength(0) - 1) = 13 Then 'check for CR
                                 ProcessingEventHex(Me, bufferRX)
                             Else
-                                Log.logMsg(MessageType.Error, "VCP: bpS ERROR CR not found bytes recived:" & stateMachine.ToString)
-                                stateMachine = 1
+                                Log.logMsg(MessageType.Error, "VCP: bpS ERROR CR not found bytes recived:" & bytesNr.ToString)
+                                bytesNr = 1
                             End If
                         End If
                     Else
-                        Log.logMsg(MessageType.Error, "VCP: bpS ERROR ':' not found bytes recived:" & stateMachine.ToString)
+                        Log.logMsg(MessageType.Error, "VCP: bpS ERROR ':' not found bytes recived:" & bytesNr.ToString)
                         resync()
-                        stateMachine = 1
+                        bytesNr = 1
                     End If
                 End If
             Catch ex As ThreadAbortException
@@ -652,9 +652,9 @@ Public Class SerialVCP
             Catch ex As Exception
                 Log.logMsg(MessageType.Error, "VCP: bpS error [" & ex.Message & "].")
                 tmrBP.Start()
-                stateMachine = 1
+                bytesNr = 1
             End Try
-        Loop Until stateMachine = 0
+        Loop Until bytesNr = 0
 
         tmrBP.Stop()
         Log.logMsg(MessageType.Error, "VCP: bpS unexpected ERROR [" & _bt.Name & "] terminated.")

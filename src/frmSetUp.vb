@@ -360,7 +360,7 @@ Public Class frmSetUp
         End With
     End Sub
 
-    Private Sub btnDataLogPath_Click1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDataLogPath.Click
+    Private Sub btnDataLogPath_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDataLogPath.Click
         With FolderBrowserDialog1
             .RootFolder = Environment.SpecialFolder.Desktop
             .SelectedPath = txtDataLogPath.Text
