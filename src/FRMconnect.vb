@@ -196,8 +196,6 @@ Public Class frmConnect
 
             Log.logMsg(MessageType.Info, "CON: testHid exception [" & ex.Message & "].")
 
-            myStatus = onLineStatus.offLine
-
             testHid = False
         End Try
 

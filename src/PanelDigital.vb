@@ -89,8 +89,6 @@ Public Class PanelDigital
     Public Overrides Sub redraw()
 
 
-        Dim p3 As Pen = New Pen(Color.Black, 2)
-
         ' For double buffering
         Dim bufGraph As BufferedGraphics
         Dim bufGraphContext As BufferedGraphicsContext
@@ -166,7 +164,6 @@ Public Class PanelDigital
         bufGraphContext.Dispose()
 
         target.Dispose()
-        p3.Dispose()
 
     End Sub
 

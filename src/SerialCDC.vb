@@ -494,7 +494,6 @@ Public Class SerialCDC
 
         Dim bytesNr As Integer
         Dim comBuffer(maxBufferSize) As Byte
-        Dim wrk As String = ""
 
 
         bytesNr = 4
@@ -649,7 +648,6 @@ Public Class SerialCDC
 
         ' Remove any spaces from the string.. but e keeps it stored as a string
         If (msg.Replace(" ", "").Length Mod 2) = 0 Then
-            _msg = msg
             _msg = msg.Replace(" ", "")
 
             ' Create a byte array the length of the
@@ -657,7 +655,7 @@ Public Class SerialCDC
             Dim comBuffer((_msg.Length / 2) - 1) As Byte
 
             For i = 0 To _msg.Length - 1 Step 2
-                comBuffer(i / 2) = CByte(Convert.ToByte(_msg.Substring(i, 2), 16))
+                comBuffer(i / 2) = Convert.ToByte(_msg.Substring(i, 2), 16)
             Next
 
             write = True

@@ -642,7 +642,7 @@ Public Class SerialHID
                             '   Prepare to read or write using File I/O
                             '   (as opposed to HID-specific file I/O).
 
-                            If (CInt(.Capabilities.InputReportByteLength > 0)) Then
+                            If (.Capabilities.InputReportByteLength > 0) Then
 
                                 '   Set the size of the Input report buffer. 
                                 Array.Resize(inputReportBuffer, CInt(.Capabilities.InputReportByteLength))
@@ -660,7 +660,7 @@ Public Class SerialHID
                             End If
 
                             '   Set the size of the Output report buffer. 
-                            If (CInt(.Capabilities.OutputReportByteLength > 0)) Then
+                            If (.Capabilities.OutputReportByteLength > 0) Then
 
                                 Array.Resize(outputReportBuffer, CInt(.Capabilities.OutputReportByteLength))
 

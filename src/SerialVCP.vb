@@ -271,7 +271,6 @@ Public Class SerialVCP
     End Function
 
     Public Overrides Function OpenPort() As Boolean
-        Dim Temp As Object
         Try
 
             ' PortName and ReadBufferSize cannot be changed on an open port, so it is closed
@@ -285,11 +284,8 @@ Public Class SerialVCP
             comPort.BaudRate = Int32.Parse(_baudRate)
             comPort.DataBits = Int32.Parse(_dataBits)
 
-            Temp = [Enum].Parse(GetType(IO.Ports.StopBits), _stopBits)
-            comPort.StopBits = CType(Temp, IO.Ports.StopBits)
-
-            Temp = [Enum].Parse(GetType(IO.Ports.Parity), _parity)
-            comPort.Parity = CType(Temp, IO.Ports.Parity)
+            comPort.StopBits = CType([Enum].Parse(GetType(IO.Ports.StopBits), _stopBits), IO.Ports.StopBits)
+            comPort.Parity = CType([Enum].Parse(GetType(IO.Ports.Parity), _parity), IO.Ports.Parity)
 
             comPort.PortName = _portName
             comPort.ReadTimeout = 1500
@@ -570,7 +566,6 @@ Public Class SerialVCP
         ' branch leaves it nonzero.
         Dim bytesNr As Integer
         Dim bufferRX(maxBufferSize) As Byte
-        Dim packed As String = ""
 
         bytesNr = 4
         Do
@@ -697,7 +692,6 @@ Public Class SerialVCP
     Private Function HexToByte(ByVal msg As String) As Byte()
 
         If (CBool(msg.Length Mod 2)) = False Then
-            _msg = msg
             'Remove any spaces from the string...
             _msg = msg.Replace(" ", "")
             'Create a byte array the length of the 
@@ -705,7 +699,7 @@ Public Class SerialVCP
             Dim comBuffer(CInt(_msg.Length / 2 - 1)) As Byte
             Dim i As Integer
             For i = 0 To (_msg.Length - 1) Step 2
-                comBuffer(CInt(i / 2)) = CByte(Convert.ToByte(_msg.Substring(i, 2), 16))
+                comBuffer(CInt(i / 2)) = Convert.ToByte(_msg.Substring(i, 2), 16)
             Next
             write = True
             Return (comBuffer)

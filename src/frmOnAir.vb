@@ -66,7 +66,6 @@ Public Class frmOnAir
             myPoint.X = Me.Location.X + (e.X - MouseDownX)
             myPoint.Y = Me.Location.Y + (e.Y - MouseDownY)
             Me.Location = myPoint
-            myPoint = Nothing
         End If
     End Sub
 
@@ -109,7 +108,6 @@ Public Class frmOnAir
             myPoint.X = Me.Location.X + (e.X - MouseDownX)
             myPoint.Y = Me.Location.Y + (e.Y - MouseDownY)
             Me.Location = myPoint
-            myPoint = Nothing
         End If
     End Sub
 
