@@ -449,7 +449,7 @@ Public Class frmConnect
 
         ' Up to three attempts; the reply must equal ":ACK " exactly, including the trailing
         ' space.
-        For n = 1 To 3
+        For n = 1 To RETRY_MAX
 
             If comm.WriteData(msg) Then
 
@@ -481,7 +481,7 @@ Public Class frmConnect
 
         Log.logMsg(MessageType.Sent, "CON: Send&Receive [" & msg & "].")
 
-        For n = 1 To 3
+        For n = 1 To RETRY_MAX
 
             comm.WriteData(msg)
 

@@ -632,7 +632,7 @@ Public Class SerialCDC
             Exit Sub
         End Try
         retry = retry + 1
-        If retry > 3 Then
+        If retry > RETRY_MAX Then
             Log.logMsg(MessageType.Warning, "CDC: background RX timer retry ERROR, STOP timer.")
             pauseRX()
             ClosePort()

@@ -521,7 +521,7 @@ Public Class SerialD2XX
 
         ' The fourth elapse ends retrying, about 12 s of silence. RX is paused and the port closed
         ' before the loss is reported.
-        If retry > 3 Then
+        If retry > RETRY_MAX Then
             logMsg(MessageType.Warning, "D2X: background RX timer retry ERROR, STOP timer.")
             pauseRX()
             ClosePort()

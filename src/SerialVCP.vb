@@ -196,7 +196,7 @@ Public Class SerialVCP
         ' The fourth lapse in a row gives up. With no frames, loss is reported about 12 s after
         ' the last one (4 x 3000 ms).
         retry += 1
-        If retry > 3 Then
+        If retry > RETRY_MAX Then
             Log.logMsg(MessageType.Warning, "VCP: background RX timer retry ERROR, STOP timer.")
             pauseRX()
             ClosePort()
