@@ -102,7 +102,7 @@ Public Class Panel1Meter : Inherits panelBaseClass
         ElseIf channelData.wFwdMax = 0 Then
             wattValueString = "---"
         Else
-            wattValueString = "1:" & Format(channelData.swrValue, "0.0")
+            wattValueString = "1:" & Format(channelData.swrValue, FORMAT_SWR)
         End If
         buff.Graphics.DrawString(wattValueString, font2, _brush, 208, 177)
         If flagPwr Then

@@ -152,7 +152,7 @@ Public Class Panel2Meter
       If channelData.wFwdMax = 0 Then
         str = "---"
       Else
-        str = "1:" & Format(channelData.swrValue, "0.0")
+        str = "1:" & Format(channelData.swrValue, FORMAT_SWR)
       End If
     End If
     bufGraph.Graphics.DrawString(str, font2, _brush, 250, 132)

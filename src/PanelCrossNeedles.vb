@@ -122,7 +122,7 @@ Public Class PanelCrossNeedles
     If channelData.swrValue >= 5 Then
       str = "HIG"
     Else
-      str = "1:" & Format(channelData.swrValue, "0.0")
+      str = "1:" & Format(channelData.swrValue, FORMAT_SWR)
     End If
     bufGraph.Graphics.DrawString(str, font2, _brush, 250, 132)
     bufGraph.Graphics.DrawLine(penBlack, needlePwrLine.x1, needlePwrLine.y1, needlePwrLine.x2, needlePwrLine.y2)

@@ -149,7 +149,7 @@ Public Class PanelDigital
         ElseIf Me.channelData.wFwdMax = 0 Then
             mpwr = "---"
         Else
-            mpwr = "1:" + Format(Me.channelData.swrValue, "0.0")
+            mpwr = "1:" + Format(Me.channelData.swrValue, FORMAT_SWR)
         End If
 
         bufGraph.Graphics.DrawString(mpwr, Me.font2, Me._brush, 120, 55)
