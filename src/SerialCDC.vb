@@ -75,6 +75,7 @@ Public Class SerialCDC
     Private _bt As Threading.Thread ' CDC background thread
     Private _btAutoEvent As Threading.ManualResetEvent ' CDC background thread status control
     Private _btAutoEvent2 As Threading.ManualResetEvent ' CDC background thread status control
+    Private _btStop As Boolean ' set by ClosePort, ends the CDC background thread
     Private tmrBP As Timers.Timer ' background RX timer
     Dim maxBufferSize As Integer = 8192
     Dim retry As Integer
@@ -251,7 +252,7 @@ Public Class SerialCDC
         tmrBP.Stop()
 
         ' In event mode the background thread is left blocked on its events instead of being
-        ' aborted.
+        ' stopped.
         If flagUseEvent Then
             ' Waits for an rx call in progress to finish, so the handler is not removed and the
             ' port is not closed in the middle of a frame.
@@ -264,7 +265,11 @@ Public Class SerialCDC
             Log.logMsg(MessageType.Info, "CDC: port [" & _portName & "] RX handler removed.")
 
         Else
-            _bt.Abort()
+            ' The thread is asked to end, not aborted: Thread.Abort can crash Mono. It ends at its
+            ' next turn or at the error of the port closed below.
+            _btStop = True
+            _btAutoEvent.Set()
+            _btAutoEvent2.Set()
         End If
 
         Try
@@ -499,7 +504,7 @@ Public Class SerialCDC
         bytesNr = 4
 
         ' Every path in the loop body leaves bytesNr at 1 or more, so the loop keeps running until
-        ' the thread is aborted in ClosePort.
+        ' ClosePort asks the thread to end.
         Do While bytesNr <> 0
 
             Try
@@ -509,6 +514,7 @@ Public Class SerialCDC
                 ' does not take the reply it is waiting for.
                 _btAutoEvent.WaitOne()
                 _btAutoEvent2.WaitOne()
+                If _btStop Then Exit Do
 
                 comBuffer = New Byte(4) {}
                 Array.Clear(comBuffer, 0, comBuffer.Length)
@@ -574,9 +580,9 @@ Public Class SerialCDC
                     End If
                 End If
 
-            Catch ex As Threading.ThreadAbortException
-                ' The abort from ClosePort ends the thread without restarting the watchdog.
             Catch ex As Exception
+                ' Once ClosePort asked the thread to end, it ends without restarting the watchdog.
+                If _btStop Then Exit Do
                 Log.logMsg(MessageType.Error, "CDC: bpS RX exception [" & ex.Message & "].")
                 tmrBP.Start()
                 bytesNr = 1
@@ -584,6 +590,7 @@ Public Class SerialCDC
         Loop
 
         tmrBP.Stop()
+        If _btStop Then Return True
         Log.logMsg(MessageType.Error, "CDC: bpS unexpected ERROR RX terminated.")
 
         Return True

@@ -157,6 +157,7 @@ Public Class SerialVCP
     Private _bt As Thread
     Private _btAutoEvent As ManualResetEvent
     Private _btAutoEvent2 As ManualResetEvent
+    Private _btStop As Boolean ' set by ClosePort, ends the background thread
     Private registry As New Registry
     Private tmrBP As Timers.Timer
     Private retry As Integer = 0
@@ -325,7 +326,11 @@ Public Class SerialVCP
             Log.logMsg(MessageType.Info, "VCP: port [" & _portName & "] RX handler removed.")
 
         Else
-            _bt.Abort()
+            ' The thread is asked to end, not aborted: Thread.Abort can crash Mono. It ends at its
+            ' next turn or at the error of the port closed below.
+            _btStop = True
+            _btAutoEvent.Set()
+            _btAutoEvent2.Set()
         End If
 
         Try
@@ -574,6 +579,7 @@ Public Class SerialVCP
 
                 _btAutoEvent.WaitOne()
                 _btAutoEvent2.WaitOne()
+                If _btStop Then Exit Do
 
                 bufferRX = New Byte(4) {}
                 Array.Clear(bufferRX, 0, bufferRX.Length)
@@ -642,9 +648,9 @@ Public Class SerialVCP
                         bytesNr = 1
                     End If
                 End If
-            Catch ex As ThreadAbortException
-                ' The abort from ClosePort ends the thread without restarting the watchdog.
             Catch ex As Exception
+                ' Once ClosePort asked the thread to end, it ends without restarting the watchdog.
+                If _btStop Then Exit Do
                 Log.logMsg(MessageType.Error, "VCP: bpS error [" & ex.Message & "].")
                 tmrBP.Start()
                 bytesNr = 1
@@ -652,6 +658,7 @@ Public Class SerialVCP
         Loop Until bytesNr = 0
 
         tmrBP.Stop()
+        If _btStop Then Return True
         Log.logMsg(MessageType.Error, "VCP: bpS unexpected ERROR [" & _bt.Name & "] terminated.")
         Return True
     End Function

@@ -163,6 +163,8 @@ Public Class ConnectionTests
                        Assert.All(sinks, Sub(s) Assert.NotEmpty(s.Frames))
                        cons(0).stopConnection()
                        cons(1).stopConnection()
+                       ' Their background readers end: one left running keeps the process alive under Mono.
+                       Assert.True(Ui.WaitFor(Function() cons.Take(2).All(Function(c) Not CType(c.comm.GetType().GetField("_bt", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(c.comm), Threading.Thread).IsAlive), 5))
                        ' As Switch OFF does.
                        cons(2).sendCMD(":90" & vbCr)
                        cons(2).comm.pauseRX()
